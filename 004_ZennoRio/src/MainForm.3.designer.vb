@@ -1,0 +1,53 @@
+Partial Class MainForm
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents SendMsgToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents MenuItem4 As System.Windows.Forms.MenuItem
+    Friend WithEvents ToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents MainMenu As System.Windows.Forms.MenuStrip
+    Friend WithEvents FileToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ExitToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents DeviceToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents PlayBackToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents LoadTraceToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents PlaybackSpeedToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents Playback1xToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents Playback0_5xToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents Playback0_1xToolStripMenuItem2 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ConfigToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents SaveConfigToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents btnRemoveRxScript1 As System.Windows.Forms.Button
+    Friend WithEvents btnLDRxScript1 As System.Windows.Forms.Button
+    Friend WithEvents btnRemoveRxScript4 As System.Windows.Forms.Button
+    Friend WithEvents btnLDRxScript4 As System.Windows.Forms.Button
+    Friend WithEvents btnRemoveRxScript3 As System.Windows.Forms.Button
+    Friend WithEvents btnLDRxScript3 As System.Windows.Forms.Button
+    Friend WithEvents btnRemoveRxScript2 As System.Windows.Forms.Button
+    Friend WithEvents btnLDRxScript2 As System.Windows.Forms.Button
+    Friend WithEvents GroupBox4 As System.Windows.Forms.GroupBox
+    Friend WithEvents but_UncheckAll As System.Windows.Forms.Button
+    Friend WithEvents but_RemoveSelected As System.Windows.Forms.Button
+    Friend WithEvents but_RemoveChecked As System.Windows.Forms.Button
+    Friend WithEvents but_CheckAll As System.Windows.Forms.Button
+    Friend WithEvents cklstbx_Filters As System.Windows.Forms.CheckedListBox
+    Friend WithEvents radTriggerPause As System.Windows.Forms.RadioButton
+    Friend WithEvents radTriggerStart As System.Windows.Forms.RadioButton
+    Friend WithEvents LoadTxScriptFileToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents SaveTxScriptFileAsToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents gbLogging As System.Windows.Forms.GroupBox
+    Friend WithEvents ckbx_EnableFileLogging As System.Windows.Forms.CheckBox
+    Friend WithEvents tbox_OutputFileName As System.Windows.Forms.TextBox
+    Friend WithEvents but_OutputFileName As System.Windows.Forms.Button
+    Friend WithEvents lbl_OutputFileName As System.Windows.Forms.Label
+    Friend WithEvents but_BrowseHex As System.Windows.Forms.Button
+    Friend WithEvents lbl_ChannelConnected As System.Windows.Forms.Label
+    Friend WithEvents but_ChannelConnected As System.Windows.Forms.Button
+    Friend WithEvents cmbx_HexFile As System.Windows.Forms.ComboBox
+    Friend WithEvents OpenFileDialog1 As System.Windows.Forms.OpenFileDialog
+    Friend WithEvents CanMsgListView As DBListView1.DBListView1
+    Friend WithEvents parseListView As DBListView1.DBListView1
+    Friend WithEvents BusUsageListView As DBListView1.DBListView1
+    Friend WithEvents StatusStrip1 As System.Windows.Forms.StatusStrip
+    Friend WithEvents StatusBarPanelText As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents StatusBarPanelCode As System.Windows.Forms.ToolStripStatusLabel
+End Class

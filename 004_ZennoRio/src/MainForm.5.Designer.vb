@@ -1,0 +1,63 @@
+Partial Class MainForm
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents tmrDisplayUpdate As System.Windows.Forms.Timer
+    Friend WithEvents clmDescription As System.Windows.Forms.ColumnHeader
+    Friend WithEvents lvInactiveDTCs As System.Windows.Forms.ListView
+    Friend WithEvents ColumnHeader1 As System.Windows.Forms.ColumnHeader
+    Friend WithEvents ColumnHeader2 As System.Windows.Forms.ColumnHeader
+    Friend WithEvents ColumnHeader3 As System.Windows.Forms.ColumnHeader
+    Friend WithEvents ColumnHeader5 As System.Windows.Forms.ColumnHeader
+    Friend WithEvents ColumnHeader6 As System.Windows.Forms.ColumnHeader
+    Friend WithEvents lvDMECU As DBListView1.DBListView1
+    Friend WithEvents ColumnHeader4 As System.Windows.Forms.ColumnHeader
+    Friend WithEvents ColumnHeader7 As System.Windows.Forms.ColumnHeader
+    Friend WithEvents ColumnHeader8 As System.Windows.Forms.ColumnHeader
+    Friend WithEvents lblActiveDTC As System.Windows.Forms.Label
+    Friend WithEvents lblInactiveDTC As System.Windows.Forms.Label
+    Friend WithEvents Label17 As System.Windows.Forms.Label
+    Friend WithEvents StatusBarTxMsgs As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents columnECUDesc As System.Windows.Forms.ColumnHeader
+    Friend WithEvents AdvancedModeToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents RxMsgsPGNViewToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents tmrSwitchGUIs As System.Windows.Forms.Timer
+    Friend WithEvents dbListViewImageList As System.Windows.Forms.ImageList
+    Friend WithEvents btnGenAddClaim As System.Windows.Forms.Button
+    Friend WithEvents btnSPNChangeReq As System.Windows.Forms.Button
+    Friend WithEvents columnStatus As System.Windows.Forms.ColumnHeader
+    Friend WithEvents columnHeaderDir As System.Windows.Forms.ColumnHeader
+    Friend WithEvents columnPGN As System.Windows.Forms.ColumnHeader
+    Friend WithEvents columnSrc As System.Windows.Forms.ColumnHeader
+    Friend WithEvents columnDest As System.Windows.Forms.ColumnHeader
+    Friend WithEvents txtPreferredAddress As System.Windows.Forms.ToolStripTextBox
+    Friend WithEvents cmTabMenu As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents FloatToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents pnlRxMsgs As System.Windows.Forms.Panel
+    Friend WithEvents pnlParsing As System.Windows.Forms.Panel
+    Friend WithEvents lblQuickGet As System.Windows.Forms.Label
+    Friend WithEvents DetailsToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents pnlECUInfo As System.Windows.Forms.Panel
+    Friend WithEvents dgvTxMsgScripts As System.Windows.Forms.DataGridView
+    Friend WithEvents ViewDatabaseExampleToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents OpenBlankDatabaseToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents PGNDatabaseToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents LoadToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ViewCurrentToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents BaudRateToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents menuItem125KBaud As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents menuItem250KBaud As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents menuItem500KBaud As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents TxScriptToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents TestToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents AutoReplayToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents cmDTCMenuStrip As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents ClearDTCToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents msgChannel As System.Windows.Forms.ColumnHeader
+    Friend WithEvents ckbx_FileCal6 As System.Windows.Forms.CheckBox
+    Friend WithEvents ckbx_Cal6Available As System.Windows.Forms.CheckBox
+    Friend WithEvents ckbx_FileCal5 As System.Windows.Forms.CheckBox
+    Friend WithEvents ckbx_Cal5Available As System.Windows.Forms.CheckBox
+    Friend WithEvents lblTargetECUNode As System.Windows.Forms.Label
+    Friend WithEvents cmbobxTargetECU As System.Windows.Forms.ComboBox
+
+End Class
