@@ -181,8 +181,10 @@ Public Class DBListView1
             Dim hti As ListViewHitTestInfo = Me.HitTest(e.X, e.Y)
 
             ' Only a click on the state image toggles the row. Any index other than COLLAPSED_ICON
-            ' counts as expanded.
-            If hti.Location.ToString = "StateImage" Then
+            ' counts as expanded. Mono's HitTest reports no state image, so a click on the glyph
+            ' painted 2px in from the row's left edge counts as well.
+            If hti.Location.ToString = "StateImage" OrElse (hti.Item IsNot Nothing AndAlso
+                e.X - hti.Item.Bounds.X < 2 + StateImageList.ImageSize.Width) Then
                 If hti.Item.StateImageIndex = COLLAPSED_ICON Then
                     ' The icon is switched before the event is raised, so handlers already see the
                     ' new state.
@@ -247,14 +249,14 @@ Public Class DBListView1
                         rect.Width = colDef.width
                         rect.X = colDef.start
 
-                        format = colDef.stringFormat
+                        Dim drawFormat = colDef.stringFormat
 
                         ' A black subitem takes the layout's column color, and any other color
                         ' overrides it.
                         If e.SubItem.ForeColor = Drawing.Color.Black Then
-                            e.Graphics.DrawString(e.SubItem.Text, e.SubItem.Font, colDef.color, rect, format)
+                            e.Graphics.DrawString(e.SubItem.Text, e.SubItem.Font, colDef.color, rect, drawFormat)
                         Else
-                            e.Graphics.DrawString(e.SubItem.Text, e.SubItem.Font, New Drawing.SolidBrush(e.SubItem.ForeColor), rect, format)
+                            e.Graphics.DrawString(e.SubItem.Text, e.SubItem.Font, New Drawing.SolidBrush(e.SubItem.ForeColor), rect, drawFormat)
                         End If
                     End If
 

@@ -63,6 +63,7 @@ Public Class CANInterfaceClass : Implements IDisposable
     Public Class StatusClass
         Public eMsg As String
         Public appHandle As Object
+        Public timeStamp As Double = Now.TimeOfDay.TotalSeconds
     End Class
 
     Private probeTable As Hashtable
@@ -103,7 +104,7 @@ Public Class CANInterfaceClass : Implements IDisposable
     ''' </summary>
     Public Event RxCANMsg(ByRef canMsg As LongCANMsg, probe As InterfaceInfoStruct)
     Public Event TxCANMsg(ByRef canMsg As LongCANMsg, probe As InterfaceInfoStruct)
-    Public Event StatusMsg(ByRef eMsg As String, probe As InterfaceInfoStruct)
+    Public Event StatusMsg(ByRef statusInfo As StatusClass, probe As InterfaceInfoStruct)
     ''' <summary>
     ''' Handlers receive the live probeTable, which this class keeps modifying.
     ''' </summary>
@@ -301,7 +302,7 @@ Public Class CANInterfaceClass : Implements IDisposable
                 If statusCollection.TryTake(status, 1000) Then
                     ' status.appHandle is used directly as a probeTable key, so adapters must put
                     ' the local key there.
-                    RaiseEvent StatusMsg(status.eMsg, CType(probeTable.Item(status.appHandle), InterfaceInfoStruct))
+                    RaiseEvent StatusMsg(status, CType(probeTable.Item(status.appHandle), InterfaceInfoStruct))
                 End If
             Catch ex As Exception
                 WriteLineToDebugFile("CAN Status Thread Exception: " & ex.Message)
