@@ -543,9 +543,6 @@ Partial Public Class MainForm
         End If
     End Sub
 
-    Public Delegate Sub ChangeObjectEnabledCallback(ByVal obj As Object, ByVal enabled As Boolean)
-    Public Delegate Sub ChangeObjectTextCallback(ByVal obj As Object, ByVal text As String)
-    Public Delegate Sub ChangeObjectVisibleCallback(ByVal obj As Object, ByVal visible As Boolean)
     Public Delegate Sub DelegateProgrammingComplete()
     Public Delegate Sub DelegateProgrammingError(ByVal errorID As Integer, ByVal lineNumber As Integer)
     Public Delegate Sub ParseMsgDisplayCallback(ByVal canMsg As LongCANMsg)

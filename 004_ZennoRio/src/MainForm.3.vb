@@ -138,7 +138,7 @@ Partial Public Class MainForm
                     ' keyed by that channel number.
                     probeHandle = dgvHardwareConnection.Rows(dgvr.Index).Cells(dgvHardwareConnection.Columns("clmChNo").Index).Value
 
-                    If probeInfo.connected = ChannelConnectionStatusEnum.ChannelAvailable Then
+                    If probeInfo.connected = ChannelConnectionStatusEnum.CH_CONNECTED Then
                         Dim pSTout As NetworkMgt.NetworkMgtResponseEnum
 
                         RavenVBJ1939Stack.NetworkMgt.CreateNetwork(probeHandle, Nothing, pSTout)
@@ -252,15 +252,15 @@ Partial Public Class MainForm
                 ' The menu items are tested fastest first. When none is checked, 250 kbit/s is
                 ' used.
                 If menuItem1MBaud.Checked = True Then
-                    baudRate = BaudRateEnum.BaudRate1mbit
+                    baudRate = BaudRateEnum._1Mbps
                 ElseIf menuItem500KBaud.Checked = True Then
-                    baudRate = BaudRateEnum.BaudRate500Kbit
+                    baudRate = BaudRateEnum._500kbps
                 ElseIf menuItem250KBaud.Checked = True Then
-                    baudRate = BaudRateEnum.BaudRate250Kbit
+                    baudRate = BaudRateEnum._250kbps
                 ElseIf menuItem125KBaud.Checked = True Then
-                    baudRate = BaudRateEnum.BaudRate125Kbit
+                    baudRate = BaudRateEnum._125kbps
                 Else
-                    baudRate = BaudRateEnum.BaudRate250Kbit
+                    baudRate = BaudRateEnum._250kbps
                 End If
 
                 CANHardware.ConnectToCANProbe(chHandle, _
@@ -287,7 +287,7 @@ Partial Public Class MainForm
 
         connectionStatus = Me.CANHardware.ConnectToFirstAvailableHardwareProbe(chHandle, 0)
 
-        If connectionStatus = ChannelConnectionStatusEnum.ChannelAvailable Then
+        If connectionStatus = ChannelConnectionStatusEnum.CH_CONNECTED Then
 
             ' The handle is reset to 0 so the network key matches the channel number of the first
             ' grid row. Only a single channel is handled here.

@@ -1,7 +1,7 @@
 Partial Class MainForm
     Inherits System.Windows.Forms.Form
 
-    Private Shared xMitMsgDef As New LongCanMsgLib.LongCANMsg(1785, Nothing, LongCanMsgLib.LongCANMsg.IDTypeEnum.Extended)
+    Friend Shared xMitMsgDef As New LongCanMsgLib.LongCANMsg(1785, Nothing, LongCanMsgLib.LongCANMsg.IDTypeEnum.Extended)
 
     Public WithEvents automationInstance As AutomationScriptClass
     Friend WithEvents tabControlAdvancedUser As System.Windows.Forms.TabControl

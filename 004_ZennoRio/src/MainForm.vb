@@ -41,7 +41,8 @@ Partial Public Class MainForm
     ''' A Const is fixed at build time and private to this class, so changing this absolute path
     ''' needs a rebuild.
     ''' </summary>
-    Const defaultSettingsDirectory As String = "C:\JohnAlyzer User Data"
+    Const defaultSettingsDirectoryBase As String = "C:\JohnAlyzer User Data"
+    Dim defaultSettingsDirectory As String
 
     ''' <summary>
     ''' There is one configuration per window, so each window's location and size are kept apart
