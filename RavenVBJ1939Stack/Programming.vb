@@ -1,0 +1,282 @@
+''' <summary>
+''' Programs one claimed ECU from a hex image through J1939-73 memory access, as one session of
+''' its MemAccess: boot-load request (when the file asks for it), erase of every flagged sector,
+''' one write per ProgrammingData line, then EDCP generation, whose DM15 answer (EDCP in bytes
+''' 3-5, extension in byte 6) must equal the image's 32-bit dataChecksum.
+''' </summary>
+Partial Public Class ECUProgrammingClass
+
+    Public Enum BLState
+        Idle
+        BootLoad
+        Erasing
+        Writing
+        Verifying
+        Complete
+        Failed
+    End Enum
+
+    Friend Delegate Sub ProgressHandler(ByVal prog As ECUProgrammingClass, ByVal text As String, ByVal state As BLState)
+
+    Private Const ERASE_TIMEOUT As Integer = 6000
+    Private Const STEP_TIMEOUT As Integer = 2000
+
+    Private Shared busy As Boolean
+    Private Shared ReadOnly busyLock As New Object
+
+    Friend ReadOnly ecu As ECUPartner
+    Private ReadOnly image As HexFileInfoClass
+    Private ReadOnly progress As ProgressHandler
+    Private previousStatus As ECUPartner.ECUStatus
+    Friend linesDone As Integer
+    Friend ReadOnly linesTotal As Integer
+
+    Friend Sub New(ByVal ecu As ECUPartner, ByVal image As HexFileInfoClass, ByVal progress As ProgressHandler)
+        Me.ecu = ecu
+        Me.image = image
+        Me.progress = progress
+        linesTotal = image.ProgrammingData.Count
+    End Sub
+
+    ''' <summary>Claims the single programming slot of the stack; False while one is in use.</summary>
+    Friend Shared Function TryBegin() As Boolean
+        SyncLock busyLock
+            If busy Then Return False
+            busy = True
+            Return True
+        End SyncLock
+    End Function
+
+    ''' <summary>Frees the slot, and shows the success box when the program asked for it.</summary>
+    Friend Shared Sub EndProgramming(ByVal success As Boolean)
+        SyncLock busyLock
+            busy = False
+        End SyncLock
+        If success AndAlso NetworkMgt.DisplaySuccessMsgBox Then
+            Dim t As New Threading.Thread(Sub() MsgBox("Programming has completed!", MsgBoxStyle.Information Or MsgBoxStyle.OkOnly, "Programming Successful"))
+            t.IsBackground = True
+            t.Start()
+        End If
+    End Sub
+
+    Friend Sub Start()
+        Dim steps As New List(Of MemAccess.MAJob)
+        If image.SendBLCommand Then steps.Add(MakeStep(MemAccess.MACommandByteEnum.BOOTLOAD, 0, 0, Nothing, STEP_TIMEOUT))
+        With image.Flash
+            If .banksToErase IsNot Nothing Then
+                For i As Integer = 0 To Math.Min(.numOfRegions, .banksToErase.Length) - 1
+                    If .banksToErase(i) <> 0 Then steps.Add(MakeStep(MemAccess.MACommandByteEnum.ERASE_SECTORS, .regions(i, 0), 1, Nothing, ERASE_TIMEOUT))
+                Next
+            End If
+        End With
+        For Each line As HexFileInfoClass.ProgramLineData In image.ProgrammingData
+            steps.Add(MakeStep(MemAccess.MACommandByteEnum.SET_WRITE, line.address, CInt(line.length), line.data, STEP_TIMEOUT))
+        Next
+        steps.Add(MakeStep(MemAccess.MACommandByteEnum.EDCP_GENERATION, 0, 0, Nothing, STEP_TIMEOUT))
+
+        previousStatus = ecu.status
+        ecu.Programming = True
+        ecu.status = ECUPartner.ECUStatus.CurrentlyFlashed
+        ecu.NotifyStatusChanged()
+        progress(Me, "Programming started", If(image.SendBLCommand, BLState.BootLoad, BLState.Erasing))
+        ecu.ma.QueueSession(steps, ecu.Parent, AddressOf StepComplete)
+    End Sub
+
+    Private Shared Function MakeStep(ByVal command As MemAccess.MACommandByteEnum, ByVal address As UInt32, ByVal length As Integer, ByVal data() As Byte, ByVal timeoutMs As Integer) As MemAccess.MAJob
+        Dim req As New MemAccess.MARequestStruct With {
+            .command = command,
+            .pointerType = MemAccess.MAPointerType.DIRECT,
+            .pointer = CInt(address And &HFFFFFFUI),
+            .pointerExtension = CByte(address >> 24),
+            .lengthRequested = length}
+        Return New MemAccess.MAJob With {.req = req, .data = data, .timeoutMs = timeoutMs}
+    End Function
+
+    Private Sub StepComplete(ByRef info As MemAccess.MARequestStruct, ByRef data() As Byte, ByVal ID As Integer, ByVal status As MemAccess.MAOpStatus)
+        Dim address As String = "0x" & Hex((CLng(info.pointerExtension) << 24) Or info.pointer)
+        If status = MemAccess.MAOpStatus.MA_FAIL_REQ Then
+            Select Case info.command
+                Case MemAccess.MACommandByteEnum.BOOTLOAD : Finish(False, "Boot-load request failed")
+                Case MemAccess.MACommandByteEnum.ERASE_SECTORS : Finish(False, "Erase of sector at " & address & " failed")
+                Case MemAccess.MACommandByteEnum.SET_WRITE : Finish(False, "Write at " & address & " failed")
+                Case Else : Finish(False, "Checksum request failed")
+            End Select
+            Return
+        End If
+        Select Case info.command
+            Case MemAccess.MACommandByteEnum.BOOTLOAD
+                progress(Me, "Boot loader started", BLState.BootLoad)
+            Case MemAccess.MACommandByteEnum.ERASE_SECTORS
+                progress(Me, "Erased sector at " & address, BLState.Erasing)
+            Case MemAccess.MACommandByteEnum.SET_WRITE
+                linesDone += 1
+                progress(Me, "Written " & linesDone & " of " & linesTotal, BLState.Writing)
+            Case MemAccess.MACommandByteEnum.EDCP_GENERATION
+                Dim ecuSum As UInt64 = data(0) Or (CULng(data(1)) << 8) Or (CULng(data(2)) << 16) Or (CULng(data(3)) << 24)
+                Dim fileSum As UInt64 = image.dataChecksum And &HFFFFFFFFUL
+                If ecuSum = fileSum Then
+                    Finish(True, "Programming complete")
+                Else
+                    Finish(False, "Checksum error: ECU 0x" & Hex(ecuSum) & ", file 0x" & Hex(fileSum))
+                End If
+        End Select
+    End Sub
+
+    Private Sub Finish(ByVal success As Boolean, ByVal text As String)
+        ecu.Programming = False
+        ecu.status = previousStatus
+        ecu.NotifyStatusChanged()
+        progress(Me, text, If(success, BLState.Complete, BLState.Failed))
+    End Sub
+
+    ''' <summary>
+    ''' The ECU list rules of the file's configuration table for the columns the stack can
+    ''' compute: "ECU P/N" (from the ECU ID) and "ID" (low 16 bits of the NAME's identity number).
+    ''' Each entry is an exact value or an inclusive "low-high" range; every listed column must match.
+    ''' </summary>
+    Friend Shared Function MatchesConfig(ByVal ecu As ECUPartner, ByVal table As Hashtable) As Boolean
+        If table Is Nothing OrElse table.Count = 0 Then Return False
+        Dim partNumber As String = "N/A"
+        If Not String.IsNullOrEmpty(ecu.ECUID) Then
+            partNumber = ecu.ECUID.Split("*"c)(0).Split(","c)(0)
+            If partNumber.StartsWith("P") Then partNumber = partNumber.Substring(1)
+        End If
+        Dim values As New Dictionary(Of String, String) From {
+            {"ECU P/N", partNumber},
+            {"ID", CStr(CULng(Network.jGetSerialNo(ecu.name)) And 65535UL)}}
+        For Each kv As KeyValuePair(Of String, String) In values
+            If table.ContainsKey(kv.Key) AndAlso Not MatchesList(CStr(table(kv.Key)), kv.Value) Then Return False
+        Next
+        Return True
+    End Function
+
+    Private Shared Function MatchesList(ByVal list As String, ByVal value As String) As Boolean
+        For Each entry As String In list.Split(","c)
+            Dim bounds() As String = entry.Split("-"c)
+            If bounds.Length = 2 AndAlso IsNumeric(bounds(0)) AndAlso IsNumeric(bounds(1)) AndAlso IsNumeric(value) Then
+                If CULng(value) >= CULng(bounds(0)) AndAlso CULng(value) <= CULng(bounds(1)) Then Return True
+            ElseIf entry = value Then
+                Return True
+            End If
+        Next
+        Return False
+    End Function
+End Class
+
+''' <summary>
+''' "Program ALL": programs every claimed ECU of one network that matches the file's
+''' configuration table, all at the same time, each through its own memory-access session.
+''' </summary>
+Partial Public Class GlobalECUProgramming
+
+    Public Shared Event ProgrammingStatus(ByVal state As String, ByVal completeLines As Integer, ByVal totalLines As Integer, ByVal stateID As Object)
+
+    Private Shared logWriter As IO.StreamWriter
+    Private Shared logPath As String
+    Private Shared ReadOnly logLock As New Object
+
+    Private ReadOnly net As Network
+    Private ReadOnly progLock As New Object
+    Private programmers As List(Of ECUProgrammingClass)
+    Private remaining As Integer
+    Private failures As Integer
+
+    Friend Sub New(ByVal net As Network)
+        Me.net = net
+    End Sub
+
+    ''' <summary>False while any ECU is being programmed.</summary>
+    Public Function StartGlobalJ1939Update(ByVal hex As HexFileInfoClass) As Boolean
+        If hex Is Nothing OrElse Not ECUProgrammingClass.TryBegin() Then Return False
+        Dim targets As New List(Of ECUProgrammingClass)
+        For Each entry As DictionaryEntry In net.MyAddressToECUPartnerTable
+            Dim ecu As ECUPartner = CType(entry.Value, ECUPartner)
+            If ecu.addressClaimed AndAlso ecu.address <> net.MyAddress AndAlso ECUProgrammingClass.MatchesConfig(ecu, hex.configStringToDataTable) Then
+                targets.Add(New ECUProgrammingClass(ecu, hex, AddressOf ECUProgress))
+            End If
+        Next
+        If targets.Count = 0 Then
+            Report("No ECU on the network matches the file", 0, 0, ECUProgrammingClass.BLState.Failed)
+            ECUProgrammingClass.EndProgramming(False)
+            Return True
+        End If
+        SyncLock progLock
+            programmers = targets
+            remaining = targets.Count
+            failures = 0
+        End SyncLock
+        For Each p As ECUProgrammingClass In targets
+            p.Start()
+        Next
+        Return True
+    End Function
+
+    Private Sub ECUProgress(ByVal prog As ECUProgrammingClass, ByVal text As String, ByVal state As ECUProgrammingClass.BLState)
+        Dim complete, total As Integer
+        Dim allDone As Boolean = False
+        SyncLock progLock
+            For Each p As ECUProgrammingClass In programmers
+                complete += p.linesDone
+                total += p.linesTotal
+            Next
+            If state = ECUProgrammingClass.BLState.Complete OrElse state = ECUProgrammingClass.BLState.Failed Then
+                remaining -= 1
+                If state = ECUProgrammingClass.BLState.Failed Then failures += 1
+                allDone = (remaining = 0)
+            End If
+        End SyncLock
+        Report("ECU 0x" & Hex(prog.ecu.address) & ": " & text, complete, total, state)
+        If allDone Then
+            Dim count As Integer = programmers.Count
+            Report("Programmed " & (count - failures) & " of " & count & " ECUs", complete, total,
+                   If(failures = 0, ECUProgrammingClass.BLState.Complete, ECUProgrammingClass.BLState.Failed))
+            ECUProgrammingClass.EndProgramming(failures = 0)
+        End If
+    End Sub
+
+    Private Shared Sub Report(ByVal text As String, ByVal complete As Integer, ByVal total As Integer, ByVal state As ECUProgrammingClass.BLState)
+        SyncLock logLock
+            If logWriter IsNot Nothing Then logWriter.WriteLine(Now.ToString("yyyy-MM-dd HH:mm:ss.fff") & " " & text & " (" & complete & "/" & total & ", " & state.ToString() & ")")
+        End SyncLock
+        RaiseEvent ProgrammingStatus(text, complete, total, state)
+    End Sub
+
+    ''' <summary>Appends the global programming trace to path; without a path the trace stops.</summary>
+    Public Shared Sub EnableDebugLogFile(Optional ByVal path As String = Nothing)
+        SyncLock logLock
+            If logWriter IsNot Nothing AndAlso path = logPath Then Return
+            If logWriter IsNot Nothing Then logWriter.Close()
+            logWriter = Nothing
+            logPath = Nothing
+            If String.IsNullOrEmpty(path) Then Return
+            Try
+                logWriter = IO.File.AppendText(path)
+                logWriter.AutoFlush = True
+                logPath = path
+            Catch ex As IO.IOException
+            Catch ex As UnauthorizedAccessException
+            End Try
+        End SyncLock
+    End Sub
+End Class
+
+''' <summary>
+''' The maker's own boot-loader programming of ECUs that have not claimed an address, and its
+''' calibration requests. Nothing in the program says which frames that protocol uses, so no
+''' frame is sent: the request is answered with a failed status.
+''' </summary>
+Partial Public Class PropProgClass
+
+    Public Shared Event ProgrammingStatus(ByVal state As String, ByVal completeLines As Integer, ByVal totalLines As Integer, ByVal stateID As Object)
+
+    Friend Sub New(ByVal net As Network)
+    End Sub
+
+    Public Sub InitiatePropProgramming(ByVal destAddress As Integer, ByVal hexLines As List(Of String))
+        RaiseEvent ProgrammingStatus("ECU 0x" & Hex(destAddress) & ": the maker's boot-loader protocol is not available", 0, hexLines.Count, ECUProgrammingClass.BLState.Failed)
+    End Sub
+
+    Public Sub SendPropCalRequests()
+        ' The maker's calibration request commands are unknown; nothing is sent.
+    End Sub
+End Class
