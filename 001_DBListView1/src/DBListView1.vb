@@ -174,6 +174,17 @@ Public Class DBListView1
 
     End Sub
 
+    ' Under Mono a list whose columns change while it is hidden loses its header row; setting the
+    ' header style again when it is shown brings it back.
+    Protected Overrides Sub OnParentVisibleChanged(ByVal e As EventArgs)
+        MyBase.OnParentVisibleChanged(e)
+        If Visible AndAlso IsHandleCreated AndAlso View = View.Details Then
+            Dim style As ColumnHeaderStyle = HeaderStyle
+            HeaderStyle = ColumnHeaderStyle.None
+            HeaderStyle = style
+        End If
+    End Sub
+
     '****************************************
     Protected Overrides Sub OnMouseClick(ByVal e As System.Windows.Forms.MouseEventArgs)
         'obtain information about what was clicked on in the listview

@@ -87,6 +87,35 @@ Partial Public Class MainForm
     End Function
 
     ''' <summary>
+    ''' True when canMsg matches a checked item of list; name then holds that item's PGN name part.
+    ''' An item reads "Pri:p PF:ff PS:ss SA:aa D:d0,d1,d2,d3,d4,d5,d6,d7 Ch:c Name:text", each
+    ''' value in hex, X or XX matching anything.
+    ''' </summary>
+    Private Function CheckFilterListBoxForMatch(ByVal canMsg As LongCANMsg, ByVal list As CheckedListBox, ByRef name As String) As Boolean
+        For Each item As Object In list.CheckedItems
+            Dim fields() As String = CStr(item).Split(New Char() {" "c}, 7)
+            For f As Integer = 0 To fields.Length - 1
+                fields(f) = fields(f).Substring(fields(f).IndexOf(":") + 1)
+            Next
+            Dim wanted As New List(Of String) From {fields(0), fields(1), fields(2), fields(3)}
+            wanted.AddRange(fields(4).Split(","c))
+            Dim actual As New List(Of Long) From {(canMsg.m_dwID >> 26) And 7, (canMsg.m_dwID >> 16) And &HFF, (canMsg.m_dwID >> 8) And &HFF, canMsg.m_dwID And &HFF}
+            For d As Integer = 0 To 7
+                actual.Add(If(d < canMsg.m_bDLC, canMsg.m_bData(d), -1))
+            Next
+            Dim matches As Boolean = fields(5).StartsWith("X") OrElse fields(5) = CStr(canMsg.m_Network)
+            For w As Integer = 0 To wanted.Count - 1
+                If Not wanted(w).StartsWith("X") AndAlso Convert.ToInt64(wanted(w), 16) <> actual(w) Then matches = False
+            Next
+            If matches Then
+                name = fields(6)
+                Return True
+            End If
+        Next
+        Return False
+    End Function
+
+    ''' <summary>
     ''' Buttons 1 to 4 map to slots 0 to 3 inside UpdateRxListsFromScript.
     ''' </summary>
     Private Sub btnLDRxScript1_Click(sender As System.Object, e As System.EventArgs) Handles btnLDRxScript1.Click

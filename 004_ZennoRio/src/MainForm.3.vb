@@ -355,6 +355,25 @@ Partial Public Class MainForm
         Loop
     End Sub
 
+    ''' <summary>
+    ''' Feeds the loaded trace into the display path while auto-play runs, waiting the recorded
+    ''' gap between messages.
+    ''' </summary>
+    Private Sub Thread_PlaybackThread()
+        Do
+            If filePlaybackActive And fPlaybackAutoPlay And fPlaybackMsgIndex < fPlaybackMsgList.Count Then
+                Dim lMsg As LongCANMsg = fPlaybackMsgList(fPlaybackMsgIndex)
+                If fPlaybackMsgIndex > 0 Then
+                    Thread.Sleep(CInt(Math.Max(0, lMsg.m_dblTime - fPlaybackMsgList(fPlaybackMsgIndex - 1).m_dblTime) * 1000))
+                End If
+                fPlaybackMsgIndex += 1
+                displayMsgs.Add(lMsg)
+            Else
+                Thread.Sleep(10)
+            End If
+        Loop
+    End Sub
+
     Protected Sub addCanMessage(ByVal canMsg As LongCANMsg)
         Dim msgConfirmedforDisplay As Boolean = False
         Dim iCansLST As Integer

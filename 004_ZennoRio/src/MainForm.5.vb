@@ -16,6 +16,11 @@ Partial Public Class MainForm
 
     Private Sub MainForm_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
+        ' Mono raises Load again when a property set (ShowInTaskbar in GUIConfig) recreates the handle.
+        Static loaded As Boolean
+        If loaded Then Exit Sub
+        loaded = True
+
         Me.Text = "Raven Service Tool " & String.Format("v{0}.{1}.{2}.{3}", My.Application.Info.Version.Major, My.Application.Info.Version.Minor, My.Application.Info.Version.Build, My.Application.Info.Version.Revision)
 
         Dim thisProcess As Process = Process.GetCurrentProcess()
@@ -191,9 +196,9 @@ Partial Public Class MainForm
         ConfigToolStripMenuItem.Visible = False
 
         If Not AdvancedModeToolStripMenuItem.Checked Then
-            ' Outside advanced mode the form shrinks to the smallest size Windows allows. The
-            ' Point converts to a Size only because Option Strict is Off.
-            Me.Size = New Point(0, 0)
+            ' Outside advanced mode the form shrinks to its smallest allowed size. (Mono does not
+            ' clamp a 0 x 0 size and lays the form out with a wrapped height.)
+            Me.Size = Me.MinimumSize
         End If
 
         RxMsgsPGNViewToolStripMenuItem.Checked = My.Settings.PGNViewRxMsgsTab

@@ -292,6 +292,33 @@ Partial Public Class MainForm
     End Sub
 
     ''' <summary>
+    ''' Starts the bus usage counts and load bars again from zero.
+    ''' </summary>
+    Private Sub btnReset_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnReset.Click
+        For Each networkEntry As DictionaryEntry In NetworkMgt.Networks
+            Dim currentNetwork As Network = CType(networkEntry.Value, Network)
+            currentNetwork.MyMsgCount = 0
+            For Each currentECU As ECUPartner In currentNetwork.MyECUList
+                currentECU.MyRawMsgCount = 0
+                For p As Integer = 0 To currentECU.pgnActivity.Count - 1
+                    Dim counter As ECUPartner.PGNCounterStruct = currentECU.pgnActivity(p)
+                    counter.count = 0
+                    currentECU.pgnActivity(p) = counter
+                Next
+            Next
+        Next
+        busLoadMutex.WaitOne()
+        shortBusLoad = New BusLoadStruct
+        longBusLoad = New BusLoadStruct
+        busLoadMutex.ReleaseMutex()
+        pbBusLoadShortTime.Value = 0
+        pbBusLoadLongTime.Value = 0
+        btnMaxBusLoadShortTime.Left = pbBusLoadShortTime.Left
+        btnMaxBusLoadLongTime.Left = pbBusLoadLongTime.Left
+        BusUsageListView.Items.Clear()
+    End Sub
+
+    ''' <summary>
     ''' Reads only the first two characters as hex: "3F" gives 3 * 16 + 15 = 63, and "FF" gives 255,
     ''' which still fits in a Byte. Fewer than two characters throws, and a character that is
     ''' neither a digit nor A-F counts as 0.
