@@ -2,64 +2,7 @@ Imports System.IO
 Imports System.Windows.Forms
 Imports ZennoRio
 
-''' <summary>
-''' The program's own MainForm, its default instance as the application framework starts it,
-''' shown under Xvfb. The settings folder "C:\JohnAlyzer User Data" is, under Mono, a folder of
-''' that literal name in the working directory.
-''' </summary>
-Public Class MainFormTests : Implements IDisposable
-
-    Private Const SettingsFolder As String = "C:\JohnAlyzer User Data"
-    Private ReadOnly startDirectory As String = Directory.GetCurrentDirectory()
-    Private ReadOnly work As String = Path.Combine(Path.GetTempPath(), "AppTests" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly answered As New List(Of String)
-    Private ReadOnly failures As New List(Of String)
-    Private WithEvents answerTimer As New Timer With {.Interval = 100}
-
-    Public Sub New()
-        Directory.CreateDirectory(work)
-        Directory.SetCurrentDirectory(work)
-        AddHandler Application.ThreadException, AddressOf RecordFailure
-    End Sub
-
-    Private Sub RecordFailure(sender As Object, e As Threading.ThreadExceptionEventArgs)
-        failures.Add(e.Exception.ToString())
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        RemoveHandler Application.ThreadException, AddressOf RecordFailure
-        answerTimer.Dispose()
-        Directory.SetCurrentDirectory(startDirectory)
-        Directory.Delete(work, True)
-    End Sub
-
-    ''' <summary>Answers any message or input box, so none hangs a test, and keeps its text.</summary>
-    Private Sub answerTimer_Tick(sender As Object, e As EventArgs) Handles answerTimer.Tick
-        For Each box As Form In Application.OpenForms.Cast(Of Form).ToList()
-            If box.Modal AndAlso box.AcceptButton IsNot Nothing Then
-                answered.Add(box.Text)
-                box.AcceptButton.PerformClick()
-            End If
-        Next
-    End Sub
-
-    Private Shared Sub WriteSpecials(ByVal ParamArray lines() As String)
-        Directory.CreateDirectory(SettingsFolder)
-        File.WriteAllLines(SettingsFolder & "\Specials.txt", lines)
-    End Sub
-
-    ''' <summary>Shows the form and runs its messages past the one-second GUI switch.</summary>
-    Private Function ShowMainForm() As MainForm
-        Dim form As MainForm = Global.ZennoRio.My.MyProject.Forms.MainForm
-        answerTimer.Start()
-        form.Show()
-        Dim clock As Stopwatch = Stopwatch.StartNew()
-        While clock.ElapsedMilliseconds < 2500
-            Application.DoEvents()
-            Threading.Thread.Sleep(10)
-        End While
-        Return form
-    End Function
+Public Class MainFormTests : Inherits MainFormHarness
 
     Private Shared Function MenuNames(ByVal items As ToolStripItemCollection) As IEnumerable(Of String)
         Return items.OfType(Of ToolStripMenuItem).SelectMany(Function(m) {m.Name}.Concat(MenuNames(m.DropDownItems)))
