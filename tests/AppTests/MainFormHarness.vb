@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Reflection
 Imports System.Windows.Forms
 Imports ZennoRio
 
@@ -37,6 +38,18 @@ Public MustInherit Class MainFormHarness : Implements IDisposable
             f.Close()
         Next
         Pump(200)
+        ' The program ends with its window; in one test run, closed windows would stay subscribed
+        ' to the stack's Shared events.
+        For Each t As Type In GetType(RavenVBJ1939Stack.NetworkMgt).Assembly.GetTypes().Where(Function(x) Not x.ContainsGenericParameters)
+            For Each f As FieldInfo In t.GetFields(BindingFlags.Static Or BindingFlags.NonPublic).Where(Function(x) GetType([Delegate]).IsAssignableFrom(x.FieldType))
+                Dim handlers = CType(f.GetValue(Nothing), [Delegate])
+                If handlers Is Nothing Then Continue For
+                For Each h In handlers.GetInvocationList().Where(Function(d) TypeOf d.Target Is Form AndAlso CType(d.Target, Form).IsDisposed)
+                    handlers = [Delegate].Remove(handlers, h)
+                Next
+                f.SetValue(Nothing, handlers)
+            Next
+        Next
         RemoveHandler Application.ThreadException, AddressOf RecordFailure
         answerTimer.Dispose()
         Directory.SetCurrentDirectory(startDirectory)
