@@ -134,9 +134,9 @@ Public Class AutomationScriptClass
             Select Case lineTag
                 Case "RunScript" 'Start of automation script tag, cannot start in the middle of another running script
 
-                    ' Only acts while the state is AS_SCRIPT_NOT_STARTED. In any other state the
-                    ' tag is ignored and onEventList keeps its entries.
-                    If automationState = AUTOMATION_STATE_ENUM.AS_SCRIPT_NOT_STARTED Then
+                    ' Acts only before or after a run; within a run the tag is ignored and
+                    ' onEventList keeps its entries.
+                    If automationState = AUTOMATION_STATE_ENUM.AS_SCRIPT_NOT_STARTED Or automationState = AUTOMATION_STATE_ENUM.AS_SCRIPT_FINISHED Then
                         onEventList.Clear()
                         'we have to wait for version tag so we know that automation script understandable
                         automationState = AUTOMATION_STATE_ENUM.AS_WAITING_FOR_VERSION

@@ -235,8 +235,9 @@ Public Module ISONodeListMod
                 lListView.AutosizeColumnWidthToMaxSize()
             Next
 
-            ' Lets delete any address's which used to have nodes
-            For Each lECUItem In lListView.Items
+            ' Lets delete any address's which used to have nodes, and rows of units a network
+            ' reset has replaced.
+            For Each lECUItem In lListView.Items.Cast(Of ListViewItem).ToList()
                 addExisting = False
 
                 For Each Node In NetworkMgt.Networks()
@@ -244,7 +245,7 @@ Public Module ISONodeListMod
 
                     ' For example, " 5" becomes "&H5", which is 5. Addresses 0 to FF fit in a
                     ' Byte.
-                    If lNet.MyAddressToECUPartnerTable.ContainsKey(CByte("&H" + lECUItem.Text.Trim)) Then
+                    If lNet.MyAddressToECUPartnerTable(CByte("&H" + lECUItem.Text.Trim)) Is lECUItem.Tag Then
                         addExisting = True
                         Exit For
                     End If

@@ -29,9 +29,7 @@ Partial Public Class MainForm
             ' calls below have to fill them in before sending.
             Dim cmdMsg As New LongCANMsg(3, Nothing, LongCANMsg.IDTypeEnum.Extended) With {.m_bDLC = 3, .m_dwID = &H18EA0000}
             CANDef.SetDestAddress(cmdMsg, ecu.address)
-            ' The source address always comes from the first network's entry, whichever network
-            ' the selected unit is on.
-            CANDef.SetSourceAddress(cmdMsg, NetworkMgt.NetworkInfo(0).MyAddress)
+            CANDef.SetSourceAddress(cmdMsg, ecu.Parent.MyAddress)
             ' The menu item's Tag is packed low byte first into the three data bytes. For example,
             ' Tag 65226 (&HFECA) gives CA FE 00. A non-numeric Tag leaves the bytes as the
             ' constructor set them.
@@ -499,7 +497,7 @@ Partial Public Class MainForm
                 ' Nine data bytes: the unit's 64-bit name low byte first in bytes 0 to 7, then the
                 ' new address in byte 8.
                 Dim msg As New LongCANMsg(9, Nothing, LongCANMsg.IDTypeEnum.Extended) With {.m_dwID = Val(&H18FED800), .m_dblTime = 0.0, .m_bDLC = 9}
-                msg.m_bData(0) = ecu.name And &HFF
+                msg.m_bData(0) = ecu.name And &HFFUL
                 msg.m_bData(1) = (ecu.name >> 8) And &HFF
                 msg.m_bData(2) = (ecu.name >> 16) And &HFF
                 msg.m_bData(3) = (ecu.name >> 24) And &HFF

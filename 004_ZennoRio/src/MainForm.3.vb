@@ -60,9 +60,15 @@ Partial Public Class MainForm
         End If
 
         RavenVBJ1939Stack.NetworkMgt.CloseObj()
+        ' The stack's events are shared: a closed form left on them would get every later message.
+        RemoveHandler NetworkMgt.TransmitCANMessage, AddressOf TransmitCANMsg
+        RemoveHandler NetworkMgt.CanMsgRxEvent, AddressOf ReceiveCANMsg
+        RemoveHandler DTCClass.DTCListUpdated, AddressOf UpdateDMViewer
+        RemoveHandler Network.AddressTableUpdate, AddressOf UpdateAddressTable
+        RemoveHandler ECUPartner.UpdateECUStatus, AddressOf StartECUStatusTmr
 
         If Not IsNothing(rxDisplayThread) Then
-            ' The display thread loop never returns by itself, so it has to be aborted.
+            ' The display thread may still wait on the UI thread, so it is aborted.
             rxDisplayThread.Abort()
         End If
         If Not IsNothing(playbackThread) Then
@@ -134,20 +140,23 @@ Partial Public Class MainForm
                     'this probe is already displayed in the table
                     chAvailable = True
                     ' From here on, probeHandle holds the row's clmChNo value rather than the
-                    ' probe key. Networks, disconnects and the TPSessionComplete handler are all
-                    ' keyed by that channel number.
+                    ' probe key. Networks and the TPSessionComplete handler are keyed by that
+                    ' channel number; a disconnect takes the row's Tag, the probe key.
                     probeHandle = dgvHardwareConnection.Rows(dgvr.Index).Cells(dgvHardwareConnection.Columns("clmChNo").Index).Value
 
                     If probeInfo.connected = ChannelConnectionStatusEnum.CH_CONNECTED Then
+                        ' A later status event for a row already connected changes nothing.
+                        If dgvHardwareConnection.Rows(dgvr.Index).Cells(dgvHardwareConnection.Columns("clmStatus").Index).Value = "Connected" Then Exit For
                         Dim pSTout As NetworkMgt.NetworkMgtResponseEnum
 
                         RavenVBJ1939Stack.NetworkMgt.CreateNetwork(probeHandle, Nothing, pSTout)
 
                         ' If the network cannot be created, the probe is disconnected again so no
-                        ' channel runs without a network.
-                        If pSTout = NetworkMgt.NetworkMgtResponseEnum.NetworkAlreadyExists Or pSTout = NetworkMgt.NetworkMgtResponseEnum.RxCallBackAlreadyAssigned Then
+                        ' channel runs without a network. On a reconnect the channel's network
+                        ' already exists and is used again.
+                        If pSTout = NetworkMgt.NetworkMgtResponseEnum.RxCallBackAlreadyAssigned Then
                             'the network could not be created
-                            CANHardware.DisconnectFromCANProbe(probeHandle, dgvHardwareConnection.Rows(dgvr.Index).Cells(dgvHardwareConnection.Columns("clmChNo").Index).Value)
+                            CANHardware.DisconnectFromCANProbe(dgvr.Tag, probeHandle)
                         Else
                             dgvHardwareConnection.Rows(dgvr.Index).Cells(dgvHardwareConnection.Columns("clmStatus").Index).Value = "Connected"
                             LoadJ1939Info(probeHandle)
@@ -341,11 +350,13 @@ Partial Public Class MainForm
         Dim msgData(5) As String
         Dim tempMsgData(2) As String
 
-        Do While True
+        ' The loop ends once form closing completes the collection; an Abort that lands while
+        ' Take throws in a loop crashes the Mono runtime.
+        Do Until Not IsNothing(displayMsgs) AndAlso displayMsgs.IsCompleted
             If Not IsNothing(displayMsgs) Then
                 Try
                     ' Take blocks until a message arrives. Any exception is ignored and the loop
-                    ' goes on, so only Abort at form closing ends this thread.
+                    ' goes on.
                     Dim lMsg As LongCANMsg = displayMsgs.Take()
                     addCanMessage(lMsg)
                 Catch
@@ -356,19 +367,42 @@ Partial Public Class MainForm
     End Sub
 
     ''' <summary>
-    ''' Feeds the loaded trace into the display path while auto-play runs, waiting the recorded
+    ''' Feeds the loaded trace into the receive path while auto-play runs, waiting the recorded
     ''' gap between messages.
     ''' </summary>
     Private Sub Thread_PlaybackThread()
+        Dim clock As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
+        Dim lastSent As Double = 0
+        Dim lastBar As Long = 0
         Do
-            If filePlaybackActive And fPlaybackAutoPlay And fPlaybackMsgIndex < fPlaybackMsgList.Count Then
-                Dim lMsg As LongCANMsg = fPlaybackMsgList(fPlaybackMsgIndex)
-                If fPlaybackMsgIndex > 0 Then
-                    Thread.Sleep(CInt(Math.Max(0, lMsg.m_dblTime - fPlaybackMsgList(fPlaybackMsgIndex - 1).m_dblTime) * 1000))
+            Dim msgList As List(Of LongCANMsg) = fPlaybackMsgList
+            Dim i As Integer = fPlaybackMsgIndex
+            If filePlaybackActive And fPlaybackAutoPlay And i < msgList.Count Then
+                ' The recorded gap in ms, scaled by the checked speed; Max plays without waiting.
+                Dim gap As Double = 0
+                If i > 0 And Not PlaybackSpeedMax.Checked Then
+                    gap = (msgList(i).m_dblTime - msgList(i - 1).m_dblTime) * 1000
+                    If Playback0_5xToolStripMenuItem1.Checked Then gap /= 0.5
+                    If Playback0_1xToolStripMenuItem2.Checked Then gap /= 0.1
                 End If
-                fPlaybackMsgIndex += 1
-                displayMsgs.Add(lMsg)
+                If clock.Elapsed.TotalMilliseconds - lastSent >= gap Then
+                    lastSent += gap
+                    PlayTraceMsg(msgList(i))
+                    ' A stop, step or seek made meanwhile keeps its index.
+                    Interlocked.CompareExchange(fPlaybackMsgIndex, i + 1, i)
+                    If i + 1 = msgList.Count Then
+                        fPlaybackAutoPlay = False
+                        ChangeObjectText(btnPlay, "Play")
+                    End If
+                    If clock.ElapsedMilliseconds - lastBar >= 100 Or i + 1 = msgList.Count Then
+                        UpdateStatusBar(fPlaybackMsgIndex, msgList.Count)
+                        lastBar = clock.ElapsedMilliseconds
+                    End If
+                Else
+                    Thread.Sleep(1)
+                End If
             Else
+                lastSent = clock.Elapsed.TotalMilliseconds
                 Thread.Sleep(10)
             End If
         Loop

@@ -406,8 +406,7 @@ Partial Public Class MainForm
         ' txScriptFileName must contain at least one backslash, otherwise LastIndexOf returns -1
         ' and Substring(0, -1) throws.
         Dim fileDir As String = txScriptFileName.Substring(0, txScriptFileName.LastIndexOf("\"))
-        ' fileName keeps its leading backslash, so the path built below has a doubled separator
-        ' between directory and name.
+        ' fileName keeps its leading backslash.
         Dim fileName As String = txScriptFileName.Substring(txScriptFileName.LastIndexOf("\"))
 
         ' Only slots 1 to 9 exist. Any other index writes nothing and returns False.
@@ -424,7 +423,7 @@ Partial Public Class MainForm
                 System.IO.Directory.CreateDirectory(fileDir)
             End If
             ' CreateText overwrites any existing file at this path.
-            Dim sw1 As StreamWriter = File.CreateText(fileDir + "\" + fileName)
+            Dim sw1 As StreamWriter = File.CreateText(fileDir + fileName)
             sw1.WriteLine("<Version>" + SCRIPT_FILE_VERSION)
 
             ' The whole file is rebuilt from the in-memory slots each time, so a removed script
@@ -492,6 +491,7 @@ Partial Public Class MainForm
         If txMsgListView.SelectedItems.Count > 0 Then
             ' Only the first selected row is removed.
             txMsgListView.Items.Remove(txMsgListView.SelectedItems(0))
+            UpdateTxMsgList()
         End If
     End Sub
 
@@ -544,15 +544,8 @@ Partial Public Class MainForm
             txScriptFileName = saveFileDialog1.FileName
             txtTxScript.Text = txScriptFileName
 
-            SaveScript(Nothing, 1, False, False, False)
-            SaveScript(Nothing, 2, False, False, False)
-            SaveScript(Nothing, 3, False, False, False)
-            SaveScript(Nothing, 4, False, False, False)
-            SaveScript(Nothing, 5, False, False, False)
-            SaveScript(Nothing, 6, False, False, False)
-            SaveScript(Nothing, 7, False, False, False)
-            SaveScript(Nothing, 8, False, False, False)
-            SaveScript(Nothing, 9, False, False, False)
+            ' SaveScript writes every valid slot to the file; removeAdd True keeps them all.
+            SaveScript(Nothing, 1, True, False, False)
         End If
     End Sub
 
@@ -633,8 +626,9 @@ Partial Public Class MainForm
         form.Plot.DrawingWidth = form.ClientSize.Width - 50
         form.Plot.AddNewMovingLine(objectListView.SubItems(0).Text + ": " + objectListView.SubItems(2).Text, False, color)
         FormList.Add(form)
-        ' ShowDialog runs this form's message loop on the worker thread until the plot is closed.
-        form.ShowDialog()
+        ' Runs this form's message loop on the worker thread until the plot is closed. (Under Mono a
+        ' ShowDialog here would disable the main window too.)
+        Application.Run(form)
     End Sub
 
 

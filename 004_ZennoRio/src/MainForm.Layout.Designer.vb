@@ -24,6 +24,7 @@ Partial Class MainForm
         Me.YellowToolStripMenuItem = New ToolStripMenuItem()
         Me.BlackToolStripMenuItem = New ToolStripMenuItem()
         Me.cmNewPlot = New ToolStripMenuItem()
+        Me.SelectPlotToolStripMenuItem = New ToolStripMenuItem()
         Me.SetPlotColorToolStripMenuItem = New ToolStripMenuItem()
         Me.rtpContextMenu = New ContextMenuStrip(Me.components)
         Me.ProgramToolStripMenuItem = New ToolStripMenuItem()
@@ -422,13 +423,16 @@ Partial Class MainForm
         'cmNewPlot
         Me.cmNewPlot.Name = "cmNewPlot"
         Me.cmNewPlot.Text = "New Plot"
+        'SelectPlotToolStripMenuItem
+        Me.SelectPlotToolStripMenuItem.Name = "SelectPlotToolStripMenuItem"
+        Me.SelectPlotToolStripMenuItem.Text = "Select Plot"
         'SetPlotColorToolStripMenuItem
         Me.SetPlotColorToolStripMenuItem.Name = "SetPlotColorToolStripMenuItem"
         Me.SetPlotColorToolStripMenuItem.Text = "Plot Color"
         Me.SetPlotColorToolStripMenuItem.DropDownItems.AddRange(New ToolStripItem() {Me.BlueToolStripMenuItem, Me.RedToolStripMenuItem, Me.GreenToolStripMenuItem, Me.CyanToolStripMenuItem, Me.YellowToolStripMenuItem, Me.BlackToolStripMenuItem})
         'rtpContextMenu
         Me.rtpContextMenu.Name = "rtpContextMenu"
-        Me.rtpContextMenu.Items.AddRange(New ToolStripItem() {Me.cmNewPlot, Me.SetPlotColorToolStripMenuItem})
+        Me.rtpContextMenu.Items.AddRange(New ToolStripItem() {Me.cmNewPlot, Me.SelectPlotToolStripMenuItem, Me.SetPlotColorToolStripMenuItem})
         'ProgramToolStripMenuItem
         Me.ProgramToolStripMenuItem.Name = "ProgramToolStripMenuItem"
         Me.ProgramToolStripMenuItem.Text = "Program"

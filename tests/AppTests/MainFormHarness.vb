@@ -24,6 +24,9 @@ Public MustInherit Class MainFormHarness : Implements IDisposable
     Private WithEvents answerTimer As New Timer With {.Interval = 100}
 
     Protected Sub New()
+        ' Mono's file dialog opens in the last folder used, a working folder of an earlier test
+        ' that is gone by now, and then in the desktop folder: without one it stops on a message box.
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.Desktop))
         Directory.CreateDirectory(work)
         Directory.SetCurrentDirectory(work)
         AddHandler Application.ThreadException, AddressOf RecordFailure

@@ -5,8 +5,24 @@ Namespace My
 
         Private Shared defaultInstance As MySettings = CType(Global.System.Configuration.ApplicationSettingsBase.Synchronized(New MySettings()), MySettings)
 
+        Private Shared addedHandler As Boolean
+        Private Shared ReadOnly addedHandlerLockObject As New Object
+
+        ''' <summary>Saves the settings when the application framework shuts down, as SaveMySettingsOnExit asks.</summary>
+        Private Shared Sub AutoSaveSettings(ByVal sender As Global.System.Object, ByVal e As Global.System.EventArgs)
+            If My.Application.SaveMySettingsOnExit Then My.Settings.Save()
+        End Sub
+
         Public Shared ReadOnly Property [Default]() As MySettings
             Get
+                If Not addedHandler Then
+                    SyncLock addedHandlerLockObject
+                        If Not addedHandler Then
+                            AddHandler My.Application.Shutdown, AddressOf AutoSaveSettings
+                            addedHandler = True
+                        End If
+                    End SyncLock
+                End If
                 Return defaultInstance
             End Get
         End Property

@@ -1,0 +1,495 @@
+Imports System.Collections.Concurrent
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports ZennoRio
+
+''' <summary>
+''' ECU jobs through the real MainForm and J1939 stack, connected through the hardware grid's UDP
+''' row to a loopback peer in the test that plays the other ECUs.
+''' </summary>
+Public Class EcuJobsTests : Inherits MainFormHarness
+
+    ''' <summary>
+    ''' The other nodes of the bus, in the UDP interface's datagram layout: ID (4 bytes, low first),
+    ''' DLC, data, one spare byte, time in ms (4 bytes). Answer gives the frames to send back for
+    ''' each frame the program sends.
+    ''' </summary>
+    Private Class EcuPeer : Implements IDisposable
+        Private ReadOnly udp As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+        Private ReadOnly target As IPEndPoint
+        Private ReadOnly clock As Stopwatch = Stopwatch.StartNew()
+        Public ReadOnly Sent As New ConcurrentQueue(Of Tuple(Of Integer, Byte()))
+        Public Answer As Func(Of Integer, Byte(), IEnumerable(Of Tuple(Of Integer, Byte())))
+
+        Public ReadOnly Property Port As Integer
+            Get
+                Return CType(udp.Client.LocalEndPoint, IPEndPoint).Port
+            End Get
+        End Property
+
+        Public Sub New(ByVal programPort As Integer)
+            target = New IPEndPoint(IPAddress.Loopback, programPort)
+            Dim t As New Threading.Thread(AddressOf Receive) With {.IsBackground = True}
+            t.Start()
+        End Sub
+
+        Private Sub Receive()
+            Try
+                Do
+                    Dim from As IPEndPoint = Nothing
+                    Dim d() As Byte = udp.Receive(from)
+                    Dim id As Integer = BitConverter.ToInt32(d, 0)
+                    Dim data(d(4) - 1) As Byte
+                    Array.Copy(d, 5, data, 0, data.Length)
+                    Sent.Enqueue(Tuple.Create(id, data))
+                    If Answer IsNot Nothing Then
+                        For Each f In Answer(id, data)
+                            Send(f.Item1, f.Item2)
+                        Next
+                    End If
+                Loop
+            Catch ex As SocketException
+            Catch ex As ObjectDisposedException
+            End Try
+        End Sub
+
+        Public Sub Send(ByVal id As Integer, ByVal data() As Byte)
+            Dim d(9 + data.Length) As Byte
+            BitConverter.GetBytes(id).CopyTo(d, 0)
+            d(4) = CByte(data.Length)
+            data.CopyTo(d, 5)
+            BitConverter.GetBytes(CInt(clock.ElapsedMilliseconds)).CopyTo(d, 6 + data.Length)
+            udp.Send(d, d.Length, target)
+        End Sub
+
+        ''' <summary>Frames the program sent with this ID (ignoring the bits out of mask) whose data begin with start.</summary>
+        Public Function SentFrames(ByVal id As Integer, ByVal mask As Integer, ParamArray start() As Byte) As List(Of Byte())
+            Return Sent.Where(Function(f) (f.Item1 And mask) = (id And mask) AndAlso f.Item2.Take(start.Length).SequenceEqual(start)).Select(Function(f) f.Item2).ToList()
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            udp.Close()
+        End Sub
+    End Class
+
+    ''' <summary>Paths typed, in turn, into the name box of the file dialogs that come up.</summary>
+    Private ReadOnly dialogPaths As New Queue(Of String)
+    Private WithEvents dialogTimer As New Timer With {.Interval = 50, .Enabled = True}
+
+    Private Sub dialogTimer_Tick(sender As Object, e As EventArgs) Handles dialogTimer.Tick
+        For Each box As Form In Application.OpenForms.Cast(Of Form).ToList()
+            Dim name As ComboBox = box.Controls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
+            If box.Modal AndAlso name IsNot Nothing AndAlso box.AcceptButton IsNot Nothing AndAlso dialogPaths.Count > 0 Then
+                name.Text = dialogPaths.Dequeue()
+                box.AcceptButton.PerformClick()
+            End If
+        Next
+    End Sub
+
+    Private Const ECU As Integer = &H25
+    Private Shared ReadOnly EcuName() As Byte = {&H45, &H23, &H1, &H0, &H0, &H0, &H0, &H80}
+    Private peer As EcuPeer
+
+    ''' <summary>
+    ''' The stack is Shared: its networks (with the ECUs played here) are dropped, so the next test
+    ''' starts on an empty bus; so are the loaded database and hex file.
+    ''' </summary>
+    Public Overrides Sub Dispose()
+        MyBase.Dispose()
+        dialogTimer.Dispose()
+        If peer IsNot Nothing Then peer.Dispose()
+        GetType(RavenVBJ1939Stack.NetworkMgt).GetField("m_networks", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, New Hashtable)
+        RavenVBJ1939Stack.CANDef.msgDef = Nothing
+        LoadHexFile.currentHexFile = Nothing
+    End Sub
+
+    Private Shared Function Frame(ByVal id As Integer, ParamArray data() As Byte) As Tuple(Of Integer, Byte())
+        Return Tuple.Create(id, data)
+    End Function
+
+    ''' <summary>A BAM session from the ECU carrying one message of more than 8 bytes.</summary>
+    Private Shared Function Bam(ByVal pgn As Integer, ByVal data() As Byte) As IEnumerable(Of Tuple(Of Integer, Byte()))
+        Dim packets As Integer = (data.Length + 6) \ 7
+        Dim frames As New List(Of Tuple(Of Integer, Byte())) From {
+            Frame(&H1CECFF00 Or ECU, 32, CByte(data.Length And &HFF), CByte(data.Length >> 8), CByte(packets), &HFF, CByte(pgn And &HFF), CByte((pgn >> 8) And &HFF), CByte(pgn >> 16))}
+        For p As Integer = 0 To packets - 1
+            Dim d() As Byte = {CByte(p + 1), &HFF, &HFF, &HFF, &HFF, &HFF, &HFF, &HFF}
+            Array.Copy(data, p * 7, d, 1, Math.Min(7, data.Length - p * 7))
+            frames.Add(Frame(&H1CEBFF00 Or ECU, d))
+        Next
+        Return frames
+    End Function
+
+    ''' <summary>The ECU's answers to requests (PGN EA00): its address claim, and the given answers by PGN.</summary>
+    Private Shared Function AnswerRequests(ByVal id As Integer, ByVal data() As Byte, ByVal answers As Dictionary(Of Integer, IEnumerable(Of Tuple(Of Integer, Byte())))) As IEnumerable(Of Tuple(Of Integer, Byte()))
+        If ((id >> 8) And &H3FF00) <> &HEA00 OrElse data.Length < 3 Then Return {}
+        Dim da As Integer = (id >> 8) And &HFF
+        If da <> ECU AndAlso da <> &HFF Then Return {}
+        Dim pgn As Integer = data(0) Or (CInt(data(1)) << 8) Or (CInt(data(2)) << 16)
+        If pgn = &HEE00 Then Return {Frame(&H18EEFF00 Or ECU, EcuName)}
+        If da = ECU AndAlso answers IsNot Nothing AndAlso answers.ContainsKey(pgn) Then Return answers(pgn)
+        Return {}
+    End Function
+
+    ''' <summary>
+    ''' The ECU's memory behind J1939-73 memory access: DM14 requests answered with DM15 (and DM16
+    ''' data for reads), DM16 writes taken over RTS/CTS. Every write, erase and boot-load is listed
+    ''' in Log; EDCP generation answers the 32-bit sum of the little-endian words written.
+    ''' </summary>
+    Private Class EcuMemory
+        Public ReadOnly Memory As New Dictionary(Of Integer, Byte)
+        Public ReadOnly Log As New ConcurrentQueue(Of String)
+        Private writeAt As Integer
+        Private tpData() As Byte
+        Private sum As UInteger
+
+        Private Shared Function Dm15(ByVal tool As Integer, ByVal status As Integer, ByVal length As Integer, ParamArray edcp() As Byte) As Tuple(Of Integer, Byte())
+            Dim d() As Byte = {CByte(length And &HFF), CByte(((length >> 8) << 5) Or (status << 1) Or 1), &HFF, &HFF, &HFF, &HFF, &HFF, &HFF}
+            edcp.CopyTo(d, 2)
+            Return Frame(&H18D80000 Or (tool << 8) Or ECU, d)
+        End Function
+
+        Public Function Answer(ByVal id As Integer, ByVal d() As Byte) As IEnumerable(Of Tuple(Of Integer, Byte()))
+            Dim tool As Integer = id And &HFF
+            If ((id >> 8) And &HFF) <> ECU Then Return {}
+            Select Case (id >> 16) And &HFF
+                Case &HD9
+                    Dim length As Integer = d(0) Or ((d(1) >> 5) << 8)
+                    Dim address As Integer = d(2) Or (CInt(d(3)) << 8) Or (CInt(d(4)) << 16) Or (CInt(d(5)) << 24)
+                    Select Case (d(1) >> 1) And 7
+                        Case 1
+                            Dim data(length) As Byte
+                            data(0) = CByte(length)
+                            For i As Integer = 0 To length - 1
+                                Dim b As Byte = &HFF
+                                Memory.TryGetValue(address + i, b)
+                                data(i + 1) = b
+                            Next
+                            Dim frames As New List(Of Tuple(Of Integer, Byte())) From {Dm15(tool, 0, length)}
+                            If data.Length <= 8 Then
+                                ReDim Preserve data(7)
+                                frames.Add(Frame(&H18D70000 Or (tool << 8) Or ECU, data))
+                            Else
+                                frames.AddRange(Bam(&HD700, data))
+                            End If
+                            Return frames
+                        Case 2
+                            writeAt = address
+                            Return {Dm15(tool, 0, length)}
+                        Case 0
+                            Log.Enqueue("erase " & Hex(address))
+                            Return {Dm15(tool, 0, length), Dm15(tool, 4, 0)}
+                        Case 6
+                            Log.Enqueue("boot load")
+                            Return {Dm15(tool, 0, 0)}
+                        Case 7
+                            Return {Dm15(tool, 0, 0), Dm15(tool, 4, 0, CByte(sum And &HFF), CByte((sum >> 8) And &HFF), CByte((sum >> 16) And &HFF), CByte(sum >> 24))}
+                    End Select
+                Case &HD7
+                    Return Written(tool, d)
+                Case &HEC
+                    If d(0) = 16 Then
+                        ReDim tpData((d(1) Or (CInt(d(2)) << 8)) - 1)
+                        Return {Frame(&H1CEC0000 Or (tool << 8) Or ECU, 17, d(3), 1, &HFF, &HFF, d(5), d(6), d(7))}
+                    End If
+                Case &HEB
+                    Dim offset As Integer = (d(0) - 1) * 7
+                    Array.Copy(d, 1, tpData, offset, Math.Min(7, tpData.Length - offset))
+                    If offset + 7 >= tpData.Length Then
+                        Dim packets As Byte = CByte(d(0))
+                        Dim eom = Frame(&H1CEC0000 Or (tool << 8) Or ECU, 19, CByte(tpData.Length And &HFF), CByte(tpData.Length >> 8), packets, &HFF, &H0, &HD7, &H0)
+                        Return {eom}.Concat(Written(tool, tpData))
+                    End If
+            End Select
+            Return {}
+        End Function
+
+        ''' <summary>A DM16 from the tool: its data go to memory at the address of the last write request.</summary>
+        Private Function Written(ByVal tool As Integer, ByVal d() As Byte) As IEnumerable(Of Tuple(Of Integer, Byte()))
+            Dim n As Integer = d(0)
+            If n = 255 Then n = d.Length - 1
+            Dim word As UInteger = 0
+            For i As Integer = 0 To n - 1
+                Memory(writeAt + i) = d(i + 1)
+                word = word Or (CUInt(d(i + 1)) << (8 * (i Mod 4)))
+                If i Mod 4 = 3 OrElse i = n - 1 Then
+                    sum = CUInt((CULng(sum) + word) And &HFFFFFFFFUL)
+                    word = 0
+                End If
+            Next
+            Log.Enqueue("write " & Hex(writeAt) & " " & n)
+            Return {Dm15(tool, 4, n)}
+        End Function
+    End Class
+
+    Private Shared Function FreePort() As Integer
+        Using probe As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+            Return CType(probe.Client.LocalEndPoint, IPEndPoint).Port
+        End Using
+    End Function
+
+    ''' <summary>Connects the grid's UDP row to a new peer, typing 127.0.0.1 and the ports at the prompts.</summary>
+    Private Function Connect(ByVal form As MainForm, Optional ByVal answers As Dictionary(Of Integer, IEnumerable(Of Tuple(Of Integer, Byte()))) = Nothing, Optional ByVal memory As EcuMemory = Nothing) As EcuPeer
+        Dim programPort As Integer = FreePort()
+        peer = New EcuPeer(programPort)
+        peer.Answer = Function(id, data) If(memory Is Nothing, AnswerRequests(id, data, answers), AnswerRequests(id, data, answers).Concat(memory.Answer(id, data)))
+        typed.Enqueue("127.0.0.1")
+        typed.Enqueue(CStr(programPort))
+        typed.Enqueue(CStr(peer.Port))
+        Dim grid As DataGridView = form.dgvHardwareConnection
+        Dim row As DataGridViewRow = grid.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("clmProbeID").Value) = "UDP Connection:0")
+        Dim click As MethodInfo = GetType(DataGridView).GetMethod("OnCellContentClick", BindingFlags.Instance Or BindingFlags.NonPublic)
+        click.Invoke(grid, {New DataGridViewCellEventArgs(grid.Columns("clmStatus").Index, row.Index)})
+        Assert.True(WaitFor(Function() CStr(row.Cells("clmStatus").Value) = "Connected"), "UDP row not connected: " & String.Join("; ", answered))
+        Return peer
+    End Function
+
+    ''' <summary>Starts the program with a database, loaded at start from the saved path.</summary>
+    Private Function ShowWithDatabase(ParamArray lines() As String) As MainForm
+        File.WriteAllLines("db.csv", lines)
+        Global.ZennoRio.My.MySettings.Default.ParsingDBFilePath = Path.GetFullPath("db.csv")
+        Try
+            Return ShowMainForm()
+        Finally
+            Global.ZennoRio.My.MySettings.Default.ParsingDBFilePath = ""
+        End Try
+    End Function
+
+    Private Shared Function EcuRow(ByVal form As MainForm) As ListViewItem
+        Return form.ISONodeListView.Items.Cast(Of ListViewItem).FirstOrDefault(Function(i) i.Text.Trim() = Hex(ECU))
+    End Function
+
+    <Fact>
+    Public Sub AnEcusAddressClaimAndSoftwareIDShowInTheEcuList()
+        WriteSpecials("<Version>1", "Advanced")
+        Dim form As MainForm = ShowMainForm()
+        Dim softwareID() As Byte = System.Text.Encoding.ASCII.GetBytes("#APP,P12345,2.1*BLD,P777,1.0*")
+        softwareID(0) = 2
+        Connect(form, New Dictionary(Of Integer, IEnumerable(Of Tuple(Of Integer, Byte()))) From {{&HFEDA, Bam(&HFEDA, softwareID)}})
+
+        Assert.True(WaitFor(Function() EcuRow(form) IsNot Nothing), "no row for the ECU")
+        Dim row As ListViewItem = EcuRow(form)
+        Assert.Equal("J1939", row.SubItems(17).Text)
+        Assert.Equal(CStr(&H12345 And &HFFFF), row.SubItems(4).Text)
+        row.Selected = True
+        form.SendSftIDReqToolStripMenuItem.PerformClick()
+        Assert.True(WaitFor(Function() EcuRow(form).SubItems(10).Text = "12345"), "software P/N not shown: " & EcuRow(form).SubItems(10).Text)
+        Assert.Equal("2.1", EcuRow(form).SubItems(11).Text)
+        Assert.Equal("777", EcuRow(form).SubItems(12).Text)
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub ADM1ShowsItsDTCAndClearDTCSendsTheClearRequest()
+        WriteSpecials("<Version>1", "Advanced")
+        ' DTC descriptions come from the database.
+        Dim form As MainForm = ShowWithDatabase("ECU,SPN,FMI,Description", "37,100,1,Oil pressure low")
+        ' DM2 answer: SPN 190 FMI 2 seen 5 times.
+        Connect(form, New Dictionary(Of Integer, IEnumerable(Of Tuple(Of Integer, Byte()))) From {
+                {&HFECB, {Frame(&H18FECB00 Or ECU, &H0, &HFF, &HBE, &H0, &H2, &H5, &HFF, &HFF)}}})
+        Assert.True(WaitFor(Function() EcuRow(form) IsNot Nothing), "no row for the ECU")
+        form.tabControlAdvancedUser.SelectedTab = form.tabPageDM
+        ' DM1: amber warning lamp, SPN 100 FMI 1 seen 3 times.
+        peer.Send(&H18FECA00 Or ECU, {&H4, &HFF, &H64, &H0, &H1, &H3, &HFF, &HFF})
+        Assert.True(WaitFor(Function() form.lvDMECU.Items.Count > 0), "no ECU in the DM list")
+        Assert.Equal(CStr(ECU), form.lvDMECU.Items(0).Text)
+        form.lvDMECU.Items(0).Selected = True
+        Assert.True(WaitFor(Function() form.lvActiveDTCs.Items.Count > 0), "no active DTC")
+        Dim dtc As ListViewItem = form.lvActiveDTCs.Items(0)
+        Assert.Equal({"100", "1", "3"}, dtc.SubItems.Cast(Of ListViewItem.ListViewSubItem).Take(3).Select(Function(s) s.Text))
+        Assert.Equal("Oil pressure low", dtc.SubItems(4).Text)
+        Assert.True(WaitFor(Function() form.lvInactiveDTCs.Items.Count > 0), "no previously active DTC after the DM2 request")
+        Assert.Equal({"190", "2", "5"}, form.lvInactiveDTCs.Items(0).SubItems.Cast(Of ListViewItem.ListViewSubItem).Take(3).Select(Function(s) s.Text))
+
+        ' A right click on the active list sets the menu item's request (DM11).
+        form.ClearDTCToolStripMenuItem.Tag = &HFED3
+        form.ClearDTCToolStripMenuItem.PerformClick()
+        Assert.True(WaitFor(Function() peer.SentFrames(&H18EA2500, &HFFFFFF00, &HD3, &HFE, &H0).Count > 0), "no DM11 request sent to the ECU")
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub AMemoryReadWritesTheEcusDataToTheChosenHexFile()
+        WriteSpecials("<Version>1", "Advanced")
+        Dim form As MainForm = ShowMainForm()
+        Dim memory As New EcuMemory
+        For i As Integer = 0 To 15
+            memory.Memory(&H1000 + i) = CByte(&HA0 + i)
+        Next
+        Connect(form, Nothing, memory)
+        Assert.True(WaitFor(Function() EcuRow(form) IsNot Nothing), "no row for the ECU")
+
+        form.btnMemAccess.PerformClick()
+        Dim access As frmMemAccess = Application.OpenForms.OfType(Of frmMemAccess).Single()
+        Assert.Contains("0x25", access.txtDestAddress.Items.Cast(Of String))
+        access.txtDestAddress.Text = "0x25"
+        access.txtStartAddress.Text = "0x1000"
+        access.txtMemAccessLength.Text = "16"
+        Dim dump As String = Path.GetFullPath("dump.hex")
+        dialogPaths.Enqueue(dump)
+        access.browseButton.PerformClick()
+        Assert.Equal(dump, access.memAccessFileName.Text)
+        access.btnStart.PerformClick()
+        Assert.True(WaitFor(Function() File.Exists(dump) AndAlso File.ReadAllText(dump).Contains(":00000001FF")), "no complete hex file")
+        Assert.Equal({":020000040000FA", ":10100000A0A1A2A3A4A5A6A7A8A9AAABACADAEAF68", ":00000001FF"}, File.ReadAllLines(dump))
+        Assert.Empty(failures)
+    End Sub
+
+    ''' <summary>The example file with a flash region, version, global flag and the configuration "ID,0-65535".</summary>
+    Private Shared ReadOnly RavenHex() As String = {
+        ":08000010000000000000FFFFEA", ":020000040000FA", ":10000000000102030405060708090A0B0C0D0E0F78", ":04001000DEADBEEFB4",
+        ":0500000C312E322E33FD", ":0100000D01F1", ":0B00000A99A5A4A7A8AAA2A6A3BCC2A7", ":00000001FF", ":0400010B000026AD1D"}
+
+    ''' <summary>Selects the row as a click on it does: the list reads the row under the mouse.</summary>
+    Private Shared Sub ClickRow(ByVal row As ListViewItem)
+        Dim list As ListView = row.ListView
+        Cursor.Position = list.PointToScreen(New Drawing.Point(row.Bounds.Left + 5, row.Bounds.Top + row.Bounds.Height \ 2))
+        row.Selected = False
+        row.Selected = True
+        Pump(100)
+    End Sub
+
+    <Fact>
+    Public Sub TheBasicViewProgramsAHexFileIntoTheEcuToCompletion()
+        WriteSpecials("<Version>1")
+        Dim form As MainForm = ShowMainForm()
+        Dim basic As BasicGUI = Global.ZennoRio.My.MyProject.Forms.BasicGUI
+        Dim memory As New EcuMemory
+        Connect(form, Nothing, memory)
+        Assert.True(WaitFor(Function() EcuRow(form) IsNot Nothing), "no row for the ECU")
+
+        File.WriteAllLines("raven.hex", RavenHex)
+        dialogPaths.Enqueue(Path.GetFullPath("raven.hex"))
+        basic.btnBrowse.PerformClick()
+        Assert.EndsWith("raven.hex", form.txtISOProgrammingFileName.Text)
+        Assert.Equal(Drawing.Color.Cyan, EcuRow(form).BackColor)
+        ClickRow(EcuRow(form))
+        Assert.True(form.ProgramToolStripMenuItem.Enabled, "Program not offered for the flash-ready ECU")
+        form.ProgramToolStripMenuItem.PerformClick()
+        Assert.True(WaitFor(Function() form.StatusBarTxMsgs.Text = "Programming complete", 10000), "programming did not complete: " & form.StatusBarTxMsgs.Text)
+        Assert.Equal({"boot load", "erase 0", "write 0 20"}, memory.Log)
+        Assert.Equal(&HEF, memory.Memory(&H13))
+        Assert.Equal(form.StatusStripProgBar1.Maximum, form.StatusStripProgBar1.Value)
+        Assert.True(WaitFor(Function() EcuRow(form).SubItems(17).Text = "J1939"))
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub AnAutomationScriptRunsOnTheEcuToItsEndAndRunsAgain()
+        WriteSpecials("<Version>1", "Advanced")
+        Dim form As MainForm = ShowMainForm()
+        Dim memory As New EcuMemory
+        For i As Integer = 0 To 3
+            memory.Memory(&H2000 + i) = CByte(i + 1)
+        Next
+        Connect(form, Nothing, memory)
+        Assert.True(WaitFor(Function() EcuRow(form) IsNot Nothing), "no row for the ECU")
+        Dim channel As String = CStr(form.dgvHardwareConnection.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("clmStatus").Value) = "Connected").Cells("clmChNo").Value)
+        File.WriteAllLines("script.txt", {"a script for the ECU at 25", "<RunScript>", "<Version>1.0.0.0",
+                                          "<Log SaveAs Prompt>C:\JohnAlyzer User Data\auto.txt", "<Log Start>",
+                                          "<TxMsgDef>" & channel & ",18EA25F9,3,DA,FE,00", "<Sleep>100",
+                                          "<MemDirectReadRequest>""C:\JohnAlyzer User Data\dump_:TAG_ID_NUM_BASE:.hex"" {0x2000, 4}"})
+
+        ClickRow(EcuRow(form))
+        dialogPaths.Enqueue(Path.GetFullPath("script.txt"))
+        form.RunScriptToolStripMenuItem.PerformClick()
+        Assert.True(WaitFor(Function() answered.Where(Function(a) a.StartsWith("Run Script")).Count() = 2), "the script did not report its end twice: " & String.Join("; ", answered))
+        Assert.NotEmpty(peer.SentFrames(&H18EA25F9, -1, &HDA, &HFE, &H0))
+        Assert.Equal({":020000040000FA", ":0420000001020304D2", ":00000001FF"}, File.ReadAllLines(SettingsFolder & "\dump_9029.hex"))
+        Assert.Equal("C:\JohnAlyzer User Data\auto.txt", form.tbox_OutputFileName.Text)
+        Assert.True(form.ckbx_EnableFileLogging.Checked)
+        Assert.Equal("J1939", EcuRow(form).SubItems(17).Text)
+
+        ' A second run of a script in the same session starts its log too.
+        File.WriteAllLines("again.txt", {"<RunScript>", "<Version>1.0.0.0", "<Log SaveAs Prompt>C:\JohnAlyzer User Data\again.txt", "<Log Start>"})
+        dialogPaths.Enqueue(Path.GetFullPath("again.txt"))
+        form.RunAutomationScriptToolStripMenuItem.PerformClick()
+        Assert.True(WaitFor(Function() answered.Where(Function(a) a.StartsWith("Run Script")).Count() = 3), "the second script did not report its end")
+        Assert.Equal("C:\JohnAlyzer User Data\again.txt", form.tbox_OutputFileName.Text)
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub RefreshListsEachEcuOnceAfterTheBusAnswersAgain()
+        WriteSpecials("<Version>1", "Advanced")
+        Dim form As MainForm = ShowMainForm()
+        Connect(form)
+        Assert.True(WaitFor(Function() EcuRow(form) IsNot Nothing), "no row for the ECU")
+        ' A frame from another address, which will not answer the request for address claims.
+        peer.Send(&H18FEF126, {0, 0, 0, 0, 0, 0, 0, 0})
+        Assert.True(WaitFor(Function() form.ISONodeListView.Items.Count = 3), String.Join(",", form.ISONodeListView.Items.Cast(Of ListViewItem).Select(Function(i) i.Text)))
+
+        form.tabControlAdvancedUser.SelectedTab = form.tabPageISOProgramming
+        form.btnRefreshECUList.PerformClick()
+        Assert.True(WaitFor(Function() form.ISONodeListView.Items.Count = 2 AndAlso EcuRow(form) IsNot Nothing), String.Join(",", form.ISONodeListView.Items.Cast(Of ListViewItem).Select(Function(i) i.Text)))
+        Pump(1500)
+        Assert.Equal({Hex(ECU), "F9"}, form.ISONodeListView.Items.Cast(Of ListViewItem).Select(Function(i) i.Text.Trim()).OrderBy(Function(t) t))
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub SetAddressCommandsTheEcuToTheTypedAddress()
+        WriteSpecials("<Version>1", "Advanced")
+        Dim form As MainForm = ShowMainForm()
+        Connect(form)
+        Assert.True(WaitFor(Function() EcuRow(form) IsNot Nothing), "no row for the ECU")
+        ClickRow(EcuRow(form))
+        typed.Enqueue("0x30")
+        form.SetAddressToolStripMenuItem.PerformClick()
+        ' Commanded Address (FED8): the ECU's NAME and the new address, 9 bytes in a BAM session.
+        Assert.True(WaitFor(Function() peer.SentFrames(&HEBFF00, &HFFFF00, 2).Count > 0), "no Commanded Address sent")
+        Assert.Single(peer.SentFrames(&HECFF00, &HFFFF00, 32, 9, 0, 2, &HFF, &HD8, &HFE, 0))
+        Assert.Equal(New Byte() {1, &H45, &H23, 1, 0, 0, 0, 0}, peer.SentFrames(&HEBFF00, &HFFFF00, 1).Single())
+        Assert.Equal(New Byte() {2, &H80, &H30}, peer.SentFrames(&HEBFF00, &HFFFF00, 2).Single().Take(3))
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub TheLoadedNameFileGivesTheClaimOnConnect()
+        WriteSpecials("<Version>1", "Advanced")
+        Dim form As MainForm = ShowMainForm()
+        File.WriteAllLines("name.txt", {"<Version>1", "Function = 130;", "Serial Number = 7;", "Preferred Address = 0x80;"})
+        Try
+            dialogPaths.Enqueue(Path.GetFullPath("name.txt"))
+            form.LoadToolStripMenuItem1.PerformClick()
+            Assert.Contains(answered, Function(a) a.StartsWith("Restart RST"))
+            Connect(form)
+            Assert.True(WaitFor(Function() peer.SentFrames(&H18EEFF80, -1).Count > 0), "no claim of the preferred address")
+            Dim name() As Byte = peer.SentFrames(&H18EEFF80, -1)(0)
+            Assert.Equal(7, CInt(name(0)))
+            Assert.Equal(130, CInt(name(5)))
+            Assert.Equal("0x80", form.txtPreferredAddress.Text)
+            Assert.Contains("Preferred Address = 0x80;", File.ReadAllLines(SettingsFolder & "\J1939Info.txt"))
+        Finally
+            Global.ZennoRio.My.MySettings.Default.J1939FilePath = ""
+            Global.ZennoRio.My.MySettings.Default.Save()
+        End Try
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub SetValueAndIncreaseCommandTheParsedMessagesEcu()
+        WriteSpecials("<Version>1", "Advanced", "SmarTrax")
+        Dim form As MainForm = ShowWithDatabase(
+            "PGN,Message Name,Signal Name,Start Byte,Start Bit,Length,Byte Order,Scale,Offset,Units,Enumeration,Input ID,Color",
+            "0xF004,EEC1,Engine Speed,4,1,16,Intel,0.125,0,rpm,,0x1234,")
+        Connect(form)
+        Assert.True(WaitFor(Function() EcuRow(form) IsNot Nothing), "no row for the ECU")
+        form.tabControlAdvancedUser.SelectedTab = form.tabPageParsing
+        peer.Send(&HCF00400 Or ECU, {&HFF, &H7D, &H7D, &HE0, &H2E, &HFF, &HFF, &HFF})
+        Assert.True(WaitFor(Function() form.parseListView.Items.Cast(Of ListViewItem).Any(Function(i) i.SubItems(2).Text = "Engine Speed")), "no parsed signal")
+        form.parseListView.Items.Cast(Of ListViewItem).First(Function(i) i.SubItems(2).Text = "Engine Speed").Selected = True
+
+        form.txtParamValue.Text = "1500"
+        form.btnSetValue.PerformClick()
+        Assert.True(WaitFor(Function() peer.SentFrames(&H18EF2500, &HFFFFFF00, &HB1, &H34, &H12, &H18, &HDC, &H5, 0, 0).Count = 1), "no Set Value command to the ECU")
+        Dim press As MethodInfo = GetType(Control).GetMethod("OnMouseDown", BindingFlags.Instance Or BindingFlags.NonPublic)
+        press.Invoke(form.btnIncrease, {New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0)})
+        Assert.True(WaitFor(Function() peer.SentFrames(&H18EF2500, &HFFFFFF00, &HB1, &H34, &H12, &H8, &HFF).Count = 1), "no Increase command to the ECU")
+        Assert.Empty(failures)
+    End Sub
+
+End Class

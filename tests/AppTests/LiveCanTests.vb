@@ -1,0 +1,505 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Reflection
+Imports System.Drawing
+Imports System.Windows.Forms
+Imports ZennoRio
+
+''' <summary>
+''' The live CAN jobs through the real MainForm and CANInterfaceClass, connected over the UDP CAN
+''' interface to a loopback peer that this class plays: it records each frame the program sends
+''' and sends frames of its own.
+''' </summary>
+Public Class LiveCanTests : Inherits MainFormHarness
+
+    Private Structure Frame
+        Public ID As Integer
+        Public Data As Byte()
+        Public Overrides Function ToString() As String
+            Return ID.ToString("X8") & " " & BitConverter.ToString(Data).Replace("-", " ")
+        End Function
+    End Structure
+
+    Private ReadOnly peer As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+    Private ReadOnly heard As New List(Of Frame)
+    Private programPort As Integer
+    Private form As MainForm
+    ''' <summary>A path typed into the next file dialog.</summary>
+    Private dialogPath As String
+    Private WithEvents dialogTimer As New Timer With {.Interval = 50}
+
+    Public Sub New()
+        ResetStack()
+        Dim listener As New Threading.Thread(AddressOf Listen) With {.IsBackground = True}
+        listener.Start()
+    End Sub
+
+    Public Overrides Sub Dispose()
+        dialogTimer.Dispose()
+        Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", Nothing)
+        MyBase.Dispose()
+        peer.Close()
+        ResetStack()
+    End Sub
+
+    Private Sub Listen()
+        Try
+            Do
+                Dim from As New IPEndPoint(IPAddress.Any, 0)
+                Dim b As Byte() = peer.Receive(from)
+                SyncLock heard
+                    heard.Add(New Frame With {.ID = BitConverter.ToInt32(b, 0), .Data = b.Skip(5).Take(b(4)).ToArray()})
+                End SyncLock
+            Loop
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    Private Function HeardFrames(ByVal id As Integer) As List(Of String)
+        SyncLock heard
+            Return heard.Where(Function(f) f.ID = id).Select(Function(f) f.ToString()).ToList()
+        End SyncLock
+    End Function
+
+    Private Function HeardFrames(ByVal id As Integer, ByVal mask As Integer) As List(Of String)
+        SyncLock heard
+            Return heard.Where(Function(f) (f.ID And mask) = id).Select(Function(f) f.ToString()).ToList()
+        End SyncLock
+    End Function
+
+    Private Function HeardCount() As Integer
+        SyncLock heard
+            Return heard.Count
+        End SyncLock
+    End Function
+
+    Private Sub PeerSends(ByVal id As Integer, ByVal ParamArray data() As Byte)
+        Dim b As New List(Of Byte)(BitConverter.GetBytes(id))
+        b.Add(CByte(data.Length))
+        b.AddRange(data)
+        b.AddRange({0, 0, 0, 0, 0})
+        peer.Send(b.ToArray(), b.Count, New IPEndPoint(IPAddress.Loopback, programPort))
+    End Sub
+
+    Private Shared Function FreeUdpPort() As Integer
+        Using probe As New UdpClient(New IPEndPoint(IPAddress.Any, 0))
+            Return CType(probe.Client.LocalEndPoint, IPEndPoint).Port
+        End Using
+    End Function
+
+    Private Function UdpRow() As DataGridViewRow
+        Return form.dgvHardwareConnection.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("clmProbeID").Value) = "UDP Connection:0")
+    End Function
+
+    ''' <summary>A click on the row's status button, as the grid raises it.</summary>
+    Private Sub ClickStatus(ByVal row As DataGridViewRow)
+        Dim onClick As MethodInfo = GetType(DataGridView).GetMethod("OnCellContentClick", BindingFlags.Instance Or BindingFlags.NonPublic)
+        onClick.Invoke(form.dgvHardwareConnection, {New DataGridViewCellEventArgs(row.Cells("clmStatus").ColumnIndex, row.Index)})
+    End Sub
+
+    ''' <summary>Starts the full window and connects its UDP interface to the peer.</summary>
+    Private Sub ShowAndConnect(ByVal ParamArray specials() As String)
+        WriteSpecials({"<Version>1", "Advanced", "SmarTrax"}.Concat(specials).ToArray())
+        form = ShowMainForm()
+        ConnectUdp()
+    End Sub
+
+    Private Sub ConnectUdp()
+        programPort = FreeUdpPort()
+        typed.Enqueue("127.0.0.1")
+        typed.Enqueue(programPort.ToString())
+        typed.Enqueue(CType(peer.Client.LocalEndPoint, IPEndPoint).Port.ToString())
+        ClickStatus(UdpRow())
+        Assert.True(WaitFor(Function() CStr(UdpRow().Cells("clmStatus").Value) = "Connected"))
+    End Sub
+
+    ''' <summary>Adds a message through the XMitDeclaration window: hex ID, data, interval in s.</summary>
+    Private Sub AddMessage(ByVal id As String, ByVal data As String, ByVal interval As String, ByVal tag As String)
+        form.tabControlAdvancedUser.SelectedTab = form.tabPageTxMsgs
+        form.btnAddMsgTx.PerformClick()
+        Dim decl As XMitDeclaration = Global.ZennoRio.My.MyProject.Forms.XMitDeclaration
+        Pump(200)
+        Dim bytes As String() = data.Split(" "c)
+        decl.txtID.Text = id
+        decl.txtLen.Text = bytes.Length.ToString()
+        decl.txtInterval.Text = interval
+        decl.txtMsgTag.Text = tag
+        decl.comboChannel.SelectedItem = UdpRow().Cells("clmChNo").Value
+        Dim boxes As TextBox() = {decl.txtData0, decl.txtData1, decl.txtData2, decl.txtData3, decl.txtData4, decl.txtData5, decl.txtData6, decl.txtData7}
+        For i As Integer = 0 To bytes.Length - 1
+            ' Each box keeps its byte when it loses the focus.
+            decl.ActiveControl = boxes(i)
+            boxes(i).Text = bytes(i)
+            decl.ActiveControl = decl.btnAdd
+        Next
+        decl.btnAdd.PerformClick()
+        Pump(200)
+    End Sub
+
+    Private Function TxRows() As List(Of String)
+        Return form.txMsgListView.Items.Cast(Of ListViewItem).Select(Function(i) String.Join("|", i.SubItems.Cast(Of ListViewItem.ListViewSubItem).Skip(1).Select(Function(s) s.Text))).ToList()
+    End Function
+
+    Private Function RxRows() As List(Of String)
+        Return form.CanMsgListView.Items.Cast(Of ListViewItem).Select(Function(i) String.Join("|", i.SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(s) s.Text))).ToList()
+    End Function
+
+    Private Sub dialogTimer_Tick(sender As Object, e As EventArgs) Handles dialogTimer.Tick
+        For Each box As Form In Application.OpenForms.Cast(Of Form).ToList()
+            Dim name As ComboBox = box.Controls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
+            If box.Modal AndAlso name IsNot Nothing AndAlso box.AcceptButton IsNot Nothing Then
+                If dialogPath Is Nothing Then
+                    ' The path was refused: the dialog is closed so the test does not hang.
+                    failures.Add("file dialog refused the path: " & String.Join(" ", answered))
+                    box.Close()
+                Else
+                    name.Text = dialogPath
+                    dialogPath = Nothing
+                    box.AcceptButton.PerformClick()
+                End If
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The stack's state is Shared and outlives a closed window: each test starts without the
+    ''' networks and event handlers that earlier windows left.
+    ''' </summary>
+    Private Shared Sub ResetStack()
+        For Each t As Type In GetType(RavenVBJ1939Stack.NetworkMgt).Assembly.GetTypes()
+            For Each f As FieldInfo In t.GetFields(BindingFlags.Static Or BindingFlags.NonPublic).Where(Function(x) GetType([Delegate]).IsAssignableFrom(x.FieldType))
+                Dim handlers = TryCast(f.GetValue(Nothing), [Delegate])
+                If handlers Is Nothing Then Continue For
+                For Each h As [Delegate] In handlers.GetInvocationList()
+                    Dim owner = TryCast(h.Target, Form)
+                    If owner IsNot Nothing AndAlso owner.IsDisposed Then handlers = [Delegate].Remove(handlers, h)
+                Next
+                f.SetValue(Nothing, handlers)
+            Next
+        Next
+        GetType(RavenVBJ1939Stack.NetworkMgt).GetField("m_networks", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, New Hashtable)
+    End Sub
+
+    <Fact>
+    Public Sub ConnectOverUdpClaimsTheAddressAndListsPeerFramesOnTheRxTab()
+        ShowAndConnect()
+        Assert.True(WaitFor(Function() HeardFrames(&H18EEFFF9).Count > 0), "no address claim")
+        Assert.Equal("Connected", form.StatusBarPanelText.Text)
+        form.tabControlAdvancedUser.SelectedTab = form.tabPageRxMsgs
+        PeerSends(&HCF00425, &HFF, &H7D, &H7D, &HE0, &H2E, &HFF, &HFF, &HFF)
+        Assert.True(WaitFor(Function() RxRows().Any(Function(r) r.StartsWith("2|Rx|F004h|FFh|25h|0CF00425|8|FF 7D 7D E0 2E FF FF FF|"))), String.Join(vbLf, RxRows()))
+        Assert.Contains(RxRows(), Function(r) r.StartsWith("2|Tx|EE00h|FFh|F9h|18EEFFF9|8|"))
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub DisconnectStopsTrafficAndAReconnectClaimsAgain()
+        ShowAndConnect()
+        form.tabControlAdvancedUser.SelectedTab = form.tabPageRxMsgs
+        Assert.True(WaitFor(Function() RxRows().Any(Function(r) r.Contains("|18EEFFF9|"))))
+        Pump(300)
+        ClickStatus(UdpRow())
+        Assert.True(WaitFor(Function() CStr(UdpRow().Cells("clmStatus").Value) = "Available"))
+        Dim rows As Integer = form.CanMsgListView.Items.Count
+        Dim sent As Integer = HeardCount()
+        PeerSends(&HCF00425, 1, 2, 3)
+        AddMessage("18FF0AF9", "01 02", "0", "")
+        form.txMsgListView.Items(0).Checked = True
+        Pump(700)
+        Assert.Equal(rows, form.CanMsgListView.Items.Count)
+        Assert.Equal(sent, HeardCount())
+
+        ' The channel's network exists from the first connect and serves again.
+        ConnectUdp()
+        Assert.True(WaitFor(Function() HeardFrames(&H18EEFFF9).Count = 2), "no claim after the reconnect")
+        PeerSends(&HCF00425, 1, 2, 3)
+        Assert.True(WaitFor(Function() RxRows().Any(Function(r) r.Contains("|0CF00425|3|01 02 03|"))))
+        Assert.Equal("Connected", CStr(UdpRow().Cells("clmStatus").Value))
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub AStatusEventForAnotherInterfaceKeepsTheUdpConnection()
+        ShowAndConnect()
+        Assert.True(WaitFor(Function() HeardFrames(&H18EEFFF9).Count = 1))
+        form.menuItem500KBaud.PerformClick()
+        Assert.Equal({False, False, True, False}, {form.menuItem125KBaud, form.menuItem250KBaud, form.menuItem500KBaud, form.menuItem1MBaud}.Select(Function(m) m.Checked))
+        Dim usb As DataGridViewRow = form.dgvHardwareConnection.Rows(0)
+        ClickStatus(usb)
+        Assert.True(WaitFor(Function() CStr(usb.Cells("clmStatus").Value) = "Connected"))
+        Assert.Equal("Connected", CStr(UdpRow().Cells("clmStatus").Value))
+        Assert.Equal(1, HeardFrames(&H18EEFFF9).Count)
+        PeerSends(&HCF00425, 4, 5)
+        form.tabControlAdvancedUser.SelectedTab = form.tabPageRxMsgs
+        Assert.True(WaitFor(Function() RxRows().Any(Function(r) r.StartsWith("2|Rx|F004h|FFh|25h|0CF00425|2|04 05|"))))
+        Assert.Equal(3, answered.Count)
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub ATransmitListItemIsSentOnceOrAtItsIntervalAndNotInSilentMode()
+        ShowAndConnect()
+        AddMessage("18FF5AF9", "11 22 33", "0", "once")
+        Assert.Equal({"2|18FF5AF9|3|11 22 33 |0|once"}, TxRows())
+        form.txMsgListView.Items(0).Checked = True
+        Assert.True(WaitFor(Function() HeardFrames(&H18FF5AF9).Count = 1))
+        Pump(300)
+        Assert.Equal({"18FF5AF9 11 22 33"}, HeardFrames(&H18FF5AF9))
+
+        AddMessage("18FF5BF9", "44", "0.1", "")
+        form.txMsgListView.Items(1).Checked = True
+        Assert.True(WaitFor(Function() HeardFrames(&H18FF5BF9).Count >= 4))
+
+        form.SilentModeToolStripMenuItem.PerformClick()
+        Assert.True(form.SilentModeToolStripMenuItem.Checked)
+        Pump(200)
+        Dim sent As Integer = HeardCount()
+        Pump(500)
+        Assert.Equal(sent, HeardCount())
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub AScriptSavedToAFileAndLoadedAgainGivesTheSameMessagesAndSendsThemAsASequence()
+        ShowAndConnect()
+        AddMessage("18FF5CF9", "01 A0 FF", "0.2", "first")
+        AddMessage("CF00AF9", "02", "0", "second")
+        form.cbPauseOrInterval.Checked = True
+        Dim rows As List(Of String) = TxRows()
+        typed.Enqueue("4")
+        typed.Enqueue("Sim")
+        form.btnSaveScript.PerformClick()
+        Assert.True(form.btnViewScript4.Visible)
+        Assert.Equal("Sim", form.lblScript4.Text)
+
+        Dim saved As String = Path.Combine(work, SettingsFolder & "\Saved.txt")
+        ' Mono's file dialogs open on the desktop folder, which must exist.
+        Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", work)
+        dialogPath = saved
+        dialogTimer.Start()
+        form.SaveTxScriptFileAsToolStripMenuItem.PerformClick()
+        Assert.Equal(saved, form.txtTxScript.Text)
+        Assert.Contains("<StartTxScript>4", File.ReadAllText(saved))
+
+        form.btnClearTxList.PerformClick()
+        dialogPath = saved
+        form.LoadTxScriptFileToolStripMenuItem.PerformClick()
+        Assert.Null(dialogPath)
+        Assert.Equal("Sim", form.lblScript4.Text)
+        form.btnViewScript4.PerformClick()
+        Assert.Equal(rows, TxRows())
+        Assert.True(form.cbPauseOrInterval.Checked)
+
+        form.txMsgListView.Items(0).Checked = True
+        Assert.True(WaitFor(Function() HeardFrames(&HCF00AF9).Count = 1))
+        Assert.Equal({"18FF5CF9 01 A0 FF"}, HeardFrames(&H18FF5CF9))
+
+        form.btnTxScript4.PerformClick()
+        Assert.False(form.btnViewScript4.Visible)
+        Assert.DoesNotContain("<StartTxScript>4", File.ReadAllText(saved))
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub ASequenceIsSentInOrderAndRepeatsInALoop()
+        ShowAndConnect()
+        AddMessage("18FF01F9", "01", "0.05", "")
+        AddMessage("18FF02F9", "02", "0.05", "")
+        form.cbPauseOrInterval.Checked = True
+        form.cbLoopBackSequence.Checked = True
+        form.txMsgListView.Items(0).Checked = True
+        Assert.True(WaitFor(Function() HeardFrames(&H18FF00F9, &HFFFF00FF).Count >= 6))
+        Assert.Equal({"18FF01F9 01", "18FF02F9 02", "18FF01F9 01", "18FF02F9 02"}, HeardFrames(&H18FF00F9, &HFFFF00FF).Take(4))
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub TheSTXHealthTestBuildsItsCommandAndAnEditedChannelSendsIt()
+        ShowAndConnect()
+        For Each answer In {"10", "5", "2.5", "4", "12"}
+            typed.Enqueue(answer)
+        Next
+        form.btnSTXHealthTest.PerformClick()
+        Assert.Equal({"0|18EF9000|10|A0 0A 05 00 FA 00 90 01 78 00 |0"}, TxRows())
+
+        form.txMsgListView.Items(0).Selected = True
+        form.EditToolStripMenuItem.PerformClick()
+        Dim decl As XMitDeclaration = Global.ZennoRio.My.MyProject.Forms.XMitDeclaration
+        Pump(200)
+        Assert.Equal("18EF9000", decl.txtID.Text)
+        decl.comboChannel.SelectedItem = UdpRow().Cells("clmChNo").Value
+        decl.btnAdd.PerformClick()
+        Pump(200)
+        Assert.Equal({"2|18EF9000|10|A0 0A 05 00 FA 00 90 01 78 00 |0"}, TxRows())
+        form.txMsgListView.Items(0).Checked = True
+        ' Ten bytes go by the transport protocol: a request to send to address 90h.
+        Assert.True(WaitFor(Function() HeardFrames(&HEC9000, &HFFFF00).Count > 0))
+        Assert.StartsWith("10 0A 00 02", HeardFrames(&HEC9000, &HFFFF00)(0).Substring(9))
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub TheRxTabSwitchesItsViewPausesCopiesClearsAndKeepsTheMaximumCount()
+        ShowAndConnect()
+        form.tabControlAdvancedUser.SelectedTab = form.tabPageRxMsgs
+        PeerSends(&H18FEF125, 1, 2, 3, 4, 5, 6, 7, 8)
+        Assert.True(WaitFor(Function() RxRows().Any(Function(r) r.Contains("|18FEF125|8|01 02 03 04 05 06 07 08|"))))
+
+        Dim pgnView As Boolean = form.RxMsgsPGNViewToolStripMenuItem.Checked
+        form.RxMsgsPGNViewToolStripMenuItem.PerformClick()
+        Assert.Equal(Not pgnView, form.columnPGN.Width > 0)
+        Assert.Equal(pgnView, form.ColumnHeaderMsg.Width > 0)
+        form.RxMsgsPGNViewToolStripMenuItem.PerformClick()
+        Assert.Equal(pgnView, form.columnPGN.Width > 0)
+
+        form.btnPause.PerformClick()
+        Assert.Equal("Resume", form.btnPause.Text)
+        form.btnPause.PerformClick()
+        Assert.Equal("Pause", form.btnPause.Text)
+
+        Dim row As ListViewItem = form.CanMsgListView.Items.Cast(Of ListViewItem).First(Function(i) i.SubItems(5).Text = "18FEF125")
+        row.Selected = True
+        form.CopyToolStripMenuItem.PerformClick()
+        Assert.Contains("18FEF125" & vbTab & "8" & vbTab & vbTab & "01 02 03 04 05 06 07 08", Clipboard.GetText())
+
+        form.btnClear.PerformClick()
+        Assert.Equal(0, form.CanMsgListView.Items.Count)
+
+        Dim maxCount As String = form.txtMaxNumOfRxMsgs.Text
+        Try
+            form.txtMaxNumOfRxMsgs.Text = "3"
+            For i As Byte = 1 To 5
+                PeerSends(&H18FEF125, i)
+            Next
+            Pump(1000)
+            Assert.InRange(form.CanMsgListView.Items.Count, 0, 3)
+        Finally
+            form.txtMaxNumOfRxMsgs.Text = maxCount
+        End Try
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub UdpCanPassThroughForwardsBusFramesAndSendsThePartnersFrames()
+        Using partner As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+            Dim ptPort As Integer = FreeUdpPort()
+            ShowAndConnect("UDP-PT-CAN ""127.0.0.1"" """ & ptPort & """ """ & CType(partner.Client.LocalEndPoint, IPEndPoint).Port & """", "UDP-PT CAN On")
+            Assert.True(form.UDPCANPassthroughToolStripMenuItem.Checked)
+            partner.Client.ReceiveTimeout = 3000
+            PeerSends(&HCF00425, 9, 8, 7)
+            Dim from As New IPEndPoint(IPAddress.Any, 0)
+            Dim forwarded As Byte() = partner.Receive(from)
+            Assert.Equal({&H25, &H4, &HF0, &HC, 3, 9, 8, 7}, forwarded.Take(8).Select(Function(b) CInt(b)))
+            Assert.Equal(13, forwarded.Length)
+
+            Dim frame As Byte() = {&H25, &H1, &HFF, &H18, 2, &HAB, &HCD, 0, 0, 0, 0, 0}
+            partner.Send(frame, frame.Length, New IPEndPoint(IPAddress.Loopback, ptPort))
+            Assert.True(WaitFor(Function() HeardFrames(&H18FF0125).Count = 1))
+            Assert.Equal("18FF0125 AB CD", HeardFrames(&H18FF0125)(0))
+        End Using
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub UdpParsingPassThroughSendsTheParsedSignals()
+        Using partner As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+            ShowAndConnect("UDP-PT-Parse ""127.0.0.1"" ""x"" """ & CType(partner.Client.LocalEndPoint, IPEndPoint).Port & """")
+            Assert.True(form.UDPParsingPassthroughToolStripMenuItem.Available)
+            form.UDPParsingPassthroughToolStripMenuItem.PerformClick()
+            Assert.True(form.UDPParsingPassthroughToolStripMenuItem.Checked)
+            partner.Client.ReceiveTimeout = 3000
+            PeerSends(&H18EEFF25, &H45, &H23, &H1, 0, 0, 0, 0, &H80)
+            Dim texts As New List(Of String)
+            Assert.True(WaitFor(Function()
+                                    While partner.Available > 0
+                                        Dim from As New IPEndPoint(IPAddress.Any, 0)
+                                        Dim d As Byte() = partner.Receive(from)
+                                        texts.Add(System.Text.Encoding.ASCII.GetString(d, 2, d(0) + 256 * d(1)))
+                                    End While
+                                    Return texts.Any(Function(t) t.StartsWith("Serial Number:,74565:Manufacturer Code:,0:"))
+                                End Function), String.Join(vbLf, texts))
+        End Using
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub TheBasicWindowsConnectButtonConnectsAnAdapterAndDisconnectsIt()
+        WriteSpecials("<Version>1")
+        form = ShowMainForm()
+        Dim basic As BasicGUI = Global.ZennoRio.My.MyProject.Forms.BasicGUI
+        Assert.Same(basic, form.but_ConnectChannel1.Parent)
+        form.but_ConnectChannel1.PerformClick()
+        Assert.True(WaitFor(Function() form.dgvHardwareConnection.Rows.Cast(Of DataGridViewRow).Any(Function(r) CStr(r.Cells("clmStatus").Value) = "Connected")))
+        Assert.Equal(Color.Green, form.but_ConnectChannel1.BackColor)
+        form.but_ConnectChannel1.PerformClick()
+        Assert.True(WaitFor(Function() form.dgvHardwareConnection.Rows.Cast(Of DataGridViewRow).All(Function(r) CStr(r.Cells("clmStatus").Value) = "Available")))
+        Assert.Equal(Color.Firebrick, form.but_ConnectChannel1.BackColor)
+        basic.Close()
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub TheAddressClaimAndSPNChangeWindowsSendWhatTheyBuild()
+        ShowAndConnect()
+        form.btnGenAddClaim.PerformClick()
+        Dim claim As AddressClaim = Application.OpenForms.OfType(Of AddressClaim).Single()
+        claim.txtSA.Text = "128"
+        claim.txtSN.Text = "5"
+        claim.txtMC.Text = "100"
+        claim.btnSendAddrClaim.PerformClick()
+        Assert.True(WaitFor(Function() HeardFrames(&H18EEFF80).Count = 1))
+        Assert.Equal("18EEFF80 05 00 80 0C 00 00 00 00", HeardFrames(&H18EEFF80)(0))
+        claim.Close()
+
+        form.btnSPNChangeReq.PerformClick()
+        Dim spn As SPNValueChange = Application.OpenForms.OfType(Of SPNValueChange).Single()
+        spn.txtAddress.Text = "25"
+        spn.txtSPN.Text = "190"
+        spn.txtValue.Text = "1500"
+        spn.btnSend.PerformClick()
+        Assert.True(WaitFor(Function() HeardFrames(&H18EF2500).Count = 1))
+        Assert.Equal("18EF2500 B1 BE 00 00 DC 05 00 00", HeardFrames(&H18EF2500)(0))
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub AVersion2ScriptFileLoadsAndIsRewrittenInTheCurrentFormat()
+        WriteSpecials("<Version>1", "Advanced")
+        form = ShowMainForm()
+        Dim old As String = Path.Combine(work, SettingsFolder & "\Old.txt")
+        File.WriteAllLines(old, {"<Version>2", "<StartTxScript>7", "<Script Name>Request DM2 then CCVS",
+                                 "<Line 1> 418053888 3 203 254 0 1000", "<Comment> any text, skipped",
+                                 "<Line 2> 419361024 8 255 255 255 64 31 255 255 255 100", "<Sequential>1", "<EndTxScript>7"})
+        Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", work)
+        dialogPath = old
+        dialogTimer.Start()
+        form.LoadTxScriptFileToolStripMenuItem.PerformClick()
+        Assert.Equal("Request DM2 then CCVS", form.lblScript7.Text)
+        form.btnViewScript7.PerformClick()
+        Assert.Equal({"0|18EAFF00|3|CB FE 00 |1", "0|18FEF100|8|FF FF FF 40 1F FF FF FF |0.1"}, TxRows())
+        Assert.True(form.cbPauseOrInterval.Checked)
+        Dim rewritten As String() = File.ReadAllLines(old)
+        Assert.Equal("<Version>6", rewritten(0))
+        Assert.Contains("      <MsgData>     FF,FF,FF,40,1F,FF,FF,FF", rewritten)
+        Assert.Contains("   <Sequential>1", rewritten)
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub DeletingAListedMessageStopsItsSending()
+        ShowAndConnect()
+        AddMessage("18FF03F9", "03", "0.05", "")
+        form.txMsgListView.Items(0).Checked = True
+        Assert.True(WaitFor(Function() HeardFrames(&H18FF03F9).Count >= 2))
+        form.txMsgListView.Items(0).Selected = True
+        form.txContextMenuDelete.PerformClick()
+        Assert.Empty(TxRows())
+        Pump(200)
+        Dim sent As Integer = HeardFrames(&H18FF03F9).Count
+        Pump(400)
+        Assert.Equal(sent, HeardFrames(&H18FF03F9).Count)
+        Assert.Empty(failures)
+    End Sub
+
+End Class
