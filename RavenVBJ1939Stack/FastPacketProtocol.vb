@@ -72,10 +72,10 @@ Partial Public Class FastPacketProtocol
         Dim d = frame.m_bData
         Dim dlc = Math.Min(frame.m_bDLC, 8)
         Dim frameNo = d(0) And &H1F, seq = d(0) >> 5
-        Dim key = If(frame.m_Network, "").ToString() & "/" & (frame.m_dwID And &HFF) & "/" & pgn
-        Dim trace = Hex(frame.m_dwID).PadLeft(8, "0"c) & " seq " & seq & " frame " & frameNo & ": "
         SyncLock lockObj
             If Not fpPGNs.Contains(pgn) Then Return Nothing
+            Dim key = If(frame.m_Network, "").ToString() & "/" & (frame.m_dwID And &HFF) & "/" & pgn
+            Dim trace = Hex(frame.m_dwID).PadLeft(8, "0"c) & " seq " & seq & " frame " & frameNo & ": "
             Dim s As Session = Nothing
             sessions.TryGetValue(key, s)
             Dim first = 1

@@ -234,7 +234,6 @@ Partial Public Class MemAccess
     Private Sub Send(ByVal pgn As Integer, ByVal priority As Integer, ByVal data() As Byte)
         Dim msg As New LongCanMsgLib.LongCANMsg(data.Length, data)
         msg.m_dwID = (priority << 26) Or (pgn << 8) Or ((ecu.address And &HFF) << 8) Or cur.net.MyAddress
-        msg.m_Network = cur.net.Key
         NetworkMgt.TxMsgHandler(msg, ecu, cur.net)
     End Sub
 
@@ -309,7 +308,6 @@ Partial Public Class MemAccess
     Private Sub ChunkDone(ByVal data() As Byte)
         SendDM14(MACommandByteEnum.OPERATION_COMPLETED)
         Dim info As MARequestStruct = ChunkInfo()
-        If Not IsTransfer Then info.lengthRequested = cur.req.lengthRequested
         done += chunkLen
         Dim finished As Boolean = Not IsTransfer OrElse done >= cur.req.lengthRequested OrElse cur.req.pointerType <> MAPointerType.DIRECT
         Report(cur, info, data, If(finished AndAlso cur.last, MAOpStatus.SUCCESS_FINISHED, MAOpStatus.MA_OK_PARTIAL_CONTENT))

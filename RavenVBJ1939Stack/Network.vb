@@ -105,7 +105,7 @@ Partial Public Class Network
             Next
         End If
         MyAddress = NULL_ADDRESS
-        SendJ1939Frame(&H18EEFF00 Or NULL_ADDRESS, NameToBytes(MyName))
+        SendAddressClaim()
         Return False
     End Function
 
@@ -120,7 +120,7 @@ Partial Public Class Network
         If msg.m_bDLC < 3 OrElse (da <> 255 AndAlso da <> MyAddress) Then Return
         Dim pgn As Integer = msg.m_bData(0) Or (CInt(msg.m_bData(1)) << 8) Or (CInt(msg.m_bData(2)) << 16)
         If pgn = PGN_ADDRESS_CLAIMED Then
-            If claimStarted Then SendJ1939Frame(&H18EEFF00 Or MyAddress, NameToBytes(MyName))
+            If claimStarted Then SendAddressClaim()
         ElseIf da = MyAddress AndAlso MyAddress <> NULL_ADDRESS Then
             SendJ1939Frame(&H18E8FF00 Or MyAddress, New Byte() {1, &HFF, &HFF, &HFF, CByte(msg.m_dwID And &HFF), msg.m_bData(0), msg.m_bData(1), msg.m_bData(2)})
         End If
