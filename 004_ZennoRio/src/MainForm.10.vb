@@ -92,6 +92,10 @@ Partial Public Class MainForm
     ''' value in hex, X or XX matching anything.
     ''' </summary>
     Private Function CheckFilterListBoxForMatch(ByVal canMsg As LongCANMsg, ByVal list As CheckedListBox, ByRef name As String) As Boolean
+        Dim actual As New List(Of Long) From {(canMsg.m_dwID >> 26) And 7, (canMsg.m_dwID >> 16) And &HFF, (canMsg.m_dwID >> 8) And &HFF, canMsg.m_dwID And &HFF}
+        For d As Integer = 0 To 7
+            actual.Add(If(d < canMsg.m_bDLC, canMsg.m_bData(d), -1))
+        Next
         For Each item As Object In list.CheckedItems
             Dim fields() As String = CStr(item).Split(New Char() {" "c}, 7)
             For f As Integer = 0 To fields.Length - 1
@@ -99,10 +103,6 @@ Partial Public Class MainForm
             Next
             Dim wanted As New List(Of String) From {fields(0), fields(1), fields(2), fields(3)}
             wanted.AddRange(fields(4).Split(","c))
-            Dim actual As New List(Of Long) From {(canMsg.m_dwID >> 26) And 7, (canMsg.m_dwID >> 16) And &HFF, (canMsg.m_dwID >> 8) And &HFF, canMsg.m_dwID And &HFF}
-            For d As Integer = 0 To 7
-                actual.Add(If(d < canMsg.m_bDLC, canMsg.m_bData(d), -1))
-            Next
             Dim matches As Boolean = fields(5).StartsWith("X") OrElse fields(5) = CStr(canMsg.m_Network)
             For w As Integer = 0 To wanted.Count - 1
                 If Not wanted(w).StartsWith("X") AndAlso Convert.ToInt64(wanted(w), 16) <> actual(w) Then matches = False

@@ -637,24 +637,7 @@ Partial Public Class MainForm
         Dim objectListView As ListViewItem = parseListView.SelectedItems(0)
         If objectListView Is Nothing Then Exit Sub
 
-        Dim color As Color
-        ' Get the checked color item
-        If BlueToolStripMenuItem.Checked Then
-            color = System.Drawing.Color.Blue
-        ElseIf RedToolStripMenuItem.Checked Then
-            color = System.Drawing.Color.Red
-        ElseIf GreenToolStripMenuItem.Checked Then
-            color = System.Drawing.Color.Green
-        ElseIf CyanToolStripMenuItem.Checked Then
-            color = System.Drawing.Color.Cyan
-        ElseIf YellowToolStripMenuItem.Checked Then
-            color = System.Drawing.Color.Yellow
-        ElseIf BlackToolStripMenuItem.Checked Then
-            color = System.Drawing.Color.Black
-        Else
-            ' With no colour checked the plot is drawn in black.
-            color = System.Drawing.Color.Black
-        End If
+        Dim color As Color = CheckedPlotColor()
 
         Dim names As New List(Of String)
         Dim str As String
@@ -674,6 +657,25 @@ Partial Public Class MainForm
         thread1.Start()
 
     End Sub
+
+    ''' <summary>The colour checked under Plot Color.</summary>
+    Private Function CheckedPlotColor() As Color
+        ' Get the checked color item
+        If BlueToolStripMenuItem.Checked Then
+            Return System.Drawing.Color.Blue
+        ElseIf RedToolStripMenuItem.Checked Then
+            Return System.Drawing.Color.Red
+        ElseIf GreenToolStripMenuItem.Checked Then
+            Return System.Drawing.Color.Green
+        ElseIf CyanToolStripMenuItem.Checked Then
+            Return System.Drawing.Color.Cyan
+        ElseIf YellowToolStripMenuItem.Checked Then
+            Return System.Drawing.Color.Yellow
+        Else
+            ' With no colour checked the plot is drawn in black.
+            Return System.Drawing.Color.Black
+        End If
+    End Function
 
 
     Private Sub BlueToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles BlueToolStripMenuItem.Click, RedToolStripMenuItem.Click, GreenToolStripMenuItem.Click, CyanToolStripMenuItem.Click, YellowToolStripMenuItem.Click, BlackToolStripMenuItem.Click

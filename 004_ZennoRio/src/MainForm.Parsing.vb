@@ -16,10 +16,7 @@ Partial Public Class MainForm
         Dim plotForm As Graphing.MovingLinePlotForm = CType(sender, ToolStripItem).Tag
         If plotForm.IsDisposed Then Exit Sub
         Dim lineName As String = row.SubItems(0).Text + ": " + row.SubItems(2).Text
-        Dim lineColor As Color = Color.Black
-        For Each colorItem As ToolStripMenuItem In SetPlotColorToolStripMenuItem.DropDownItems
-            If colorItem.Checked Then lineColor = Color.FromName(colorItem.Text)
-        Next
+        Dim lineColor As Color = CheckedPlotColor()
         plotForm.Invoke(Sub()
                             For i As Integer = 0 To plotForm.Plot.GetNumberOfLines() - 1
                                 If plotForm.Plot.GetLineName(i) = lineName Then Exit Sub

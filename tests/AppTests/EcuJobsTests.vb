@@ -75,20 +75,6 @@ Public Class EcuJobsTests : Inherits MainFormHarness
         End Sub
     End Class
 
-    ''' <summary>Paths typed, in turn, into the name box of the file dialogs that come up.</summary>
-    Private ReadOnly dialogPaths As New Queue(Of String)
-    Private WithEvents dialogTimer As New Timer With {.Interval = 50, .Enabled = True}
-
-    Private Sub dialogTimer_Tick(sender As Object, e As EventArgs) Handles dialogTimer.Tick
-        For Each box As Form In Application.OpenForms.Cast(Of Form).ToList()
-            Dim name As ComboBox = box.Controls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
-            If box.Modal AndAlso name IsNot Nothing AndAlso box.AcceptButton IsNot Nothing AndAlso dialogPaths.Count > 0 Then
-                name.Text = dialogPaths.Dequeue()
-                box.AcceptButton.PerformClick()
-            End If
-        Next
-    End Sub
-
     Private Const ECU As Integer = &H25
     Private Shared ReadOnly EcuName() As Byte = {&H45, &H23, &H1, &H0, &H0, &H0, &H0, &H80}
     Private peer As EcuPeer
@@ -99,9 +85,8 @@ Public Class EcuJobsTests : Inherits MainFormHarness
     ''' </summary>
     Public Overrides Sub Dispose()
         MyBase.Dispose()
-        dialogTimer.Dispose()
         If peer IsNot Nothing Then peer.Dispose()
-        GetType(RavenVBJ1939Stack.NetworkMgt).GetField("m_networks", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, New Hashtable)
+        DropStackNetworks()
         RavenVBJ1939Stack.CANDef.msgDef = Nothing
         LoadHexFile.currentHexFile = Nothing
     End Sub
@@ -225,25 +210,12 @@ Public Class EcuJobsTests : Inherits MainFormHarness
         End Function
     End Class
 
-    Private Shared Function FreePort() As Integer
-        Using probe As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
-            Return CType(probe.Client.LocalEndPoint, IPEndPoint).Port
-        End Using
-    End Function
-
     ''' <summary>Connects the grid's UDP row to a new peer, typing 127.0.0.1 and the ports at the prompts.</summary>
     Private Function Connect(ByVal form As MainForm, Optional ByVal answers As Dictionary(Of Integer, IEnumerable(Of Tuple(Of Integer, Byte()))) = Nothing, Optional ByVal memory As EcuMemory = Nothing) As EcuPeer
-        Dim programPort As Integer = FreePort()
+        Dim programPort As Integer = FreeUdpPort()
         peer = New EcuPeer(programPort)
         peer.Answer = Function(id, data) If(memory Is Nothing, AnswerRequests(id, data, answers), AnswerRequests(id, data, answers).Concat(memory.Answer(id, data)))
-        typed.Enqueue("127.0.0.1")
-        typed.Enqueue(CStr(programPort))
-        typed.Enqueue(CStr(peer.Port))
-        Dim grid As DataGridView = form.dgvHardwareConnection
-        Dim row As DataGridViewRow = grid.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("clmProbeID").Value) = "UDP Connection:0")
-        Dim click As MethodInfo = GetType(DataGridView).GetMethod("OnCellContentClick", BindingFlags.Instance Or BindingFlags.NonPublic)
-        click.Invoke(grid, {New DataGridViewCellEventArgs(grid.Columns("clmStatus").Index, row.Index)})
-        Assert.True(WaitFor(Function() CStr(row.Cells("clmStatus").Value) = "Connected"), "UDP row not connected: " & String.Join("; ", answered))
+        ConnectUdpRow(form, programPort, peer.Port)
         Return peer
     End Function
 

@@ -13,11 +13,6 @@ Public Class FiltersTests : Inherits MainFormHarness
             .m_dwID = (6 << 26) Or (pgn << 8) Or sa, .m_Network = network, .m_dblTime = 1.5}
     End Function
 
-    ''' <summary>The receive path of a live frame: CanRxMsgEvent hands it to the J1939 stack.</summary>
-    Private Shared Sub Receive(ByVal msg As LongCANMsg)
-        Assert.True(NetworkMgt.AddReceiveMessage(msg, Nothing))
-    End Sub
-
     Private Shared Function RxSources(ByVal form As MainForm) As List(Of String)
         Return form.CanMsgListView.Items.Cast(Of ListViewItem).Where(Function(i) i.Name = "MASTER").Select(Function(i) i.SubItems(4).Text).ToList()
     End Function
@@ -206,9 +201,7 @@ Public Class FiltersTests : Inherits MainFormHarness
     <Fact>
     Public Sub BusUsageCountsMessagesPerSourceAndResets()
         Dim form As MainForm = ShowAdvanced()
-        Dim grid As DataGridView = form.dgvHardwareConnection
-        Dim clickCell As MethodInfo = GetType(DataGridView).GetMethod("OnCellContentClick", BindingFlags.NonPublic Or BindingFlags.Instance)
-        clickCell.Invoke(grid, {New DataGridViewCellEventArgs(grid.Columns("clmStatus").Index, 0)})
+        ClickStatus(form, form.dgvHardwareConnection.Rows(0))
         Assert.True(WaitFor(Function() NetworkMgt.NetworkInfo(0) IsNot Nothing))
         form.tabControlAdvancedUser.SelectedTab = form.tabPageBusUsage
         form.btnReset.PerformClick()

@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
-Imports System.Reflection
 Imports System.Drawing
 Imports System.Windows.Forms
 Imports ZennoRio
@@ -25,22 +24,17 @@ Public Class LiveCanTests : Inherits MainFormHarness
     Private ReadOnly heard As New List(Of Frame)
     Private programPort As Integer
     Private form As MainForm
-    ''' <summary>A path typed into the next file dialog.</summary>
-    Private dialogPath As String
-    Private WithEvents dialogTimer As New Timer With {.Interval = 50}
 
     Public Sub New()
-        ResetStack()
+        DropStackNetworks()
         Dim listener As New Threading.Thread(AddressOf Listen) With {.IsBackground = True}
         listener.Start()
     End Sub
 
     Public Overrides Sub Dispose()
-        dialogTimer.Dispose()
-        Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", Nothing)
         MyBase.Dispose()
         peer.Close()
-        ResetStack()
+        DropStackNetworks()
     End Sub
 
     Private Sub Listen()
@@ -82,22 +76,6 @@ Public Class LiveCanTests : Inherits MainFormHarness
         peer.Send(b.ToArray(), b.Count, New IPEndPoint(IPAddress.Loopback, programPort))
     End Sub
 
-    Private Shared Function FreeUdpPort() As Integer
-        Using probe As New UdpClient(New IPEndPoint(IPAddress.Any, 0))
-            Return CType(probe.Client.LocalEndPoint, IPEndPoint).Port
-        End Using
-    End Function
-
-    Private Function UdpRow() As DataGridViewRow
-        Return form.dgvHardwareConnection.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("clmProbeID").Value) = "UDP Connection:0")
-    End Function
-
-    ''' <summary>A click on the row's status button, as the grid raises it.</summary>
-    Private Sub ClickStatus(ByVal row As DataGridViewRow)
-        Dim onClick As MethodInfo = GetType(DataGridView).GetMethod("OnCellContentClick", BindingFlags.Instance Or BindingFlags.NonPublic)
-        onClick.Invoke(form.dgvHardwareConnection, {New DataGridViewCellEventArgs(row.Cells("clmStatus").ColumnIndex, row.Index)})
-    End Sub
-
     ''' <summary>Starts the full window and connects its UDP interface to the peer.</summary>
     Private Sub ShowAndConnect(ByVal ParamArray specials() As String)
         WriteSpecials({"<Version>1", "Advanced", "SmarTrax"}.Concat(specials).ToArray())
@@ -107,11 +85,7 @@ Public Class LiveCanTests : Inherits MainFormHarness
 
     Private Sub ConnectUdp()
         programPort = FreeUdpPort()
-        typed.Enqueue("127.0.0.1")
-        typed.Enqueue(programPort.ToString())
-        typed.Enqueue(CType(peer.Client.LocalEndPoint, IPEndPoint).Port.ToString())
-        ClickStatus(UdpRow())
-        Assert.True(WaitFor(Function() CStr(UdpRow().Cells("clmStatus").Value) = "Connected"))
+        ConnectUdpRow(form, programPort, CType(peer.Client.LocalEndPoint, IPEndPoint).Port)
     End Sub
 
     ''' <summary>Adds a message through the XMitDeclaration window: hex ID, data, interval in s.</summary>
@@ -125,7 +99,7 @@ Public Class LiveCanTests : Inherits MainFormHarness
         decl.txtLen.Text = bytes.Length.ToString()
         decl.txtInterval.Text = interval
         decl.txtMsgTag.Text = tag
-        decl.comboChannel.SelectedItem = UdpRow().Cells("clmChNo").Value
+        decl.comboChannel.SelectedItem = UdpRow(form).Cells("clmChNo").Value
         Dim boxes As TextBox() = {decl.txtData0, decl.txtData1, decl.txtData2, decl.txtData3, decl.txtData4, decl.txtData5, decl.txtData6, decl.txtData7}
         For i As Integer = 0 To bytes.Length - 1
             ' Each box keeps its byte when it loses the focus.
@@ -145,42 +119,6 @@ Public Class LiveCanTests : Inherits MainFormHarness
         Return form.CanMsgListView.Items.Cast(Of ListViewItem).Select(Function(i) String.Join("|", i.SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(s) s.Text))).ToList()
     End Function
 
-    Private Sub dialogTimer_Tick(sender As Object, e As EventArgs) Handles dialogTimer.Tick
-        For Each box As Form In Application.OpenForms.Cast(Of Form).ToList()
-            Dim name As ComboBox = box.Controls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
-            If box.Modal AndAlso name IsNot Nothing AndAlso box.AcceptButton IsNot Nothing Then
-                If dialogPath Is Nothing Then
-                    ' The path was refused: the dialog is closed so the test does not hang.
-                    failures.Add("file dialog refused the path: " & String.Join(" ", answered))
-                    box.Close()
-                Else
-                    name.Text = dialogPath
-                    dialogPath = Nothing
-                    box.AcceptButton.PerformClick()
-                End If
-            End If
-        Next
-    End Sub
-
-    ''' <summary>
-    ''' The stack's state is Shared and outlives a closed window: each test starts without the
-    ''' networks and event handlers that earlier windows left.
-    ''' </summary>
-    Private Shared Sub ResetStack()
-        For Each t As Type In GetType(RavenVBJ1939Stack.NetworkMgt).Assembly.GetTypes()
-            For Each f As FieldInfo In t.GetFields(BindingFlags.Static Or BindingFlags.NonPublic).Where(Function(x) GetType([Delegate]).IsAssignableFrom(x.FieldType))
-                Dim handlers = TryCast(f.GetValue(Nothing), [Delegate])
-                If handlers Is Nothing Then Continue For
-                For Each h As [Delegate] In handlers.GetInvocationList()
-                    Dim owner = TryCast(h.Target, Form)
-                    If owner IsNot Nothing AndAlso owner.IsDisposed Then handlers = [Delegate].Remove(handlers, h)
-                Next
-                f.SetValue(Nothing, handlers)
-            Next
-        Next
-        GetType(RavenVBJ1939Stack.NetworkMgt).GetField("m_networks", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, New Hashtable)
-    End Sub
-
     <Fact>
     Public Sub ConnectOverUdpClaimsTheAddressAndListsPeerFramesOnTheRxTab()
         ShowAndConnect()
@@ -199,8 +137,8 @@ Public Class LiveCanTests : Inherits MainFormHarness
         form.tabControlAdvancedUser.SelectedTab = form.tabPageRxMsgs
         Assert.True(WaitFor(Function() RxRows().Any(Function(r) r.Contains("|18EEFFF9|"))))
         Pump(300)
-        ClickStatus(UdpRow())
-        Assert.True(WaitFor(Function() CStr(UdpRow().Cells("clmStatus").Value) = "Available"))
+        ClickStatus(form, UdpRow(form))
+        Assert.True(WaitFor(Function() CStr(UdpRow(form).Cells("clmStatus").Value) = "Available"))
         Dim rows As Integer = form.CanMsgListView.Items.Count
         Dim sent As Integer = HeardCount()
         PeerSends(&HCF00425, 1, 2, 3)
@@ -215,7 +153,7 @@ Public Class LiveCanTests : Inherits MainFormHarness
         Assert.True(WaitFor(Function() HeardFrames(&H18EEFFF9).Count = 2), "no claim after the reconnect")
         PeerSends(&HCF00425, 1, 2, 3)
         Assert.True(WaitFor(Function() RxRows().Any(Function(r) r.Contains("|0CF00425|3|01 02 03|"))))
-        Assert.Equal("Connected", CStr(UdpRow().Cells("clmStatus").Value))
+        Assert.Equal("Connected", CStr(UdpRow(form).Cells("clmStatus").Value))
         Assert.Empty(failures)
     End Sub
 
@@ -226,9 +164,9 @@ Public Class LiveCanTests : Inherits MainFormHarness
         form.menuItem500KBaud.PerformClick()
         Assert.Equal({False, False, True, False}, {form.menuItem125KBaud, form.menuItem250KBaud, form.menuItem500KBaud, form.menuItem1MBaud}.Select(Function(m) m.Checked))
         Dim usb As DataGridViewRow = form.dgvHardwareConnection.Rows(0)
-        ClickStatus(usb)
+        ClickStatus(form, usb)
         Assert.True(WaitFor(Function() CStr(usb.Cells("clmStatus").Value) = "Connected"))
-        Assert.Equal("Connected", CStr(UdpRow().Cells("clmStatus").Value))
+        Assert.Equal("Connected", CStr(UdpRow(form).Cells("clmStatus").Value))
         Assert.Equal(1, HeardFrames(&H18EEFFF9).Count)
         PeerSends(&HCF00425, 4, 5)
         form.tabControlAdvancedUser.SelectedTab = form.tabPageRxMsgs
@@ -274,18 +212,15 @@ Public Class LiveCanTests : Inherits MainFormHarness
         Assert.Equal("Sim", form.lblScript4.Text)
 
         Dim saved As String = Path.Combine(work, SettingsFolder & "\Saved.txt")
-        ' Mono's file dialogs open on the desktop folder, which must exist.
-        Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", work)
-        dialogPath = saved
-        dialogTimer.Start()
+        dialogPaths.Enqueue(saved)
         form.SaveTxScriptFileAsToolStripMenuItem.PerformClick()
         Assert.Equal(saved, form.txtTxScript.Text)
         Assert.Contains("<StartTxScript>4", File.ReadAllText(saved))
 
         form.btnClearTxList.PerformClick()
-        dialogPath = saved
+        dialogPaths.Enqueue(saved)
         form.LoadTxScriptFileToolStripMenuItem.PerformClick()
-        Assert.Null(dialogPath)
+        Assert.Empty(dialogPaths)
         Assert.Equal("Sim", form.lblScript4.Text)
         form.btnViewScript4.PerformClick()
         Assert.Equal(rows, TxRows())
@@ -328,7 +263,7 @@ Public Class LiveCanTests : Inherits MainFormHarness
         Dim decl As XMitDeclaration = Global.ZennoRio.My.MyProject.Forms.XMitDeclaration
         Pump(200)
         Assert.Equal("18EF9000", decl.txtID.Text)
-        decl.comboChannel.SelectedItem = UdpRow().Cells("clmChNo").Value
+        decl.comboChannel.SelectedItem = UdpRow(form).Cells("clmChNo").Value
         decl.btnAdd.PerformClick()
         Pump(200)
         Assert.Equal({"2|18EF9000|10|A0 0A 05 00 FA 00 90 01 78 00 |0"}, TxRows())
@@ -471,9 +406,7 @@ Public Class LiveCanTests : Inherits MainFormHarness
         File.WriteAllLines(old, {"<Version>2", "<StartTxScript>7", "<Script Name>Request DM2 then CCVS",
                                  "<Line 1> 418053888 3 203 254 0 1000", "<Comment> any text, skipped",
                                  "<Line 2> 419361024 8 255 255 255 64 31 255 255 255 100", "<Sequential>1", "<EndTxScript>7"})
-        Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", work)
-        dialogPath = old
-        dialogTimer.Start()
+        dialogPaths.Enqueue(old)
         form.LoadTxScriptFileToolStripMenuItem.PerformClick()
         Assert.Equal("Request DM2 then CCVS", form.lblScript7.Text)
         form.btnViewScript7.PerformClick()

@@ -1,4 +1,6 @@
 Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Windows.Forms
 Imports ZennoRio
@@ -19,9 +21,14 @@ Public MustInherit Class MainFormHarness : Implements IDisposable
     ''' <summary>The title and text of every message or input box answered.</summary>
     Protected ReadOnly answered As New List(Of String)
     Protected ReadOnly failures As New List(Of String)
-    ''' <summary>Texts typed, in turn, into the input boxes (and file dialogs) that come up.</summary>
+    ''' <summary>Texts typed, in turn, into the input boxes that come up.</summary>
     Protected ReadOnly typed As New Queue(Of String)
+    ''' <summary>Paths typed, in turn, into the name box of the file dialogs that come up.</summary>
+    Protected ReadOnly dialogPaths As New Queue(Of String)
+    Private lastDialogPath As String
     Private WithEvents answerTimer As New Timer With {.Interval = 100}
+    ' A timer of its own: an accepted dialog may show a box of its own, which answerTimer answers.
+    Private WithEvents dialogTimer As New Timer With {.Interval = 50, .Enabled = True}
 
     Protected Sub New()
         ' Mono's file dialog opens in the last folder used, a working folder of an earlier test
@@ -41,8 +48,22 @@ Public MustInherit Class MainFormHarness : Implements IDisposable
             f.Close()
         Next
         Pump(200)
-        ' The program ends with its window; in one test run, closed windows would stay subscribed
-        ' to the stack's Shared events.
+        DropClosedWindowsHandlers()
+        RemoveHandler Application.ThreadException, AddressOf RecordFailure
+        answerTimer.Dispose()
+        dialogTimer.Dispose()
+        Directory.SetCurrentDirectory(startDirectory)
+        Try
+            Directory.Delete(work, True)
+        Catch ex As IOException
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The program ends with its window; in one test run, closed windows would stay subscribed
+    ''' to the stack's Shared events.
+    ''' </summary>
+    Private Shared Sub DropClosedWindowsHandlers()
         For Each t As Type In GetType(RavenVBJ1939Stack.NetworkMgt).Assembly.GetTypes().Where(Function(x) Not x.ContainsGenericParameters)
             For Each f As FieldInfo In t.GetFields(BindingFlags.Static Or BindingFlags.NonPublic).Where(Function(x) GetType([Delegate]).IsAssignableFrom(x.FieldType))
                 Dim handlers = CType(f.GetValue(Nothing), [Delegate])
@@ -53,13 +74,32 @@ Public MustInherit Class MainFormHarness : Implements IDisposable
                 f.SetValue(Nothing, handlers)
             Next
         Next
-        RemoveHandler Application.ThreadException, AddressOf RecordFailure
-        answerTimer.Dispose()
-        Directory.SetCurrentDirectory(startDirectory)
-        Try
-            Directory.Delete(work, True)
-        Catch ex As IOException
-        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The stack is Shared: its networks, with the ECUs seen on them, outlive a closed window. A test
+    ''' that connects drops them, so it starts on an empty bus.
+    ''' </summary>
+    Protected Shared Sub DropStackNetworks()
+        GetType(RavenVBJ1939Stack.NetworkMgt).GetField("m_networks", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, New Hashtable)
+    End Sub
+
+    ''' <summary>Types the next queued path into the editable "File name:" box of a file dialog and accepts it.</summary>
+    Private Sub dialogTimer_Tick(sender As Object, e As EventArgs) Handles dialogTimer.Tick
+        For Each box As Form In Application.OpenForms.Cast(Of Form).ToList()
+            Dim name As ComboBox = box.Controls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
+            If box.Modal AndAlso name IsNot Nothing AndAlso box.AcceptButton IsNot Nothing Then
+                If dialogPaths.Count > 0 Then
+                    lastDialogPath = dialogPaths.Dequeue()
+                    name.Text = lastDialogPath
+                    box.AcceptButton.PerformClick()
+                ElseIf lastDialogPath IsNot Nothing AndAlso name.Text = lastDialogPath Then
+                    ' The path was refused: the dialog is closed so the test does not hang.
+                    failures.Add("file dialog refused the path: " & String.Join(" ", answered))
+                    box.Close()
+                End If
+            End If
+        Next
     End Sub
 
     ''' <summary>Answers any modal box, so none hangs a test: types the next queued text first.</summary>
@@ -72,6 +112,11 @@ Public MustInherit Class MainFormHarness : Implements IDisposable
                 box.AcceptButton.PerformClick()
             End If
         Next
+    End Sub
+
+    ''' <summary>The receive path of a live frame: CanRxMsgEvent hands it to the J1939 stack.</summary>
+    Protected Shared Sub Receive(ByVal msg As LongCanMsgLib.LongCANMsg)
+        Assert.True(RavenVBJ1939Stack.NetworkMgt.AddReceiveMessage(msg, Nothing))
     End Sub
 
     Protected Shared Sub WriteSpecials(ByVal ParamArray lines() As String)
@@ -98,6 +143,31 @@ Public MustInherit Class MainFormHarness : Implements IDisposable
         End While
         Return True
     End Function
+
+    Protected Shared Function FreeUdpPort() As Integer
+        Using probe As New UdpClient(New IPEndPoint(IPAddress.Any, 0))
+            Return CType(probe.Client.LocalEndPoint, IPEndPoint).Port
+        End Using
+    End Function
+
+    Protected Shared Function UdpRow(ByVal form As MainForm) As DataGridViewRow
+        Return form.dgvHardwareConnection.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("clmProbeID").Value) = "UDP Connection:0")
+    End Function
+
+    ''' <summary>A click on the row's status button in the hardware grid, as the grid raises it.</summary>
+    Protected Shared Sub ClickStatus(ByVal form As MainForm, ByVal row As DataGridViewRow)
+        Dim onClick As MethodInfo = GetType(DataGridView).GetMethod("OnCellContentClick", BindingFlags.Instance Or BindingFlags.NonPublic)
+        onClick.Invoke(form.dgvHardwareConnection, {New DataGridViewCellEventArgs(row.Cells("clmStatus").ColumnIndex, row.Index)})
+    End Sub
+
+    ''' <summary>Connects the grid's UDP row to a peer, typing 127.0.0.1 and the two ports at the prompts.</summary>
+    Protected Sub ConnectUdpRow(ByVal form As MainForm, ByVal programPort As Integer, ByVal peerPort As Integer)
+        typed.Enqueue("127.0.0.1")
+        typed.Enqueue(CStr(programPort))
+        typed.Enqueue(CStr(peerPort))
+        ClickStatus(form, UdpRow(form))
+        Assert.True(WaitFor(Function() CStr(UdpRow(form).Cells("clmStatus").Value) = "Connected"), "UDP row not connected: " & String.Join("; ", answered))
+    End Sub
 
     ''' <summary>Shows the form and runs its messages past the one-second GUI switch.</summary>
     Protected Function ShowMainForm() As MainForm

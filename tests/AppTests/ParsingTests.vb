@@ -31,7 +31,7 @@ Public Class ParsingTests : Inherits MainFormHarness
         msg.m_bDLC = data.Length
         data.CopyTo(msg.m_bData, 0)
         msg.m_dblTime = time
-        Assert.True(NetworkMgt.AddReceiveMessage(msg, Nothing))
+        Receive(msg)
     End Sub
 
     ''' <summary>EEC1 from address 0x25 with the engine speed in rpm (0.125 rpm a bit).</summary>
@@ -51,29 +51,6 @@ Public Class ParsingTests : Inherits MainFormHarness
         form.tabControlAdvancedUser.SelectedTab = form.tabPageParsing
         Return form
     End Function
-
-    ''' <summary>Picks the file in the program's open-file dialog, as a user types its name.</summary>
-    Private Sub ChooseInFileDialog(ByVal fileName As String, ByVal open As Action)
-        ' Mono's dialog starts in the desktop folder and refuses to open while that folder is missing.
-        Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", work)
-        Dim chooser As New Timer With {.Interval = 50}
-        AddHandler chooser.Tick, Sub()
-                                     For Each dialog In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal).ToList()
-                                         Dim name = dialog.Controls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
-                                         If name IsNot Nothing Then
-                                             name.Text = fileName
-                                             CType(dialog.AcceptButton, Button).PerformClick()
-                                         End If
-                                     Next
-                                 End Sub
-        Try
-            chooser.Start()
-            open()
-        Finally
-            chooser.Dispose()
-            Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", Nothing)
-        End Try
-    End Sub
 
     <Fact>
     Public Sub ReceivedFramesAreParsedIntoSignalRowsWithTheDatabaseLoadedAtStart()
@@ -256,7 +233,8 @@ Public Class ParsingTests : Inherits MainFormHarness
     Public Sub SaveConfigAndARestartKeepTheSettings()
         WriteSpecials("<Version>1", "Advanced")
         Dim form As MainForm = ShowMainForm()
-        ChooseInFileDialog(exampleDB, Sub() form.LoadToolStripMenuItem.PerformClick())
+        dialogPaths.Enqueue(exampleDB)
+        form.LoadToolStripMenuItem.PerformClick()
         Assert.NotNull(CANDef.msgDef)
         form.RxMsgsPGNViewToolStripMenuItem.PerformClick()
         Assert.Equal(0, form.ColumnHeaderMsg.Width)

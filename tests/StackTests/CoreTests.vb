@@ -17,22 +17,6 @@ Public Class CoreTests
         Return data
     End Function
 
-    Private Shared Function NewNetwork(ByVal key As Integer) As Network
-        Dim response As NetworkMgt.NetworkMgtResponseEnum
-        NetworkMgt.CreateNetwork(key, Nothing, response)
-        Assert.Equal(NetworkMgt.NetworkMgtResponseEnum.NetworkCreated, response)
-        Return NetworkMgt.NetworkInfo(key)
-    End Function
-
-    ' Frames are processed on the caller's thread unless another test started the receive thread.
-    Private Shared Sub WaitUntil(ByVal condition As Func(Of Boolean))
-        Dim sw = Diagnostics.Stopwatch.StartNew()
-        While Not condition() AndAlso sw.ElapsedMilliseconds < 2000
-            Thread.Sleep(10)
-        End While
-        Assert.True(condition())
-    End Sub
-
     ' Records the frames sent on one network while body runs.
     Private Shared Function Sent(ByVal key As Integer, ByVal body As Action) As List(Of LongCANMsg)
         Dim frames As New List(Of LongCANMsg)

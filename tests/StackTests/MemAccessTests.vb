@@ -32,9 +32,7 @@ Public Class MemAccessTests
 
         Public Sub New(ByVal key As Integer)
             Me.Key = key
-            Dim response As NetworkMgt.NetworkMgtResponseEnum
-            NetworkMgt.CreateNetwork(key, Nothing, response)
-            Net = NetworkMgt.NetworkInfo(key)
+            Net = NewNetwork(key)
             Net.MyAddress = TOOL
             AddHandler NetworkMgt.TransmitCANMessage, AddressOf OnTx
             Dim pump As New Thread(Sub()

@@ -16,9 +16,7 @@ Public Class TransportTests
 
         Sub New(ByVal key As Integer)
             Me.Key = key
-            Dim response As NetworkMgt.NetworkMgtResponseEnum
-            NetworkMgt.CreateNetwork(key, Nothing, response)
-            Net = NetworkMgt.NetworkInfo(key)
+            Net = NewNetwork(key)
             AddHandler NetworkMgt.TransmitCANMessage, AddressOf OnTx
             AddHandler NetworkMgt.CanMsgRxEvent, AddressOf OnRx
             AddHandler Net.tp.TPSessionComplete, AddressOf OnDone
@@ -44,14 +42,6 @@ Public Class TransportTests
 
         Sub Feed(ByVal id As Integer, ByVal time As Double, ParamArray data() As Byte)
             NetworkMgt.AddReceiveMessage(New LongCANMsg(data.Length, data) With {.m_dwID = id, .m_dblTime = time, .m_Network = Key}, Nothing)
-        End Sub
-
-        Sub WaitUntil(ByVal condition As Func(Of Boolean), Optional ByVal ms As Integer = 2000)
-            Dim sw = Stopwatch.StartNew()
-            While Not condition() AndAlso sw.ElapsedMilliseconds < ms
-                Thread.Sleep(5)
-            End While
-            Assert.True(condition())
         End Sub
 
         Sub Dispose() Implements IDisposable.Dispose
@@ -84,7 +74,7 @@ Public Class TransportTests
             For p = 0 To 2
                 bus.Feed(&H1CEBFF31, 0.06 * (p + 1), Dt(CByte(p + 1), payload, p * 7))
             Next
-            bus.WaitUntil(Function() bus.Received.Count = 1)
+            WaitUntil(Function() bus.Received.Count = 1)
             Dim m = bus.Received(0)
             Assert.Equal(20, m.m_bDLC)
             Assert.Equal(&HFEDA, m.GetPGN())
@@ -102,7 +92,7 @@ Public Class TransportTests
             bus.Feed(&H1CECFF32, 0, 32, 9, 0, 2, 255, &HDA, &HFE, 0)
             bus.Feed(&H1CEBFF32, 0.06, 1, 1, 2, 3, 4, 5, 6, 7)
             bus.Feed(&H1CEBFF32, 0.061, 2, 8, 9, 255, 255, 255, 255, 255)
-            bus.WaitUntil(Function() bus.Received.Count = 1)
+            WaitUntil(Function() bus.Received.Count = 1)
             Assert.Equal(NetworkMgt.TpBamTimeOverrideProp, bus.Received(0).MyEString = "")
         End Using
     End Sub
@@ -113,14 +103,14 @@ Public Class TransportTests
             bus.Net.MyAddress = &H25
             Dim payload = Bytes(100, 17)
             bus.Feed(&H1CEC2531, 0, 16, 17, 0, 3, 2, 0, &HEF, 0)
-            bus.WaitUntil(Function() bus.Sent.Count = 1)
+            WaitUntil(Function() bus.Sent.Count = 1)
             AssertFrame(bus.Sent(0), &H1CEC3125, 17, 2, 1, 255, 255, 0, &HEF, 0)
             bus.Feed(&H1CEB2531, 0.01, Dt(1, payload, 0))
             bus.Feed(&H1CEB2531, 0.02, Dt(2, payload, 7))
-            bus.WaitUntil(Function() bus.Sent.Count = 2)
+            WaitUntil(Function() bus.Sent.Count = 2)
             AssertFrame(bus.Sent(1), &H1CEC3125, 17, 1, 3, 255, 255, 0, &HEF, 0)
             bus.Feed(&H1CEB2531, 0.03, Dt(3, payload, 14))
-            bus.WaitUntil(Function() bus.Sent.Count = 3 AndAlso bus.Received.Count = 1 AndAlso bus.Results.Count = 1)
+            WaitUntil(Function() bus.Sent.Count = 3 AndAlso bus.Received.Count = 1 AndAlso bus.Results.Count = 1)
             AssertFrame(bus.Sent(2), &H1CEC3125, 19, 17, 0, 3, 255, 0, &HEF, 0)
             Dim m = bus.Received(0)
             Assert.Equal(Hex(&H1CEF2531), Hex(m.m_dwID))
@@ -135,7 +125,7 @@ Public Class TransportTests
         Using bus As New Bus(304)
             Dim msg As New LongCANMsg(9, Bytes(1, 9)) With {.m_dwID = &H18FED8F9, .m_Network = 304}
             NetworkMgt.TxMsgHandler(msg)
-            bus.WaitUntil(Function() bus.Results.Count = 1)
+            WaitUntil(Function() bus.Results.Count = 1)
             Assert.Equal(3, bus.Sent.Count)
             AssertFrame(bus.Sent(0), &H1CECFFF9, 32, 9, 0, 2, 255, &HD8, &HFE, 0)
             AssertFrame(bus.Sent(1), &H1CEBFFF9, 1, 1, 2, 3, 4, 5, 6, 7)
@@ -150,15 +140,15 @@ Public Class TransportTests
     Public Sub LongMessageToOneEcuIsSentWithRtsCts()
         Using bus As New Bus(305)
             NetworkMgt.TxMsgHandler(New LongCANMsg(10, Bytes(1, 10)) With {.m_dwID = &H18EF90F9, .m_Network = 305})
-            bus.WaitUntil(Function() bus.Sent.Count = 1)
+            WaitUntil(Function() bus.Sent.Count = 1)
             AssertFrame(bus.Sent(0), &H1CEC90F9, 16, 10, 0, 2, 255, 0, &HEF, 0)
             bus.Feed(&H1CECF990, 0, 17, 2, 1, 255, 255, 0, &HEF, 0)
-            bus.WaitUntil(Function() bus.Sent.Count = 3)
+            WaitUntil(Function() bus.Sent.Count = 3)
             AssertFrame(bus.Sent(1), &H1CEB90F9, 1, 1, 2, 3, 4, 5, 6, 7)
             AssertFrame(bus.Sent(2), &H1CEB90F9, 2, 8, 9, 10, 255, 255, 255, 255)
             Assert.Empty(bus.Results)
             bus.Feed(&H1CECF990, 0, 19, 10, 0, 2, 255, 0, &HEF, 0)
-            bus.WaitUntil(Function() bus.Results.Count = 1)
+            WaitUntil(Function() bus.Results.Count = 1)
             Assert.Equal(TransportProtocol.TPSessionStatus.Completed, bus.Results(0).Item2)
         End Using
     End Sub
@@ -167,9 +157,9 @@ Public Class TransportTests
     Public Sub ConnAbortIsReported()
         Using bus As New Bus(306)
             NetworkMgt.TxMsgHandler(New LongCANMsg(10, Bytes(1, 10)) With {.m_dwID = &H18EF90F9, .m_Network = 306})
-            bus.WaitUntil(Function() bus.Sent.Count = 1)
+            WaitUntil(Function() bus.Sent.Count = 1)
             bus.Feed(&H1CECF990, 0, 255, 3, 255, 255, 255, 0, &HEF, 0)
-            bus.WaitUntil(Function() bus.Results.Count = 1)
+            WaitUntil(Function() bus.Results.Count = 1)
             Dim info = bus.Results(0).Item1
             Assert.Equal(TransportProtocol.TPSessionStatus.Aborted, bus.Results(0).Item2)
             Assert.Equal(&H90, info.destAddr)
@@ -181,7 +171,7 @@ Public Class TransportTests
     Public Sub UnansweredRtsTimesOutWithConnAbort()
         Using bus As New Bus(307)
             NetworkMgt.TxMsgHandler(New LongCANMsg(10, Bytes(1, 10)) With {.m_dwID = &H18EF90F9, .m_Network = 307})
-            bus.WaitUntil(Function() bus.Results.Count = 1, 3000)
+            WaitUntil(Function() bus.Results.Count = 1, 3000)
             Assert.Equal(TransportProtocol.TPSessionStatus.Cancelled, bus.Results(0).Item2)
             Assert.Contains("T3", TransportProtocol.GetDetailedAbortDescriptionFromTP(bus.Results(0).Item1.abortReason))
             AssertFrame(bus.Sent(1), &H1CEC90F9, 255, 3, 255, 255, 255, 0, &HEF, 0)
@@ -199,7 +189,7 @@ Public Class TransportTests
                 bus.Feed(&H18ECFF07, 0, 32, 10, 0, 2, 255, &HCA, &HFE, 0)
                 bus.Feed(&H1CEBFF07, 0.06, 1, 4, 255, 100, 0, 1, 5, &H23)
                 bus.Feed(&H1CEBFF07, 0.12, 2, &HF1, &HE3, 2, 255, 255, 255, 255)
-                bus.WaitUntil(Function() bus.Received.Count = 1 AndAlso updates > 0)
+                WaitUntil(Function() bus.Received.Count = 1 AndAlso updates > 0)
                 Dim ecu = CType(bus.Received(0).Parent, ECUPartner)
                 Dim dtcs = ecu.dtc.ActiveDTCs.dtc.Values.Cast(Of DTCClass.DTCStruct)().OrderBy(Function(c) c.spn).ToList()
                 Assert.Equal({100, 520483}, dtcs.Select(Function(c) c.spn))
@@ -209,7 +199,7 @@ Public Class TransportTests
 
                 Dim before = updates
                 bus.Feed(&H18FECA07, 1, 0, 255, 0, 0, 0, 0, 255, 255)
-                bus.WaitUntil(Function() ecu.dtc.ActiveDTCs.dtc.Count = 0 AndAlso updates = before + 1)
+                WaitUntil(Function() ecu.dtc.ActiveDTCs.dtc.Count = 0 AndAlso updates = before + 1)
                 bus.Feed(&H18FECA07, 2, 0, 255, 0, 0, 0, 0, 255, 255)
                 Thread.Sleep(100)
                 Assert.Equal(before + 1, updates)
@@ -231,7 +221,7 @@ Public Class TransportTests
             For n = 1 To 6
                 bus.Feed(&HDF80503, 0.1, Dt(CByte(&H40 Or n), payload, 6 + (n - 1) * 7))
             Next
-            bus.WaitUntil(Function() bus.Received.Count = 1)
+            WaitUntil(Function() bus.Received.Count = 1)
             Dim m = bus.Received(0)
             Assert.Equal(Hex(&HDF80503), Hex(m.m_dwID))
             Assert.Equal(43, m.m_bDLC)
