@@ -115,6 +115,9 @@ Public Class CANInterfaceTests : Implements IClassFixture(Of CANInterfaceFixture
                 Using fromProgram = txListener.AcceptTcpClient(), reader As New IO.StreamReader(fromProgram.GetStream())
                     Assert.EndsWith(" can1 18EF80F9#0A0B", reader.ReadLine())
                 End Using
+                ' Disconnected while the peer is still there: a receive thread left reading a closed
+                ' connection spins, and aborting it then can crash Mono.
+                Assert.Equal(ChannelConnectionStatusEnum.CH_NOT_CONNECTED, can.DisconnectFromCANProbe("5:0.0", 3))
             End Using
         Finally
             rxListener.Stop() : txListener.Stop()

@@ -1,5 +1,8 @@
 Imports System.Windows.Forms
 
+' The forms of these tests and the interface's input boxes need one UI thread at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class PartsTests
 
     Private Class ClickableListView
