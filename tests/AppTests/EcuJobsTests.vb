@@ -79,6 +79,11 @@ Public Class EcuJobsTests : Inherits MainFormHarness
     Private Shared ReadOnly EcuName() As Byte = {&H45, &H23, &H1, &H0, &H0, &H0, &H0, &H80}
     Private peer As EcuPeer
 
+    ''' <summary>An earlier test class may leave a network with an ECU at the played address.</summary>
+    Public Sub New()
+        DropStackNetworks()
+    End Sub
+
     ''' <summary>
     ''' The stack is Shared: its networks (with the ECUs played here) are dropped, so the next test
     ''' starts on an empty bus; so are the loaded database and hex file.
