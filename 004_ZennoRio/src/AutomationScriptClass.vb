@@ -426,10 +426,11 @@ Public Class AutomationScriptClass
                             Next
                             ' A single bad entry cancels the whole request, not just that entry.
                             If dataOK Then
-                                AddHandler mECUPartner.ma.MemAccessOPComplete, AddressOf MemAccessOpCompleteWindow
-                                ' The session ID is kept so the completion handler can ignore
-                                ' other sessions on the same ECU.
-                                mMAActiveID = mECUPartner.ma.InitializeMAReqSession(tempMARequest, 2000, Nothing, Nothing, Nothing)
+                                ' The read is sent each time the block's message arrives.
+                                Dim action As New EventActionStruct
+                                action.actionType = EVENT_ACTION_ENUM.MA_READ_REQ
+                                action.thingToDo = tempMARequest
+                                tempOnEvent.actions.Add(action)
                             End If
                         Else
                             MsgBox("Memory access event in '" & lineTag & "' at line " & lineNumber & " must have a referenced ECU.")
@@ -639,10 +640,12 @@ skipThisMsgIfError:
                         Dim msg As LongCANMsg = CType(actionList(i).thingToDo, LongCANMsg)
                         NetworkMgt.TxMsgHandler(msg, mECUPartner, NetworkMgt.NetworkInfo(msg.m_Network), Nothing)
                     Case EVENT_ACTION_ENUM.MA_READ_REQ
-                        Dim tempCMD As RavenVBJ1939Stack.MemAccess.MARequestStruct = CType(actionList(i).thingToDo, RavenVBJ1939Stack.MemAccess.MARequestStruct)
+                        Dim tempCMD As List(Of RavenVBJ1939Stack.MemAccess.MARequestStruct) = CType(actionList(i).thingToDo, List(Of RavenVBJ1939Stack.MemAccess.MARequestStruct))
                         If Not IsNothing(mECUPartner) Then
                             AddHandler mECUPartner.ma.MemAccessOPComplete, AddressOf MemAccessOpCompleteWindow
-                            mECUPartner.ma.InitializeMAReqSession(tempCMD, 2000, Nothing, Nothing, Nothing)
+                            ' The session ID is kept so the completion handler can ignore
+                            ' other sessions on the same ECU.
+                            mMAActiveID = mECUPartner.ma.InitializeMAReqSession(tempCMD, 2000, Nothing, Nothing, Nothing)
                         End If
                 End Select
 

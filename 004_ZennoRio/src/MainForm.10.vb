@@ -81,7 +81,7 @@ Partial Public Class MainForm
 
         End If
         If TransmitMsgsFromTracePlayback Then
-            NetworkMgt.TxMsgHandler(canMsgStruct_p, Nothing, NetworkMgt.NetworkInfo(canMsgStruct_p.m_Network), Nothing)
+            TransmitMsgsFromTracePlayback = NetworkMgt.TxMsgHandler(canMsgStruct_p, Nothing, NetworkMgt.NetworkInfo(canMsgStruct_p.m_Network), Nothing)
         End If
 
     End Function
@@ -374,7 +374,7 @@ Partial Public Class MainForm
 
             Dim targetDir As String = scriptFilePath
             If Directory.Exists(targetDir) Then
-                FILE_NAME = targetDir & "\" & scriptFileName
+                FILE_NAME = targetDir & scriptFileName
                 ' CreateText overwrites the file, and every valid slot is written back from memory
                 ' on each save. The arrays and flags here therefore decide what the file holds.
                 Dim objWriter As StreamWriter = File.CreateText(FILE_NAME)
@@ -414,7 +414,7 @@ Partial Public Class MainForm
             Else
                 ' The directory is created first so CreateText has somewhere to write.
                 Directory.CreateDirectory(targetDir)
-                FILE_NAME = targetDir & "\" & scriptFileName
+                FILE_NAME = targetDir & scriptFileName
                 Dim objWriter As StreamWriter = File.CreateText(FILE_NAME)
                 For rxIndex As Integer = 0 To 3
                     If rxScriptValid(rxIndex) Then

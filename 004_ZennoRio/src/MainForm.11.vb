@@ -574,11 +574,12 @@ Partial Public Class MainForm
                             ' Released folders are always considered.
                             If (softwareFolder.Contains("TEST VERSION") And AdvancedModeToolStripMenuItem.Checked = True) Or
                                 Not softwareFolder.Contains("TEST VERSION") Then
+                                Dim folderIsTest As Boolean
                                 If softwareFolder.Contains("TEST VERSION") Then
-                                    testVersion = True
+                                    folderIsTest = True
                                     softwareFolder = softwareFolder.Replace("TEST VERSION", "")
                                 Else
-                                    testVersion = False
+                                    folderIsTest = False
                                 End If
                                 ' The version is the text after the first underscore in the full
                                 ' path, split on underscores. For example "..._1_0_3_2" gives
@@ -593,6 +594,7 @@ Partial Public Class MainForm
                                     ' the outer Catch then ends the whole check with no message.
                                     If CInt(tmpNextVersion(index)) > CInt(nextVersion(index)) Then
                                         nextVersion = tmpNextVersion
+                                        testVersion = folderIsTest
                                         Exit For
                                     ElseIf CInt(tmpNextVersion(index)) < CInt(nextVersion(index)) Then
                                         Exit For

@@ -248,7 +248,6 @@ Partial Public Class MainForm
         dgvDebug.Rows.Add(row)
 
         tmrSwitchGUIs.Interval = 1000
-        tmrSwitchGUIs.Enabled = True
 
         LoadWindowsConfig()
 
@@ -256,6 +255,12 @@ Partial Public Class MainForm
         ' Diagnostic Logs option.
         CANHardware = New CANInterfaceClass(diagnosticLogDirectory)
         Call CANHardware.CheckForCANProbes()
+    End Sub
+
+    Private Sub MainForm_Shown(sender As Object, e As EventArgs) Handles Me.Shown
+        ' The view switch waits until the window has its handle (under Mono a timer enabled in
+        ' Load can tick while the splash screen still holds the start).
+        tmrSwitchGUIs.Enabled = True
     End Sub
 
     ''' <summary>

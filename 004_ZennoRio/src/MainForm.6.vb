@@ -198,7 +198,7 @@ Partial Public Class MainForm
 
                                     ' Scans the child block below the current row, matching on the
                                     ' PGN text in column 1, and stops at the first non-child row.
-                                    For i = itemInBusUsageList.Index + 1 To BusUsageListView.Items.Count - 1
+                                    For i = BusUsageListView.Items.IndexOf(itemInBusUsageList) + 1 To BusUsageListView.Items.Count - 1
                                         itemInBusUsageList = BusUsageListView.Items(i)
                                         If itemInBusUsageList.Tag.ToString = "Child" Then
                                             If itemInBusUsageList.SubItems(1).Text = tempbstring(1) Then

@@ -142,6 +142,7 @@ Partial Public Class MainForm
             txMsgListView.Items.Add(listView1)
         Else
             Me.txMsgListView.Items(XMitDeclaration.editMsgNumber) = listView1       ' replace item that was being editted
+            UpdateTxMsgList()
         End If
 
     End Sub

@@ -2261,7 +2261,7 @@ Partial Class MainForm
         Me.MainMenuStrip = Me.MainMenu
         Me.MinimumSize = New Size(400, 300)
         Me.Name = "MainForm"
-        Me.StartPosition = FormStartPosition.CenterScreen
+        Me.StartPosition = FormStartPosition.Manual
         Me.Text = "Raven Service Tool"
         CType(Me.dgvHardwareConnection, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.dgvDebug, System.ComponentModel.ISupportInitialize).EndInit()

@@ -1,8 +1,8 @@
 Partial Public Class MainForm
     Inherits System.Windows.Forms.Form
 
-    ''' <summary>Lists the open plots under Select Plot each time the parsing list's menu opens.</summary>
-    Private Sub rtpContextMenu_Opening(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles rtpContextMenu.Opening
+    ''' <summary>Lists the open plots under Select Plot each time its submenu opens.</summary>
+    Private Sub SelectPlotToolStripMenuItem_DropDownOpening(sender As Object, e As EventArgs) Handles SelectPlotToolStripMenuItem.DropDownOpening
         SelectPlotToolStripMenuItem.DropDownItems.Clear()
         For Each plotForm As Graphing.MovingLinePlotForm In FormList.ToArray()
             SelectPlotToolStripMenuItem.DropDownItems.Add(plotForm.Text, Nothing, AddressOf SelectedPlot_Click).Tag = plotForm
