@@ -390,6 +390,31 @@ Public Class EcuJobsTests : Inherits MainFormHarness
     End Sub
 
     <Fact>
+    Public Sub AScriptsMemoryReadInAnOnRxMsgBlockRunsWhenItsMessageArrives()
+        WriteSpecials("<Version>1", "Advanced")
+        Dim form As MainForm = ShowMainForm()
+        Dim memory As New EcuMemory
+        For i As Integer = 0 To 3
+            memory.Memory(&H2000 + i) = CByte(i + 1)
+        Next
+        Connect(form, Nothing, memory)
+        Assert.True(WaitFor(Function() EcuRow(form) IsNot Nothing), "no row for the ECU")
+        File.WriteAllLines("script.txt", {"<RunScript>", "<Version>1.0.0.0", "<OnRxMsg>X,18FF77XX,X",
+                                          "<EvtMemDirectReadRequest>""C:\JohnAlyzer User Data\event.hex"" {0x2000, 4}", "<EndOnRxMsg>"})
+        ClickRow(EcuRow(form))
+        dialogPaths.Enqueue(Path.GetFullPath("script.txt"))
+        form.RunScriptToolStripMenuItem.PerformClick()
+        Pump(1500)
+        Assert.Empty(peer.SentFrames(&HD92500, &HFFFF00))
+
+        peer.Send(&H18FF7725, {1})
+        Assert.True(WaitFor(Function() answered.Contains("Run Script: Script Completed Successfully!")), "the read did not complete: " & String.Join("; ", answered))
+        Pump(300)
+        Assert.Equal({":020000040000FA", ":0420000001020304D2", ":00000001FF"}, File.ReadAllLines(SettingsFolder & "\event.hex"))
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
     Public Sub RefreshListsEachEcuOnceAfterTheBusAnswersAgain()
         WriteSpecials("<Version>1", "Advanced")
         Dim form As MainForm = ShowMainForm()

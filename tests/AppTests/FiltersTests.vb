@@ -142,6 +142,8 @@ Public Class FiltersTests : Inherits MainFormHarness
         typed.Enqueue("Engine")
         form.btnSaveRxScript.PerformClick()
         Assert.True(form.btnLDRxScript3.Visible)
+        ' The file that the next start reads.
+        Assert.True(File.Exists(SettingsFolder & "\RxScript.txt"))
 
         form.but_CheckAll.PerformClick()
         form.but_RemoveChecked.PerformClick()
@@ -218,6 +220,15 @@ Public Class FiltersTests : Inherits MainFormHarness
         Dim rows As Func(Of IEnumerable(Of ListViewItem)) = Function() form.BusUsageListView.Items.Cast(Of ListViewItem)
         rows().First(Function(i) i.Text = "25").StateImageIndex = 1
         Assert.True(WaitFor(Function() rows().Any(Function(i) "Child".Equals(i.Tag))))
+        ' With both ECUs expanded, a new PGN of each goes under its own ECU's row.
+        rows().First(Function(i) i.Text = "26").StateImageIndex = 1
+        Receive(Frame(&H25, &HFEF2))
+        Receive(Frame(&H26, &HFEF3))
+        Assert.True(WaitFor(Function() rows().Count(Function(i) "Child".Equals(i.Tag)) = 4))
+        Dim pgnRows As Func(Of String, IEnumerable(Of String)) =
+            Function(sa) rows().SkipWhile(Function(i) i.Text <> sa).Skip(1).TakeWhile(Function(i) "Child".Equals(i.Tag)).Select(Function(i) i.SubItems(1).Text).OrderBy(Function(p) p)
+        Assert.Equal({"FEF1", "FEF2"}, pgnRows("25"))
+        Assert.Equal({"FEF1", "FEF3"}, pgnRows("26"))
         Dim clickColumn As MethodInfo = GetType(ListView).GetMethod("OnColumnClick", BindingFlags.NonPublic Or BindingFlags.Instance)
         clickColumn.Invoke(form.BusUsageListView, {New ColumnClickEventArgs(4)})
         Dim counts As List(Of Long) = rows().Select(Function(i) CLng(i.SubItems(4).Text)).ToList()

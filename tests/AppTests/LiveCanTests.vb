@@ -420,16 +420,31 @@ Public Class LiveCanTests : Inherits MainFormHarness
     End Sub
 
     <Fact>
-    Public Sub DeletingAListedMessageStopsItsSending()
+    Public Sub EditingAListedMessageSendsTheEditedFrameAndDeletingItStopsItsSending()
         ShowAndConnect()
         AddMessage("18FF03F9", "03", "0.05", "")
         form.txMsgListView.Items(0).Checked = True
         Assert.True(WaitFor(Function() HeardFrames(&H18FF03F9).Count >= 2))
         form.txMsgListView.Items(0).Selected = True
+        form.EditToolStripMenuItem.PerformClick()
+        Dim decl As XMitDeclaration = Global.ZennoRio.My.MyProject.Forms.XMitDeclaration
+        Pump(200)
+        decl.ActiveControl = decl.txtData0
+        decl.txtData0.Text = "04"
+        decl.ActiveControl = decl.btnAdd
+        decl.btnAdd.PerformClick()
+        ' The edited row comes unticked: the old frame is no longer sent, and ticked, the row sends the new one.
+        Pump(200)
+        Dim sent As Integer = HeardFrames(&H18FF03F9).Count
+        Pump(400)
+        Assert.Equal(sent, HeardFrames(&H18FF03F9).Count)
+        form.txMsgListView.Items(0).Checked = True
+        Assert.True(WaitFor(Function() HeardFrames(&H18FF03F9).Contains("18FF03F9 04")))
+        form.txMsgListView.Items(0).Selected = True
         form.txContextMenuDelete.PerformClick()
         Assert.Empty(TxRows())
         Pump(200)
-        Dim sent As Integer = HeardFrames(&H18FF03F9).Count
+        sent = HeardFrames(&H18FF03F9).Count
         Pump(400)
         Assert.Equal(sent, HeardFrames(&H18FF03F9).Count)
         Assert.Empty(failures)

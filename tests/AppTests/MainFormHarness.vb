@@ -108,7 +108,9 @@ Public MustInherit Class MainFormHarness : Implements IDisposable
             If box.Modal AndAlso box.AcceptButton IsNot Nothing Then
                 Dim input = box.Controls.OfType(Of TextBox).FirstOrDefault()
                 If input IsNot Nothing AndAlso typed.Count > 0 Then input.Text = typed.Dequeue()
-                answered.Add(box.Text & ": " & String.Join(" ", box.Controls.OfType(Of Label).Select(Function(l) l.Text)))
+                ' Mono's message box draws its text, kept in a field of its own, instead of a label.
+                Dim message As FieldInfo = box.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)
+                answered.Add(box.Text & ": " & String.Join(" ", box.Controls.OfType(Of Label).Select(Function(l) l.Text)) & If(message Is Nothing, "", CStr(message.GetValue(box))))
                 box.AcceptButton.PerformClick()
             End If
         Next

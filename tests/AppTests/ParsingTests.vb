@@ -81,7 +81,7 @@ Public Class ParsingTests : Inherits MainFormHarness
         Dim form As MainForm = ShowMainForm()
         form.ViewCurrentToolStripMenuItem.PerformClick()
         Assert.True(WaitFor(Function() answered.Count > 0))
-        Assert.Equal("ZennoRio: ", answered.Single())
+        Assert.Equal("ZennoRio: No Database has been loaded!", answered.Single())
     End Sub
 
     <Fact>
@@ -129,6 +129,7 @@ Public Class ParsingTests : Inherits MainFormHarness
         Row(form, "Engine Coolant Temperature").Selected = True
         form.GreenToolStripMenuItem.PerformClick()
         form.rtpContextMenu.Show(form.parseListView, New Point(10, 10))
+        form.SelectPlotToolStripMenuItem.ShowDropDown()
         Assert.Equal({"Engine Speed"}, form.SelectPlotToolStripMenuItem.DropDownItems.Cast(Of ToolStripItem).Select(Function(i) i.Text))
         form.SelectPlotToolStripMenuItem.DropDownItems(0).PerformClick()
         form.rtpContextMenu.Close()
@@ -309,11 +310,11 @@ Public Class ParsingTests : Inherits MainFormHarness
         Dim form As MainForm = ShowMainForm()
         form.ReleaseNotesToolStripMenuItem.PerformClick()
         Assert.True(WaitFor(Function() answered.Count > 0))
-        Assert.Equal("Release Notes.txt: ", answered.Single())
+        Assert.Equal("Release Notes.txt: File not found!", answered.Single())
     End Sub
 
     <Fact>
-    Public Sub TheNewVersionCheckReportsOnlyANewerReleaseFoundInItsFolder()
+    Public Sub TheNewVersionCheckReportsOnlyANewerVersionFoundInItsFolderAsReleasedOrTest()
         ' Under Mono the share's Windows path is a folder of that literal name in the working directory.
         Dim releases As String = "H:\Plant\ENGINEER\CAN Tools\Raven Service Tool\Install\Application Files"
         Directory.CreateDirectory("H:\Plant\ENGINEER\CAN Tools")
@@ -324,9 +325,19 @@ Public Class ParsingTests : Inherits MainFormHarness
         Assert.Empty(answered)
 
         Directory.CreateDirectory(Path.Combine(releases, "Raven Service Tool_1_0_2_0"))
+        Dim form As MainForm = ShowMainForm()
+        Assert.True(WaitFor(Function() answered.Count > 0, 8000))
+        Assert.StartsWith("New Software Available!: A newer released version", answered.Single())
+        Assert.Contains("Newest Available Version: 1.0.2.0", answered.Single())
+        form.Close()
+
+        ' The newest folder is a test version: the box names it so, whichever folder is read last.
+        Directory.CreateDirectory(Path.Combine(releases, "Raven Service Tool_3_0_0_0 TEST VERSION"))
+        answered.Clear()
         ShowMainForm()
         Assert.True(WaitFor(Function() answered.Count > 0, 8000))
-        Assert.Equal("New Software Available!: ", answered.Single())
+        Assert.StartsWith("New Software Available!: A newer TEST version", answered.Single())
+        Assert.Contains("Newest Available Version: 3.0.0.0", answered.Single())
     End Sub
 
 End Class

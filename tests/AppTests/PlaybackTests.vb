@@ -123,6 +123,25 @@ Public Class PlaybackTests : Inherits MainFormHarness
     End Sub
 
     <Fact>
+    Public Sub WhileABusIsConnectedAFrameOfAChannelWithoutANetworkIsShown()
+        Using peer As New Net.Sockets.UdpClient(New Net.IPEndPoint(Net.IPAddress.Loopback, 0))
+            DropStackNetworks()
+            Try
+                Dim form As MainForm = ShowWithTrace("raven.txt", Raven)
+                ConnectUdpRow(form, FreeUdpPort(), CType(peer.Client.LocalEndPoint, Net.IPEndPoint).Port)
+                form.PlaybackSpeedMax.PerformClick()
+                form.btnPlay.PerformClick()
+                ' The frames of channel 1, which no network serves, come in as received.
+                Dim channel1 As String() = {Raven3(0), Raven3(1), Raven3(3)}
+                Assert.True(WaitFor(Function() channel1.All(Function(r) RxRows(form).Contains(r))), String.Join("; ", RxRows(form)))
+                Assert.Empty(failures)
+            Finally
+                DropStackNetworks()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PlayWaitsTheRecordedGapsScaledBySpeed()
         Dim form As MainForm = ShowWithTrace("gaps.txt", Raven)
         form.Playback0_5xToolStripMenuItem1.PerformClick()
