@@ -304,11 +304,14 @@ Public Class LiveCanTests : Inherits MainFormHarness
         Dim maxCount As String = form.txtMaxNumOfRxMsgs.Text
         Try
             form.txtMaxNumOfRxMsgs.Text = "3"
-            For i As Byte = 1 To 5
+            For i As Byte = 1 To 4
                 PeerSends(&H18FEF125, i)
             Next
             Pump(1000)
-            Assert.InRange(form.CanMsgListView.Items.Count, 0, 3)
+            PeerSends(&H18FEF125, 5)
+            Assert.True(WaitFor(Function() RxRows().Any(Function(r) r.Contains("|18FEF125|1|05"))))
+            ' Past the maximum the whole list was emptied, not trimmed to the newest rows.
+            Assert.Single(RxRows().Where(Function(r) r.Contains("|18FEF125|")))
         Finally
             form.txtMaxNumOfRxMsgs.Text = maxCount
         End Try
