@@ -72,25 +72,25 @@ Partial Public Class TransportProtocol
 
     ''' <summary>Starts sending a message of 9 to 1785 bytes; returns the session ID reported by TPSessionComplete.</summary>
     Friend Function SendMessage(ByVal msg As LongCANMsg) As Integer
-        Dim ob As New List(Of Action)
-        Dim s As New Session With {.ID = System.Threading.Interlocked.Increment(lastID), .Tx = True,
+        Dim outgoing As New List(Of Action)
+        Dim session As New Session With {.ID = System.Threading.Interlocked.Increment(lastID), .Tx = True,
             .SA = CByte(msg.m_dwID And &HFF), .DA = msg.GetDestAddress(), .Pgn = msg.GetPGN(), .Size = msg.m_bDLC}
-        s.Bam = s.DA = 255
+        session.Bam = session.DA = 255
         SyncLock lockObj
-            If s.Size < 9 OrElse s.Size > MaxBytes Then
-                Finish(s, TPSessionStatus.Cancelled, 9, ob)
+            If session.Size < 9 OrElse session.Size > MaxBytes Then
+                Finish(session, TPSessionStatus.Cancelled, 9, outgoing)
             Else
-                s.Packets = (s.Size + 6) \ 7
-                ReDim s.Data(s.Packets * 7 - 1)
-                For i = 0 To s.Data.Length - 1
-                    s.Data(i) = If(i < s.Size AndAlso msg.m_bData IsNot Nothing AndAlso i < msg.m_bData.Length, msg.m_bData(i), CByte(255))
+                session.Packets = (session.Size + 6) \ 7
+                ReDim session.Data(session.Packets * 7 - 1)
+                For i = 0 To session.Data.Length - 1
+                    session.Data(i) = If(i < session.Size AndAlso msg.m_bData IsNot Nothing AndAlso i < msg.m_bData.Length, msg.m_bData(i), CByte(255))
                 Next
-                sessions.Add(s)
-                StartQueued(ob)
+                sessions.Add(session)
+                StartQueued(outgoing)
             End If
         End SyncLock
-        Flush(ob)
-        Return s.ID
+        Flush(outgoing)
+        Return session.ID
     End Function
 
     ''' <summary>Handles a received TP.CM or TP.DT frame; True when the frame is one.</summary>
@@ -100,13 +100,13 @@ Partial Public Class TransportProtocol
         If pf <> &HEC AndAlso pf <> &HEB Then Return False
         If frame.m_bData Is Nothing OrElse frame.m_bData.Length < 8 Then Return True
         Dim da = CByte((frame.m_dwID >> 8) And &HFF), sa = CByte(frame.m_dwID And &HFF)
-        Dim ob As New List(Of Action)
+        Dim outgoing As New List(Of Action)
         SyncLock lockObj
             If da = 255 OrElse da = net.MyAddress OrElse sessions.Exists(Function(x) x.Tx AndAlso x.SA = da) Then
-                If pf = &HEB Then RxData(frame, sa, da, ob) Else RxCommand(frame, sa, da, ob)
+                If pf = &HEB Then RxData(frame, sa, da, outgoing) Else RxCommand(frame, sa, da, outgoing)
             End If
         End SyncLock
-        Flush(ob)
+        Flush(outgoing)
         Return True
     End Function
 
@@ -118,131 +118,131 @@ Partial Public Class TransportProtocol
         End SyncLock
     End Sub
 
-    Private Sub RxCommand(ByVal frame As LongCANMsg, ByVal sa As Byte, ByVal da As Byte, ByVal ob As List(Of Action))
-        Dim d = frame.m_bData
+    Private Sub RxCommand(ByVal frame As LongCANMsg, ByVal sa As Byte, ByVal da As Byte, ByVal outgoing As List(Of Action))
+        Dim data = frame.m_bData
         Dim now = clock.ElapsedMilliseconds
-        Dim s As Session
-        Select Case d(0)
+        Dim session As Session
+        Select Case data(0)
             Case CM_RTS, CM_BAM
-                If (d(0) = CM_BAM) <> (da = 255) Then Return
-                s = FindRx(sa, da)
-                If s IsNot Nothing Then Finish(s, TPSessionStatus.Unknown, 0, ob)
-                s = New Session With {.ID = System.Threading.Interlocked.Increment(lastID), .Bam = da = 255, .SA = sa, .DA = da,
-                    .Pgn = GetPGNFromTPCmdMsg(d), .Priority = (frame.m_dwID >> 26) And 7, .Size = GetTotalBytesFromTPRTSMsg(d),
+                If (data(0) = CM_BAM) <> (da = 255) Then Return
+                session = FindRx(sa, da)
+                If session IsNot Nothing Then Finish(session, TPSessionStatus.Unknown, 0, outgoing)
+                session = New Session With {.ID = System.Threading.Interlocked.Increment(lastID), .Bam = da = 255, .SA = sa, .DA = da,
+                    .Pgn = GetPGNFromTPCmdMsg(data), .Priority = (frame.m_dwID >> 26) And 7, .Size = GetTotalBytesFromTPRTSMsg(data),
                     .LastTime = frame.m_dblTime}
-                If s.Size = 0 Then Return
-                s.Packets = (s.Size + 6) \ 7
-                If s.Packets <> GetTotalPacketsFromTPRTSMsg(d) Then
-                    s.Note &= "TP: " & GetTotalPacketsFromTPRTSMsg(d) & " packets announced for " & s.Size & " bytes. "
+                If session.Size = 0 Then Return
+                session.Packets = (session.Size + 6) \ 7
+                If session.Packets <> GetTotalPacketsFromTPRTSMsg(data) Then
+                    session.Note &= "TP: " & GetTotalPacketsFromTPRTSMsg(data) & " packets announced for " & session.Size & " bytes. "
                 End If
-                If s.Size > MaxBytes Then
-                    If Not s.Bam Then Abort(s, 9, ob)
+                If session.Size > MaxBytes Then
+                    If Not session.Bam Then Abort(session, 9, outgoing)
                     Return
                 End If
-                If d(4) > 0 Then s.MaxWindow = d(4)
-                ReDim s.Data(s.Packets * 7 - 1)
-                sessions.Add(s)
+                If data(4) > 0 Then session.MaxWindow = data(4)
+                ReDim session.Data(session.Packets * 7 - 1)
+                sessions.Add(session)
                 EnsureTimer()
-                If s.Bam Then
-                    SetDeadline(s, now + T1, ReasonT1)
+                If session.Bam Then
+                    SetDeadline(session, now + T1, ReasonT1)
                 Else
-                    SendCts(s, now, ob)
+                    SendCts(session, now, outgoing)
                 End If
             Case CM_CTS
-                s = FindTx(da, sa)
-                If s Is Nothing Then Return
-                Dim n = GetNumPacketsFromTPCTSMsg(d), nxt = GetNextPacketFromTPCTSMsg(d)
-                If n = 0 Then
-                    SetDeadline(s, now + T4, ReasonT4)
+                session = FindTx(da, sa)
+                If session Is Nothing Then Return
+                Dim packetCount = GetNumPacketsFromTPCTSMsg(data), nextPacket = GetNextPacketFromTPCTSMsg(data)
+                If packetCount = 0 Then
+                    SetDeadline(session, now + T4, ReasonT4)
                     Return
                 End If
-                If nxt < 1 OrElse nxt > s.Packets Then Return
-                If nxt <= s.HighestSent Then
-                    s.Retransmits += 1
-                    If s.Retransmits > MaxRetransmits Then
-                        Abort(s, 5, ob)
+                If nextPacket < 1 OrElse nextPacket > session.Packets Then Return
+                If nextPacket <= session.HighestSent Then
+                    session.Retransmits += 1
+                    If session.Retransmits > MaxRetransmits Then
+                        Abort(session, 5, outgoing)
                         Return
                     End If
                 End If
-                Dim last = Math.Min(s.Packets, nxt + n - 1)
-                For p = nxt To last
-                    ob.Add(DataFrame(s, p))
+                Dim last = Math.Min(session.Packets, nextPacket + packetCount - 1)
+                For packet = nextPacket To last
+                    outgoing.Add(DataFrame(session, packet))
                 Next
-                s.HighestSent = Math.Max(s.HighestSent, last)
-                s.NextPacket = last + 1
-                SetDeadline(s, now + T3, ReasonT3)
+                session.HighestSent = Math.Max(session.HighestSent, last)
+                session.NextPacket = last + 1
+                SetDeadline(session, now + T3, ReasonT3)
             Case CM_EOM
-                s = FindTx(da, sa)
-                If s IsNot Nothing Then Finish(s, TPSessionStatus.Completed, 0, ob)
+                session = FindTx(da, sa)
+                If session IsNot Nothing Then Finish(session, TPSessionStatus.Completed, 0, outgoing)
             Case CM_ABORT
-                s = FindTx(da, sa)
-                If s Is Nothing Then s = FindRx(sa, da)
-                If s IsNot Nothing AndAlso Not s.Bam Then Finish(s, TPSessionStatus.Aborted, d(1), ob)
+                session = FindTx(da, sa)
+                If session Is Nothing Then session = FindRx(sa, da)
+                If session IsNot Nothing AndAlso Not session.Bam Then Finish(session, TPSessionStatus.Aborted, data(1), outgoing)
         End Select
     End Sub
 
-    Private Sub RxData(ByVal frame As LongCANMsg, ByVal sa As Byte, ByVal da As Byte, ByVal ob As List(Of Action))
-        Dim s = FindRx(sa, da)
-        If s Is Nothing Then Return
-        Dim d = frame.m_bData
-        Dim seq As Integer = d(0)
-        If s.Bam AndAlso Not NetworkMgt.TpBamTimeOverrideProp Then
-            Dim gap = (frame.m_dblTime - s.LastTime) * 1000
+    Private Sub RxData(ByVal frame As LongCANMsg, ByVal sa As Byte, ByVal da As Byte, ByVal outgoing As List(Of Action))
+        Dim session = FindRx(sa, da)
+        If session Is Nothing Then Return
+        Dim data = frame.m_bData
+        Dim seq As Integer = data(0)
+        If session.Bam AndAlso Not NetworkMgt.TpBamTimeOverrideProp Then
+            Dim gap = (frame.m_dblTime - session.LastTime) * 1000
             If gap < BamMinGap OrElse gap > Tr Then
-                s.Note &= "BAM packet " & seq & " came " & Math.Round(gap) & " ms after the previous frame (50-200 ms). "
+                session.Note &= "BAM packet " & seq & " came " & Math.Round(gap) & " ms after the previous frame (50-200 ms). "
             End If
         End If
-        s.LastTime = frame.m_dblTime
-        If seq < s.NextPacket Then
-            s.Note &= "TP: duplicate packet " & seq & " ignored. "
+        session.LastTime = frame.m_dblTime
+        If seq < session.NextPacket Then
+            session.Note &= "TP: duplicate packet " & seq & " ignored. "
             Return
-        ElseIf seq <> s.NextPacket Then
-            s.Note &= "TP: packet " & seq & " received, " & s.NextPacket & " expected. "
-            Abort(s, 7, ob)
+        ElseIf seq <> session.NextPacket Then
+            session.Note &= "TP: packet " & seq & " received, " & session.NextPacket & " expected. "
+            Abort(session, 7, outgoing)
             Return
         End If
-        Array.Copy(d, 1, s.Data, (seq - 1) * 7, 7)
-        s.NextPacket += 1
+        Array.Copy(data, 1, session.Data, (seq - 1) * 7, 7)
+        session.NextPacket += 1
         Dim now = clock.ElapsedMilliseconds
-        If s.NextPacket > s.Packets Then
-            If Not s.Bam Then ob.Add(CmFrame(s, CM_EOM, s.Size And &HFF, s.Size >> 8, s.Packets, 255))
-            Dim m As New LongCANMsg(s.Size)
-            Array.Copy(s.Data, m.m_bData, s.Size)
-            m.m_dwID = (s.Priority << 26) Or (s.Pgn << 8) Or s.SA
-            If ((s.Pgn >> 8) And &HFF) < 240 Then m.m_dwID = m.m_dwID And Not &HFF00 Or (CInt(s.DA) << 8)
-            m.m_dblTime = frame.m_dblTime
-            m.m_Network = frame.m_Network
-            m.MyEString = s.Note
-            ob.Add(Sub() net.DeliverMessage(m))
-            Finish(s, TPSessionStatus.Completed, 0, ob)
-        ElseIf Not s.Bam AndAlso s.NextPacket > s.WindowEnd Then
-            SendCts(s, now, ob)
+        If session.NextPacket > session.Packets Then
+            If Not session.Bam Then outgoing.Add(CmFrame(session, CM_EOM, session.Size And &HFF, session.Size >> 8, session.Packets, 255))
+            Dim message As New LongCANMsg(session.Size)
+            Array.Copy(session.Data, message.m_bData, session.Size)
+            message.m_dwID = (session.Priority << 26) Or (session.Pgn << 8) Or session.SA
+            If ((session.Pgn >> 8) And &HFF) < 240 Then message.m_dwID = message.m_dwID And Not &HFF00 Or (CInt(session.DA) << 8)
+            message.m_dblTime = frame.m_dblTime
+            message.m_Network = frame.m_Network
+            message.MyEString = session.Note
+            outgoing.Add(Sub() net.DeliverMessage(message))
+            Finish(session, TPSessionStatus.Completed, 0, outgoing)
+        ElseIf Not session.Bam AndAlso session.NextPacket > session.WindowEnd Then
+            SendCts(session, now, outgoing)
         Else
-            SetDeadline(s, now + T1, ReasonT1)
+            SetDeadline(session, now + T1, ReasonT1)
         End If
     End Sub
 
-    Private Sub SendCts(ByVal s As Session, ByVal now As Long, ByVal ob As List(Of Action))
-        Dim n = Math.Min(s.MaxWindow, s.Packets - s.NextPacket + 1)
-        s.WindowEnd = s.NextPacket + n - 1
-        ob.Add(CmFrame(s, CM_CTS, n, s.NextPacket, 255, 255))
-        SetDeadline(s, now + T2, ReasonT2)
+    Private Sub SendCts(ByVal session As Session, ByVal now As Long, ByVal outgoing As List(Of Action))
+        Dim packetCount = Math.Min(session.MaxWindow, session.Packets - session.NextPacket + 1)
+        session.WindowEnd = session.NextPacket + packetCount - 1
+        outgoing.Add(CmFrame(session, CM_CTS, packetCount, session.NextPacket, 255, 255))
+        SetDeadline(session, now + T2, ReasonT2)
     End Sub
 
     ' Starts each queued send whose originator/destination pair has no session running.
-    Private Sub StartQueued(ByVal ob As List(Of Action))
-        For Each s In sessions.ToArray()
-            If Not s.Tx OrElse s.Started OrElse sessions.Exists(Function(x) x.Tx AndAlso x.Started AndAlso x.SA = s.SA AndAlso x.DA = s.DA) Then Continue For
-            s.Started = True
+    Private Sub StartQueued(ByVal outgoing As List(Of Action))
+        For Each session In sessions.ToArray()
+            If Not session.Tx OrElse session.Started OrElse sessions.Exists(Function(x) x.Tx AndAlso x.Started AndAlso x.SA = session.SA AndAlso x.DA = session.DA) Then Continue For
+            session.Started = True
             EnsureTimer()
             Dim now = clock.ElapsedMilliseconds
-            If s.Bam Then
-                ob.Add(CmFrame(s, CM_BAM, s.Size And &HFF, s.Size >> 8, s.Packets, 255))
-                s.NextSend = now + BamGap()
-                SendBamDue(s, now, ob)
+            If session.Bam Then
+                outgoing.Add(CmFrame(session, CM_BAM, session.Size And &HFF, session.Size >> 8, session.Packets, 255))
+                session.NextSend = now + BamGap()
+                SendBamDue(session, now, outgoing)
             Else
-                ob.Add(CmFrame(s, CM_RTS, s.Size And &HFF, s.Size >> 8, s.Packets, 255))
-                SetDeadline(s, now + T3, ReasonT3)
+                outgoing.Add(CmFrame(session, CM_RTS, session.Size And &HFF, session.Size >> 8, session.Packets, 255))
+                SetDeadline(session, now + T3, ReasonT3)
             End If
         Next
     End Sub
@@ -251,31 +251,31 @@ Partial Public Class TransportProtocol
         Return If(NetworkMgt.TpBamTimeOverrideProp, 0, BamMinGap)
     End Function
 
-    Private Sub SendBamDue(ByVal s As Session, ByVal now As Long, ByVal ob As List(Of Action))
-        Do While s.NextPacket <= s.Packets AndAlso now >= s.NextSend
-            ob.Add(DataFrame(s, s.NextPacket))
-            s.NextPacket += 1
-            s.NextSend = now + BamGap()
+    Private Sub SendBamDue(ByVal session As Session, ByVal now As Long, ByVal outgoing As List(Of Action))
+        Do While session.NextPacket <= session.Packets AndAlso now >= session.NextSend
+            outgoing.Add(DataFrame(session, session.NextPacket))
+            session.NextPacket += 1
+            session.NextSend = now + BamGap()
         Loop
-        If s.NextPacket > s.Packets Then Finish(s, TPSessionStatus.Completed, 0, ob)
+        If session.NextPacket > session.Packets Then Finish(session, TPSessionStatus.Completed, 0, outgoing)
     End Sub
 
-    Private Sub Abort(ByVal s As Session, ByVal reason As Integer, ByVal ob As List(Of Action))
-        If Not s.Bam Then ob.Add(CmFrame(s, CM_ABORT, If(reason > 255, ReasonTimeout, reason), 255, 255, 255))
-        Finish(s, TPSessionStatus.Cancelled, reason, ob)
+    Private Sub Abort(ByVal session As Session, ByVal reason As Integer, ByVal outgoing As List(Of Action))
+        If Not session.Bam Then outgoing.Add(CmFrame(session, CM_ABORT, If(reason > 255, ReasonTimeout, reason), 255, 255, 255))
+        Finish(session, TPSessionStatus.Cancelled, reason, outgoing)
     End Sub
 
-    Private Sub Finish(ByVal s As Session, ByVal status As TPSessionStatus, ByVal reason As Integer, ByVal ob As List(Of Action))
-        sessions.Remove(s)
-        Dim info As New tpMsg With {.destAddr = If(s.Tx, s.DA, s.SA), .pgn = s.Pgn, .abortReason = reason, .packetIndex = s.NextPacket}
-        Dim id = s.ID
-        ob.Add(Sub() RaiseEvent TPSessionComplete(info, id, status))
-        If s.Tx Then StartQueued(ob)
+    Private Sub Finish(ByVal session As Session, ByVal status As TPSessionStatus, ByVal reason As Integer, ByVal outgoing As List(Of Action))
+        sessions.Remove(session)
+        Dim info As New tpMsg With {.destAddr = If(session.Tx, session.DA, session.SA), .pgn = session.Pgn, .abortReason = reason, .packetIndex = session.NextPacket}
+        Dim id = session.ID
+        outgoing.Add(Sub() RaiseEvent TPSessionComplete(info, id, status))
+        If session.Tx Then StartQueued(outgoing)
     End Sub
 
-    Private Shared Sub SetDeadline(ByVal s As Session, ByVal deadline As Long, ByVal reason As Integer)
-        s.Deadline = deadline
-        s.TimeoutReason = reason
+    Private Shared Sub SetDeadline(ByVal session As Session, ByVal deadline As Long, ByVal reason As Integer)
+        session.Deadline = deadline
+        session.TimeoutReason = reason
     End Sub
 
     Private Function FindTx(ByVal own As Byte, ByVal partner As Byte) As Session
@@ -287,24 +287,24 @@ Partial Public Class TransportProtocol
     End Function
 
     ' A TP.CM frame from this node's side of the session.
-    Private Function CmFrame(ByVal s As Session, ByVal ctrl As Byte, ByVal b1 As Integer, ByVal b2 As Integer, ByVal b3 As Integer, ByVal b4 As Integer) As Action
-        Dim d() As Byte = {ctrl, CByte(b1 And &HFF), CByte(b2 And &HFF), CByte(b3 And &HFF), CByte(b4 And &HFF),
-                           CByte(s.Pgn And &HFF), CByte((s.Pgn >> 8) And &HFF), CByte((s.Pgn >> 16) And &HFF)}
-        Return MakeFrame(&HEC, If(s.Tx, s.DA, s.SA), If(s.Tx, s.SA, s.DA), d)
+    Private Function CmFrame(ByVal session As Session, ByVal ctrl As Byte, ByVal b1 As Integer, ByVal b2 As Integer, ByVal b3 As Integer, ByVal b4 As Integer) As Action
+        Dim data() As Byte = {ctrl, CByte(b1 And &HFF), CByte(b2 And &HFF), CByte(b3 And &HFF), CByte(b4 And &HFF),
+                           CByte(session.Pgn And &HFF), CByte((session.Pgn >> 8) And &HFF), CByte((session.Pgn >> 16) And &HFF)}
+        Return MakeFrame(&HEC, If(session.Tx, session.DA, session.SA), If(session.Tx, session.SA, session.DA), data)
     End Function
 
-    Private Function DataFrame(ByVal s As Session, ByVal packet As Integer) As Action
-        Dim d(7) As Byte
-        d(0) = CByte(packet)
-        Array.Copy(s.Data, (packet - 1) * 7, d, 1, 7)
-        Return MakeFrame(&HEB, s.DA, s.SA, d)
+    Private Function DataFrame(ByVal session As Session, ByVal packet As Integer) As Action
+        Dim data(7) As Byte
+        data(0) = CByte(packet)
+        Array.Copy(session.Data, (packet - 1) * 7, data, 1, 7)
+        Return MakeFrame(&HEB, session.DA, session.SA, data)
     End Function
 
-    Private Function MakeFrame(ByVal pf As Integer, ByVal da As Byte, ByVal sa As Byte, ByVal d() As Byte) As Action
-        Dim f As New LongCANMsg(8, d)
-        f.m_dwID = (7 << 26) Or (pf << 16) Or (CInt(da) << 8) Or sa
-        f.m_Network = net.Key
-        Return Sub() net.SendFrame(f)
+    Private Function MakeFrame(ByVal pf As Integer, ByVal da As Byte, ByVal sa As Byte, ByVal data() As Byte) As Action
+        Dim frame As New LongCANMsg(8, data)
+        frame.m_dwID = (7 << 26) Or (pf << 16) Or (CInt(da) << 8) Or sa
+        frame.m_Network = net.Key
+        Return Sub() net.SendFrame(frame)
     End Function
 
     Private Sub EnsureTimer()
@@ -321,20 +321,20 @@ Partial Public Class TransportProtocol
     Private Sub Tick(ByVal state As Object)
         If System.Threading.Interlocked.Exchange(timerBusy, 1) = 1 Then Return
         Try
-            Dim ob As New List(Of Action)
+            Dim outgoing As New List(Of Action)
             SyncLock lockObj
                 Dim now = clock.ElapsedMilliseconds
-                For Each s In sessions.ToArray()
-                    If Not sessions.Contains(s) Then Continue For
-                    If s.Tx AndAlso s.Bam AndAlso s.Started Then
-                        SendBamDue(s, now, ob)
-                    ElseIf s.Deadline > 0 AndAlso now >= s.Deadline Then
-                        Abort(s, s.TimeoutReason, ob)
+                For Each session In sessions.ToArray()
+                    If Not sessions.Contains(session) Then Continue For
+                    If session.Tx AndAlso session.Bam AndAlso session.Started Then
+                        SendBamDue(session, now, outgoing)
+                    ElseIf session.Deadline > 0 AndAlso now >= session.Deadline Then
+                        Abort(session, session.TimeoutReason, outgoing)
                     End If
                 Next
                 If sessions.Count = 0 Then StopTimer()
             End SyncLock
-            Flush(ob)
+            Flush(outgoing)
         Catch
         Finally
             timerBusy = 0
@@ -342,38 +342,38 @@ Partial Public Class TransportProtocol
     End Sub
 
     ' Sends frames, delivers messages and raises events in order, outside the lock.
-    Private Shared Sub Flush(ByVal ob As List(Of Action))
-        For Each a In ob
+    Private Shared Sub Flush(ByVal outgoing As List(Of Action))
+        For Each action In outgoing
             Try
-                a()
+                action()
             Catch
             End Try
         Next
     End Sub
 
-    Private Shared Function B(ByVal data() As Byte, ByVal i As Integer) As Integer
+    Private Shared Function GetByte(ByVal data() As Byte, ByVal i As Integer) As Integer
         If data Is Nothing OrElse i >= data.Length Then Return 0
         Return data(i)
     End Function
 
     Public Shared Function GetPGNFromTPCmdMsg(ByVal data() As Byte) As Integer
-        Return B(data, 5) Or (B(data, 6) << 8) Or (B(data, 7) << 16)
+        Return GetByte(data, 5) Or (GetByte(data, 6) << 8) Or (GetByte(data, 7) << 16)
     End Function
 
     Public Shared Function GetNextPacketFromTPCTSMsg(ByVal data() As Byte) As Integer
-        Return B(data, 2)
+        Return GetByte(data, 2)
     End Function
 
     Public Shared Function GetNumPacketsFromTPCTSMsg(ByVal data() As Byte) As Integer
-        Return B(data, 1)
+        Return GetByte(data, 1)
     End Function
 
     Public Shared Function GetTotalPacketsFromTPRTSMsg(ByVal data() As Byte) As Integer
-        Return B(data, 3)
+        Return GetByte(data, 3)
     End Function
 
     Public Shared Function GetTotalBytesFromTPRTSMsg(ByVal data() As Byte) As Integer
-        Return B(data, 1) Or (B(data, 2) << 8)
+        Return GetByte(data, 1) Or (GetByte(data, 2) << 8)
     End Function
 
     Private Shared ReadOnly abortTexts() As String = {"Not specified", "Already in one or more connection managed sessions",
@@ -382,9 +382,9 @@ Partial Public Class TransportProtocol
         "Duplicate sequence number", "Total message size is greater than 1785 bytes"}
 
     Public Shared Function GetAbortDescriptionFromTPCmdMsg(ByVal data() As Byte) As String
-        Dim r = B(data, 1)
-        If r >= 1 AndAlso r <= 9 Then Return abortTexts(r)
-        Return If(r = 255, abortTexts(0), "Reserved (" & r & ")")
+        Dim reason = GetByte(data, 1)
+        If reason >= 1 AndAlso reason <= 9 Then Return abortTexts(reason)
+        Return If(reason = 255, abortTexts(0), "Reserved (" & reason & ")")
     End Function
 
     Public Shared Function GetDetailedAbortDescriptionFromTP(ByVal reason As Integer) As String
