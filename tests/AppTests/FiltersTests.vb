@@ -201,7 +201,7 @@ Public Class FiltersTests : Inherits MainFormHarness
     <Fact>
     Public Sub BusUsageCountsMessagesPerSourceAndResets()
         Dim form As MainForm = ShowAdvanced()
-        ClickStatus(form, form.dgvHardwareConnection.Rows(0))
+        ConnectUdpRow(form, FreeUdpPort(), FreeUdpPort())
         Assert.True(WaitFor(Function() NetworkMgt.NetworkInfo(0) IsNot Nothing))
         form.tabControlAdvancedUser.SelectedTab = form.tabPageBusUsage
         form.btnReset.PerformClick()

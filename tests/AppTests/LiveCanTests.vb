@@ -34,6 +34,7 @@ Public Class LiveCanTests : Inherits MainFormHarness
     Public Overrides Sub Dispose()
         MyBase.Dispose()
         peer.Close()
+        Environment.SetEnvironmentVariable("USBCAN_BUS_PEER", Nothing)
         DropStackNetworks()
     End Sub
 
@@ -126,8 +127,8 @@ Public Class LiveCanTests : Inherits MainFormHarness
         Assert.Equal("Connected", form.StatusBarPanelText.Text)
         form.tabControlAdvancedUser.SelectedTab = form.tabPageRxMsgs
         PeerSends(&HCF00425, &HFF, &H7D, &H7D, &HE0, &H2E, &HFF, &HFF, &HFF)
-        Assert.True(WaitFor(Function() RxRows().Any(Function(r) r.StartsWith("2|Rx|F004h|FFh|25h|0CF00425|8|FF 7D 7D E0 2E FF FF FF|"))), String.Join(vbLf, RxRows()))
-        Assert.Contains(RxRows(), Function(r) r.StartsWith("2|Tx|EE00h|FFh|F9h|18EEFFF9|8|"))
+        Assert.True(WaitFor(Function() RxRows().Any(Function(r) r.StartsWith("0|Rx|F004h|FFh|25h|0CF00425|8|FF 7D 7D E0 2E FF FF FF|"))), String.Join(vbLf, RxRows()))
+        Assert.Contains(RxRows(), Function(r) r.StartsWith("0|Tx|EE00h|FFh|F9h|18EEFFF9|8|"))
         Assert.Empty(failures)
     End Sub
 
@@ -159,6 +160,8 @@ Public Class LiveCanTests : Inherits MainFormHarness
 
     <Fact>
     Public Sub AStatusEventForAnotherInterfaceKeepsTheUdpConnection()
+        ' The USB-CAN adapter's bus is a peer that nothing plays here.
+        Environment.SetEnvironmentVariable("USBCAN_BUS_PEER", FreeUdpPort() & ":" & FreeUdpPort())
         ShowAndConnect()
         Assert.True(WaitFor(Function() HeardFrames(&H18EEFFF9).Count = 1))
         form.menuItem500KBaud.PerformClick()
@@ -170,7 +173,7 @@ Public Class LiveCanTests : Inherits MainFormHarness
         Assert.Equal(1, HeardFrames(&H18EEFFF9).Count)
         PeerSends(&HCF00425, 4, 5)
         form.tabControlAdvancedUser.SelectedTab = form.tabPageRxMsgs
-        Assert.True(WaitFor(Function() RxRows().Any(Function(r) r.StartsWith("2|Rx|F004h|FFh|25h|0CF00425|2|04 05|"))))
+        Assert.True(WaitFor(Function() RxRows().Any(Function(r) r.StartsWith("1|Rx|F004h|FFh|25h|0CF00425|2|04 05|"))))
         Assert.Equal(3, answered.Count)
         Assert.Empty(failures)
     End Sub
@@ -179,7 +182,7 @@ Public Class LiveCanTests : Inherits MainFormHarness
     Public Sub ATransmitListItemIsSentOnceOrAtItsIntervalAndNotInSilentMode()
         ShowAndConnect()
         AddMessage("18FF5AF9", "11 22 33", "0", "once")
-        Assert.Equal({"2|18FF5AF9|3|11 22 33 |0|once"}, TxRows())
+        Assert.Equal({"0|18FF5AF9|3|11 22 33 |0|once"}, TxRows())
         form.txMsgListView.Items(0).Checked = True
         Assert.True(WaitFor(Function() HeardFrames(&H18FF5AF9).Count = 1))
         Pump(300)
@@ -266,7 +269,7 @@ Public Class LiveCanTests : Inherits MainFormHarness
         decl.comboChannel.SelectedItem = UdpRow(form).Cells("clmChNo").Value
         decl.btnAdd.PerformClick()
         Pump(200)
-        Assert.Equal({"2|18EF9000|10|A0 0A 05 00 FA 00 90 01 78 00 |0"}, TxRows())
+        Assert.Equal({"0|18EF9000|10|A0 0A 05 00 FA 00 90 01 78 00 |0"}, TxRows())
         form.txMsgListView.Items(0).Checked = True
         ' Ten bytes go by the transport protocol: a request to send to address 90h.
         Assert.True(WaitFor(Function() HeardFrames(&HEC9000, &HFFFF00).Count > 0))
@@ -360,6 +363,7 @@ Public Class LiveCanTests : Inherits MainFormHarness
 
     <Fact>
     Public Sub TheBasicWindowsConnectButtonConnectsAnAdapterAndDisconnectsIt()
+        Environment.SetEnvironmentVariable("USBCAN_BUS_PEER", FreeUdpPort() & ":" & FreeUdpPort())
         WriteSpecials("<Version>1")
         form = ShowMainForm()
         Dim basic As BasicGUI = Global.ZennoRio.My.MyProject.Forms.BasicGUI
@@ -375,8 +379,15 @@ Public Class LiveCanTests : Inherits MainFormHarness
     End Sub
 
     <Fact>
-    Public Sub TheAddressClaimAndSPNChangeWindowsSendWhatTheyBuild()
+    Public Sub TheTypedPreferredAddressIsKeptAndTheAddressClaimAndSPNChangeWindowsSendWhatTheyBuild()
         ShowAndConnect()
+        ' Device > Preferred Address: 0x90 and Enter in its box.
+        form.txtPreferredAddress.Text = "0x90"
+        GetType(Control).GetMethod("OnKeyPress", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(form.txtPreferredAddress.TextBox, {New KeyPressEventArgs(ChrW(13))})
+        Assert.Equal("0x90", form.txtPreferredAddress.Text)
+        Assert.Equal(&H90, CInt(RavenVBJ1939Stack.NetworkMgt.NetworkInfo(0).PreferredAddress))
+        Assert.Contains("Preferred Address = 0x90;", File.ReadAllLines(SettingsFolder & "\J1939Info.txt"))
+
         form.btnGenAddClaim.PerformClick()
         Dim claim As AddressClaim = Application.OpenForms.OfType(Of AddressClaim).Single()
         claim.txtSA.Text = "128"

@@ -125,18 +125,36 @@ Public Class CANInterfaceTests : Implements IClassFixture(Of CANInterfaceFixture
     End Sub
 
     <Theory>
-    <InlineData("0:0.0", 1)>
-    <InlineData("3:0.0", 2)>
-    Public Sub AdapterStandInsRegisterConnectAndEchoSentFrames(ByVal key As String, ByVal appHandle As Integer)
-        Assert.Contains(key, fixture.Found)
-        Assert.Equal(ChannelConnectionStatusEnum.CH_CONNECTED, can.ConnectToCANProbe(key, appHandle, BaudRateEnum._500kbps))
-        Assert.True(can.AnyHardwareRunning)
+    <InlineData("0:0.0", 1, "USBCAN_BUS_PEER", 34320)>
+    <InlineData("3:0.0", 2, "IXXAT_BUS_PEER", 34330)>
+    Public Sub AdapterStandInsReachTheBusPeerOfTheirSetting(ByVal key As String, ByVal appHandle As Integer, ByVal setting As String, ByVal adapterPort As Integer)
+        Assert.DoesNotContain(key, fixture.Found)
+        Environment.SetEnvironmentVariable(setting, adapterPort & ":" & (adapterPort + 1))
+        Using peer As New UdpClient(New IPEndPoint(IPAddress.Loopback, adapterPort + 1))
+            Try
+                can.CheckForCANProbes()
+                Assert.Contains(key, fixture.Found)
+                Assert.Equal(ChannelConnectionStatusEnum.CH_CONNECTED, can.ConnectToCANProbe(key, appHandle, BaudRateEnum._500kbps))
+                Assert.True(can.AnyHardwareRunning)
 
-        Assert.True(can.AddTxMsgToHwdQueue(Frame(&H18FECA00, appHandle, &H40, &HFF, &H64, 0, 3, 1, &HFF, &HFF)))
-        Dim echo = NextFrame(True)
-        Assert.Equal(&H18FECA00, echo.m_dwID)
-        Assert.Equal(8, echo.m_bDLC)
-        Assert.Equal(New Byte() {&H40, &HFF, &H64, 0, 3, 1, &HFF, &HFF}, echo.m_bData.Take(8).ToArray())
-        Assert.Equal(appHandle, echo.m_Network)
+                Assert.True(can.AddTxMsgToHwdQueue(Frame(&H18FECA00, appHandle, &H40, &HFF, &H64, 0, 3, 1, &HFF, &HFF)))
+                peer.Client.ReceiveTimeout = 5000
+                Dim sent = peer.Receive(Nothing)
+                Assert.Equal(New Byte() {0, &HCA, &HFE, &H18, 8, &H40, &HFF, &H64, 0, 3, 1, &HFF, &HFF}, sent.Take(13).ToArray())
+                Dim echo = NextFrame(True)
+                Assert.Equal(&H18FECA00, echo.m_dwID)
+                Assert.Equal(appHandle, echo.m_Network)
+
+                Dim datagram As Byte() = {&H25, &H4, &HF0, &HC, 3, 9, 8, 7, 0, &HDC, 5, 0, 0}
+                peer.Send(datagram, datagram.Length, New IPEndPoint(IPAddress.Loopback, adapterPort))
+                Dim received = NextFrame(False)
+                Assert.Equal(&HCF00425, received.m_dwID)
+                Assert.Equal(New Byte() {9, 8, 7}, received.m_bData.Take(received.m_bDLC).ToArray())
+                Assert.Equal(appHandle, received.m_Network)
+                Assert.Equal(ChannelConnectionStatusEnum.CH_NOT_CONNECTED, can.DisconnectFromCANProbe(key, appHandle))
+            Finally
+                Environment.SetEnvironmentVariable(setting, Nothing)
+            End Try
+        End Using
     End Sub
 End Class
