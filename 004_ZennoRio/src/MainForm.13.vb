@@ -29,7 +29,9 @@ Partial Public Class MainForm
             ' calls below have to fill them in before sending.
             Dim cmdMsg As New LongCANMsg(3, Nothing, LongCANMsg.IDTypeEnum.Extended) With {.m_bDLC = 3, .m_dwID = &H18EA0000}
             CANDef.SetDestAddress(cmdMsg, ecu.address)
-            CANDef.SetSourceAddress(cmdMsg, ecu.Parent.MyAddress)
+            ' The source address always comes from the first network's entry, whichever network
+            ' the selected unit is on.
+            CANDef.SetSourceAddress(cmdMsg, NetworkMgt.NetworkInfo(0).MyAddress)
             ' The menu item's Tag is packed low byte first into the three data bytes. For example,
             ' Tag 65226 (&HFECA) gives CA FE 00. A non-numeric Tag leaves the bytes as the
             ' constructor set them.
