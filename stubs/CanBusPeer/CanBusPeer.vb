@@ -5,8 +5,9 @@ Imports System.Net.Sockets
 Imports System.Threading
 
 ' Stands in for the rest of a CAN bus (other ECUs) beside the program's UDP and TCP CAN
-' interfaces (002 UDPClientCANClass, TCPClientCANClass), on loopback only. It prints each frame
-' the program sends and plays the frames of an input file; it holds no J1939 logic.
+' interfaces (002 UDPClientCANClass, TCPClientCANClass), or in udp mode beside the USB-CAN and
+' IXXAT stand-ins (their settings USBCAN_BUS_PEER, IXXAT_BUS_PEER), on loopback only. It prints
+' each frame the program sends and plays the frames of an input file; it holds no J1939 logic.
 '
 ' Usage: mono CanBusPeer.exe [udp|tcp] [-rx port] [-tx port] [file]
 '   udp: reads datagrams on 127.0.0.1:34201 (-rx) and sends them to 127.0.0.1:34200 (-tx).
