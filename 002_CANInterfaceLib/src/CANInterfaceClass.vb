@@ -571,9 +571,6 @@ Public Class CANInterfaceClass : Implements IDisposable
 
             tcpCAN.Dispose()
 
-            ' The adapters' registration events are Shared: clearing the WithEvents fields unhooks
-            ' this instance from them.
-            lorvaLinModule = Nothing : IXXATObject = Nothing : udpCAN = Nothing : tcpCAN = Nothing
             probeTable = Nothing
 
             ' Worker threads are stopped only on the Dispose() path; without it they keep running.

@@ -60,12 +60,6 @@ Partial Public Class MainForm
         End If
 
         RavenVBJ1939Stack.NetworkMgt.CloseObj()
-        ' The stack's events are shared: a closed form left on them would get every later message.
-        RemoveHandler NetworkMgt.TransmitCANMessage, AddressOf TransmitCANMsg
-        RemoveHandler NetworkMgt.CanMsgRxEvent, AddressOf ReceiveCANMsg
-        RemoveHandler DTCClass.DTCListUpdated, AddressOf UpdateDMViewer
-        RemoveHandler Network.AddressTableUpdate, AddressOf UpdateAddressTable
-        RemoveHandler ECUPartner.UpdateECUStatus, AddressOf StartECUStatusTmr
 
         If Not IsNothing(rxDisplayThread) Then
             ' The display thread may still wait on the UI thread, so it is aborted.

@@ -80,7 +80,7 @@ Public Class VciDevice
         data.CopyTo(d, 5)
         BitConverter.GetBytes(timeMs).CopyTo(d, 6 + data.Length)
         socket.Send(d, d.Length, peer)
-        Threading.ThreadPool.QueueUserWorkItem(Sub() RaiseEvent MessageReceived(channel, id, extended, copy, timeMs, True))
+        Threading.ThreadPool.QueueUserWorkItem(Sub() RaiseEvent MessageReceived(channel, id, extended, copy, CInt(clock.ElapsedMilliseconds), True))
         Return True
     End Function
 End Class

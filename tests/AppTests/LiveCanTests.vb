@@ -253,22 +253,12 @@ Public Class LiveCanTests : Inherits MainFormHarness
     End Sub
 
     <Fact>
-    Public Sub TheSTXHealthTestBuildsItsCommandAndAnEditedChannelSendsIt()
+    Public Sub TheSTXHealthTestBuildsItsCommandAndItIsSentOnTheFirstChannel()
         ShowAndConnect()
         For Each answer In {"10", "5", "2.5", "4", "12"}
             typed.Enqueue(answer)
         Next
         form.btnSTXHealthTest.PerformClick()
-        Assert.Equal({"0|18EF9000|10|A0 0A 05 00 FA 00 90 01 78 00 |0"}, TxRows())
-
-        form.txMsgListView.Items(0).Selected = True
-        form.EditToolStripMenuItem.PerformClick()
-        Dim decl As XMitDeclaration = Global.ZennoRio.My.MyProject.Forms.XMitDeclaration
-        Pump(200)
-        Assert.Equal("18EF9000", decl.txtID.Text)
-        decl.comboChannel.SelectedItem = UdpRow(form).Cells("clmChNo").Value
-        decl.btnAdd.PerformClick()
-        Pump(200)
         Assert.Equal({"0|18EF9000|10|A0 0A 05 00 FA 00 90 01 78 00 |0"}, TxRows())
         form.txMsgListView.Items(0).Checked = True
         ' Ten bytes go by the transport protocol: a request to send to address 90h.

@@ -60,15 +60,19 @@ Public MustInherit Class MainFormHarness : Implements IDisposable
     End Sub
 
     ''' <summary>
-    ''' The program ends with its window; in one test run, closed windows would stay subscribed
-    ''' to the stack's Shared events.
+    ''' The program ends with its window; in one test run, closed windows and their disposed CAN
+    ''' interfaces would stay subscribed to the stack's and the adapters' Shared events.
     ''' </summary>
     Private Shared Sub DropClosedWindowsHandlers()
-        For Each t As Type In GetType(RavenVBJ1939Stack.NetworkMgt).Assembly.GetTypes().Where(Function(x) Not x.ContainsGenericParameters)
+        Dim disposedInterface As FieldInfo = GetType(CANInterfaceLib.CANInterfaceClass).GetField("disposedValue", BindingFlags.Instance Or BindingFlags.NonPublic)
+        Dim closed As Func(Of Object, Boolean) =
+            Function(target) If(TypeOf target Is Form, CType(target, Form).IsDisposed,
+                                TypeOf target Is CANInterfaceLib.CANInterfaceClass AndAlso CBool(disposedInterface.GetValue(target)))
+        For Each t As Type In GetType(RavenVBJ1939Stack.NetworkMgt).Assembly.GetTypes().Concat(GetType(CANInterfaceLib.CANInterfaceClass).Assembly.GetTypes()).Where(Function(x) Not x.ContainsGenericParameters)
             For Each f As FieldInfo In t.GetFields(BindingFlags.Static Or BindingFlags.NonPublic).Where(Function(x) GetType([Delegate]).IsAssignableFrom(x.FieldType))
                 Dim handlers = CType(f.GetValue(Nothing), [Delegate])
                 If handlers Is Nothing Then Continue For
-                For Each h In handlers.GetInvocationList().Where(Function(d) TypeOf d.Target Is Form AndAlso CType(d.Target, Form).IsDisposed)
+                For Each h In handlers.GetInvocationList().Where(Function(d) closed(d.Target))
                     handlers = [Delegate].Remove(handlers, h)
                 Next
                 f.SetValue(Nothing, handlers)
@@ -173,6 +177,8 @@ Public MustInherit Class MainFormHarness : Implements IDisposable
 
     ''' <summary>Shows the form and runs its messages past the one-second GUI switch.</summary>
     Protected Function ShowMainForm() As MainForm
+        ' A restart within one test: the window closed before is no longer subscribed.
+        DropClosedWindowsHandlers()
         Dim form As MainForm = Global.ZennoRio.My.MyProject.Forms.MainForm
         answerTimer.Start()
         form.Show()

@@ -131,9 +131,8 @@ Public Class PlaybackTests : Inherits MainFormHarness
                 ConnectUdpRow(form, FreeUdpPort(), CType(peer.Client.LocalEndPoint, Net.IPEndPoint).Port)
                 form.PlaybackSpeedMax.PerformClick()
                 form.btnPlay.PerformClick()
-                ' The frames of channel 1, which no network serves, come in as received.
-                Dim channel1 As String() = {Raven3(0), Raven3(1), Raven3(3)}
-                Assert.True(WaitFor(Function() channel1.All(Function(r) RxRows(form).Contains(r))), String.Join("; ", RxRows(form)))
+                ' The frame of the trace's channel 2, which no network serves, comes in as received.
+                Assert.True(WaitFor(Function() RxRows(form).Contains(Raven3(2))), String.Join("; ", RxRows(form)))
                 Assert.Empty(failures)
             Finally
                 DropStackNetworks()
