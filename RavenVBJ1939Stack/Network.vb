@@ -238,7 +238,7 @@ Partial Public Class Network
         MyECUList = list
     End Sub
 
-    ''' <summary>Forgets every ECU, counter and TP session, then asks the bus for address claims again.</summary>
+    ''' <summary>Forgets every ECU, counter and TP session, then asks the bus for address claims again and sends this tool's own.</summary>
     Public Sub ResetNetwork()
         SyncLock tableLock
             MyAddressToECUPartnerTable = New Hashtable
@@ -248,6 +248,7 @@ Partial Public Class Network
         tp.Reset()
         RaiseEvent AddressTableUpdate()
         SendRequest(PGN_ADDRESS_CLAIMED, 255)
+        If claimStarted Then SendAddressClaim()
     End Sub
 #End Region
 

@@ -166,6 +166,15 @@ Public Class CoreTests
     End Sub
 
     <Fact>
+    Public Sub RefreshAsksForAddressClaimsAndSendsTheToolsOwn()
+        Dim net = NewNetwork(106)
+        NetworkMgt.StartAddressClaim(106)
+        Dim refresh = Sent(106, Sub() net.ResetNetwork())
+        Assert.Equal({&H18EAFFF9, &H18EEFFF9}, refresh.Select(Function(m) m.m_dwID))
+        Assert.Equal(BitConverter.GetBytes(net.MyName), refresh(1).m_bData.Take(8))
+    End Sub
+
+    <Fact>
     Public Sub TxMsgHandlerSendsACopyOnTheRightNetworkAndNeverThrows()
         NewNetwork(105)
         Dim msg = Frame(CByte(105), &H18EA2580, &HCB, &HFE, 0)
