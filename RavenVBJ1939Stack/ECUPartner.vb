@@ -75,7 +75,7 @@ Partial Public Class ECUPartner
         Select Case pgn
             Case PGN_SOFTWARE_ID
                 If length > 1 Then
-                    SoftwareID = textEncoding.GetString(msg.m_bData, 1, length - 1)
+                    SoftwareID = textEncoding.GetString(msg.m_bData, 1, length - 1).TrimEnd(ChrW(&HFF))
                     RaiseEvent UpdateECUStatus()
                 End If
             Case PGN_ECU_ID

@@ -74,7 +74,7 @@ Public Class CoreTests
         Assert.Equal(&H31234, Network.jGetSerialNo(ecu.name))
         Assert.Equal(2, Network.jGetIndGrp(ecu.name))
         Assert.Equal(1, Network.jGetArbCapBit(ecu.name))
-        Assert.Equal("ABC*", ecu.SoftwareID.Substring(0, 4))
+        Assert.Equal("ABC*", ecu.SoftwareID)
         Assert.False(CType(net1.MyAddressToECUPartnerTable(CByte(&H30)), ECUPartner).addressClaimed)
         Dim other = CType(net2.MyAddressToECUPartnerTable(CByte(&H25)), ECUPartner)
         Assert.Equal(33, Network.jGetManfCode(other.name))
