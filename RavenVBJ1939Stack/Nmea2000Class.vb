@@ -74,6 +74,7 @@ Partial Public Class Nmea2000Class
 
     Private Shared Sub Add(ByVal list As List(Of CANParse.ParsedSignalStruct), ByVal msg As LongCANMsg, ByVal name As String, ByVal value As Double, Optional ByVal units As String = "", Optional ByVal valueEnum As String = "")
         Dim p As New CANParse.ParsedSignalStruct
+        p.PGN = Hex(msg.GetPGN()) & "." & Hex(CANDef.GetSourceAddress(msg)).PadLeft(2, "0"c)
         p.signalName = name
         p.value = value
         p.units = units

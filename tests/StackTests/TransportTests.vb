@@ -228,6 +228,7 @@ Public Class TransportTests
             Assert.Equal(payload, m.m_bData.Take(43).ToArray())
             Dim fields As New List(Of CANParse.ParsedSignalStruct)
             Assert.True(Nmea2000Class.GetParsedDataFromPGN(fields, m))
+            Assert.All(fields, Sub(f) Assert.Equal("1F805.03", f.PGN))
             Assert.Equal(45.5, fields.First(Function(f) f.signalName = "Latitude").value, 9)
             Assert.Equal(-93.25, fields.First(Function(f) f.signalName = "Longitude").value, 9)
             Assert.Equal(11, fields.First(Function(f) f.signalName = "Number of SVs").value)
