@@ -138,6 +138,8 @@ Partial Public Class Network
         Dim isNew As Boolean = False
         If msg.m_idType = LongCANMsg.IDTypeEnum.Extended Then
             Dim sa As Byte = CByte(msg.m_dwID And &HFF)
+            ' The echo of a frame this tool sent from an address it does not hold is no ECU's.
+            If msg.m_TxMsg AndAlso sa <> MyAddress Then sa = NULL_ADDRESS
             Dim pgn As Integer = msg.GetPGN()
             If pgn = PGN_ADDRESS_CLAIMED AndAlso msg.m_bDLC >= 8 Then
                 Dim claimed As ULong = BytesToName(msg.m_bData)

@@ -47,6 +47,7 @@ Public Class CoreTests
         AddHandler NetworkMgt.CanMsgRxEvent, rx
         AddHandler Network.AddressTableUpdate, tu
         AddHandler ECUPartner.UpdateECUStatus, su
+        NetworkMgt.StartAddressClaim(102)
         Try
             ' The adapter's key may come back as another numeric type.
             Assert.True(NetworkMgt.AddReceiveMessage(Frame(CByte(101), &H18EEFF25, NameBytes(151, 130, &H31234, 1)), Nothing))
@@ -172,6 +173,16 @@ Public Class CoreTests
         Dim refresh = Sent(106, Sub() net.ResetNetwork())
         Assert.Equal({&H18EAFFF9, &H18EEFFF9}, refresh.Select(Function(m) m.m_dwID))
         Assert.Equal(BitConverter.GetBytes(net.MyName), refresh(1).m_bData.Take(8))
+    End Sub
+
+    <Fact>
+    Public Sub EchoFromAnAddressTheToolDoesNotHoldAddsNoEcu()
+        Dim net = NewNetwork(107)
+        NetworkMgt.StartAddressClaim(107)
+        ' A commanded-address BAM sent from source address 0, as the program builds it.
+        NetworkMgt.AddReceiveMessage(New LongCANMsg(8, {32, 9, 0, 2, 255, &HD8, &HFE, 0}) With {.m_dwID = &H1CECFF00, .m_Network = 107, .m_TxMsg = True}, Nothing)
+        WaitUntil(Function() net.MyMsgCount = 1)
+        Assert.Empty(net.MyECUList)
     End Sub
 
     <Fact>
