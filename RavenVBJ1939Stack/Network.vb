@@ -79,7 +79,7 @@ Partial Public Class Network
 #Region "Address claim (J1939-81)"
     ''' <summary>Claims PreferredAddress (when J1939 addressing is on) and asks every ECU for its claim.</summary>
     Friend Sub StartAddressClaim()
-        MyAddress = PreferredAddress
+        MoveTo(PreferredAddress)
         claimStarted = UseJ1939AddressClaim
         If claimStarted Then SendAddressClaim()
         SendRequest(PGN_ADDRESS_CLAIMED, 255)
@@ -98,13 +98,13 @@ Partial Public Class Network
         If jGetArbCapBit(MyName) = 1 Then
             For a As Integer = ArbAddressLow To ArbAddressHigh
                 If a <> lost AndAlso Not AddressInUse(CByte(a)) Then
-                    MyAddress = CByte(a)
+                    MoveTo(CByte(a))
                     SendAddressClaim()
                     Return False
                 End If
             Next
         End If
-        MyAddress = NULL_ADDRESS
+        MoveTo(NULL_ADDRESS)
         SendAddressClaim()
         Return False
     End Function
@@ -113,6 +113,15 @@ Partial Public Class Network
         Dim ecu As ECUPartner = GetECU(address)
         Return ecu IsNot Nothing AndAlso ecu.status <> ECUPartner.ECUStatus.Self
     End Function
+
+    ''' <summary>Takes this tool to another address (NULL_ADDRESS: none) and drops the Self row of the one it leaves.</summary>
+    Private Sub MoveTo(ByVal address As Byte)
+        SyncLock tableLock
+            Dim old As ECUPartner = GetECU(MyAddress)
+            If address <> MyAddress AndAlso old IsNot Nothing AndAlso old.status = ECUPartner.ECUStatus.Self Then PutECU(MyAddress, Nothing, old)
+            MyAddress = address
+        End SyncLock
+    End Sub
 
     ''' <summary>Answers a Request addressed to this tool or global: Address Claimed, else NACK when addressed to us.</summary>
     Private Sub AnswerRequest(ByVal msg As LongCANMsg)

@@ -186,6 +186,24 @@ Public Class CoreTests
     End Sub
 
     <Fact>
+    Public Sub TheToolsOldAddressLeavesTheTableWhenItMoves()
+        Dim net = NewNetwork(108)
+        NetworkMgt.StartAddressClaim(108)
+        Dim ownClaim = Function(sa As Integer) New LongCANMsg(8, BitConverter.GetBytes(net.MyName)) With {.m_dwID = &H18EEFF00 Or sa, .m_Network = 108, .m_TxMsg = True}
+        NetworkMgt.AddReceiveMessage(ownClaim(&HF9), Nothing)
+        ' Lost to a lower NAME, the tool moves to 0x80; the echo of its claim at 0xF9, come late, changes nothing.
+        NetworkMgt.AddReceiveMessage(Frame(108, &H18EEFFF9, NameBytes(0, 1, 1, 0)), Nothing)
+        NetworkMgt.AddReceiveMessage(ownClaim(&HF9), Nothing)
+        NetworkMgt.AddReceiveMessage(ownClaim(&H80), Nothing)
+        WaitUntil(Function() net.MyMsgCount = 4)
+        Assert.Equal({CByte(&H80), CByte(&HF9)}, net.MyAddressToECUPartnerTable.Keys.Cast(Of Byte).OrderBy(Function(b) b))
+        Assert.Equal(1, Network.jGetSerialNo(CType(net.MyAddressToECUPartnerTable(CByte(&HF9)), ECUPartner).name))
+        ' Claiming its preferred address again drops the row of 0x80.
+        NetworkMgt.StartAddressClaim(108)
+        Assert.False(net.MyAddressToECUPartnerTable.ContainsKey(CByte(&H80)))
+    End Sub
+
+    <Fact>
     Public Sub TxMsgHandlerSendsACopyOnTheRightNetworkAndNeverThrows()
         NewNetwork(105)
         Dim msg = Frame(CByte(105), &H18EA2580, &HCB, &HFE, 0)
