@@ -130,31 +130,69 @@ Partial Public Class ECUProgrammingClass
     End Sub
 
     ''' <summary>
-    ''' The ECU list rules of the file's configuration table for the columns the stack can
-    ''' compute: "ECU P/N" (from the ECU ID) and "ID" (low 16 bits of the NAME's identity number).
-    ''' Each entry is an exact value or an inclusive "low-high" range; every listed column must match.
+    ''' The ECU list's rule for the file's configuration table (ISONodeListMod.CheckProgramECUCompatibility),
+    ''' whose keys are column headers of the list: the text each listed column shows for the ECU must
+    ''' match an entry of its comma list, an exact text or an inclusive numeric "low-high" range.
     ''' </summary>
     Friend Shared Function MatchesConfig(ByVal ecu As ECUPartner, ByVal table As Hashtable) As Boolean
         If table Is Nothing OrElse table.Count = 0 Then Return False
-        Dim partNumber As String = "N/A"
-        If Not String.IsNullOrEmpty(ecu.ECUID) Then
-            partNumber = ecu.ECUID.Split("*"c)(0).Split(","c)(0)
-            If partNumber.StartsWith("P") Then partNumber = partNumber.Substring(1)
-        End If
-        Dim values As New Dictionary(Of String, String) From {
-            {"ECU P/N", partNumber},
-            {"ID", CStr(CULng(Network.jGetSerialNo(ecu.name)) And 65535UL)}}
-        For Each kv As KeyValuePair(Of String, String) In values
-            If table.ContainsKey(kv.Key) AndAlso Not MatchesList(CStr(table(kv.Key)), kv.Value) Then Return False
+        For Each kv As KeyValuePair(Of String, String) In ListRow(ecu)
+            If table.ContainsKey(kv.Key) AndAlso Not MatchesList(CStr(table(kv.Key)), kv.Value, kv.Key = "ECU P/N") Then Return False
         Next
         Return True
     End Function
 
-    Private Shared Function MatchesList(ByVal list As String, ByVal value As String) As Boolean
+    ''' <summary>The ECU's row of the ECU list (ISONodeListMod.UpdateAddressTable): column header to text.</summary>
+    Private Shared Function ListRow(ByVal ecu As ECUPartner) As Dictionary(Of String, String)
+        Dim row As New Dictionary(Of String, String) From {{"Address", Hex(ecu.address).PadLeft(2)}}
+        Dim n As ULong = ecu.name
+        Dim headers() As String = {"Manufacturer", "Function", "Product Family", "ID", "Industry Group", "Function Instance", "Vehicle System", "Vehicle System Instance", "ECU Instance"}
+        Dim fields() As Integer = {Network.jGetManfCode(n), Network.jGetFuncCode(n), (Network.jGetSerialNo(n) >> 16) And 31, Network.jGetSerialNo(n) And 65535,
+            Network.jGetIndGrp(n), Network.jGetFuncInst(n), Network.jGetVehSyst(n), Network.jGetVehSystInst(n), Network.jGetECUInst(n)}
+        For i As Integer = 0 To headers.Length - 1
+            row(headers(i)) = If(ecu.addressClaimed, CStr(fields(i)), "N/A")
+        Next
+        AddSoftwareFields(row, ecu.SoftwareID, "APP", "Software P/N", "Software Version")
+        AddSoftwareFields(row, ecu.SoftwareID, "BLD", "Boot P/N", "Boot Version")
+        row("ECU P/N") = "N/A"
+        row("ECU Rev") = "N/A"
+        If Not String.IsNullOrEmpty(ecu.ECUID) Then
+            ' "P<pn>,<rev>*<id>*...": the ID after the first "*" replaces the NAME's.
+            Dim segments() As String = ecu.ECUID.Split("*"c)
+            Dim parts() As String = segments(0).Split(","c)
+            row("ECU P/N") = If(parts(0).StartsWith("P"), parts(0).Substring(1), parts(0))
+            If parts.Length > 1 Then row("ECU Rev") = parts(1)
+            If segments.Length > 1 Then row("ID") = segments(1).Split(","c)(0)
+        End If
+        row("ECU Description") = ecu.MyDescription
+        row("Status") = ecu.GetECUStatus()
+        Return row
+    End Function
+
+    ''' <summary>P/N and version of the software ID's "&lt;tag&gt;,P&lt;pn&gt;,&lt;version&gt;*" segment, else N/A.</summary>
+    Private Shared Sub AddSoftwareFields(ByVal row As Dictionary(Of String, String), ByVal softwareID As String, ByVal tag As String, ByVal pnHeader As String, ByVal versionHeader As String)
+        row(pnHeader) = "N/A"
+        row(versionHeader) = "N/A"
+        If String.IsNullOrEmpty(softwareID) OrElse Not softwareID.Contains(tag) Then Return
+        Dim segment As String = softwareID.Substring(softwareID.IndexOf(tag))
+        If Not segment.Contains("*") Then Return
+        Dim parts() As String = segment.Remove(segment.IndexOf("*")).Split(","c)
+        If parts.Length > 1 Then row(pnHeader) = If(parts(1).StartsWith("P"), parts(1).Substring(1), parts(1))
+        If parts.Length > 2 Then row(versionHeader) = parts(2)
+    End Sub
+
+    ''' <summary>
+    ''' An entry matches its exact text or, as "low-high", a number in range; an "ECU P/N" over 32
+    ''' characters matches an entry of 32 or more only when both begin with 32 Chr(255) characters.
+    ''' </summary>
+    Private Shared Function MatchesList(ByVal list As String, ByVal value As String, ByVal partNumber As Boolean) As Boolean
+        Dim padding As New String(Chr(255), 32)
         For Each entry As String In list.Split(","c)
             Dim bounds() As String = entry.Split("-"c)
-            If bounds.Length = 2 AndAlso IsNumeric(bounds(0)) AndAlso IsNumeric(bounds(1)) AndAlso IsNumeric(value) Then
-                If CULng(value) >= CULng(bounds(0)) AndAlso CULng(value) <= CULng(bounds(1)) Then Return True
+            If partNumber AndAlso value.Length > 32 AndAlso entry.Length >= 32 Then
+                If value.Substring(0, 32) = padding AndAlso entry.Substring(0, 32) = padding Then Return True
+            ElseIf bounds.Length > 1 Then
+                If IsNumeric(bounds(0)) AndAlso IsNumeric(bounds(1)) AndAlso IsNumeric(value) AndAlso CULng(value) >= CULng(bounds(0)) AndAlso CULng(value) <= CULng(bounds(1)) Then Return True
             ElseIf entry = value Then
                 Return True
             End If

@@ -352,4 +352,26 @@ Public Class MemAccessTests
             Assert.Equal({6, 4, 0, 4, 0, 4, 2, 4, 2, 4, 7, 4}, sim.SentDM14().Select(Function(d) MemAccess.GetDM14Command(d)))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub ProgramAllTakesTheEcusTheListMarksForEveryKey()
+        Using sim As New SimECU(506)
+            NetworkMgt.DisplaySuccessMsgBox = False
+            Dim reports As New List(Of String)
+            Dim handler As GlobalECUProgramming.ProgrammingStatusEventHandler =
+                Sub(text, complete, total, state)
+                    SyncLock reports : reports.Add(text) : End SyncLock
+                End Sub
+            AddHandler GlobalECUProgramming.ProgrammingStatus, handler
+            Dim image As HexFileInfoClass = SmallImage()
+            ' The ECU's row in the list: address "25", manufacturer 0, ID 1.
+            image.configStringToDataTable = New Hashtable From {{"Manufacturer", "151"}, {"ID", "0-65535"}}
+            Assert.True(sim.Net.globalECUProgrammer.StartGlobalJ1939Update(image))
+            Assert.Equal("No ECU on the network matches the file", reports.Single())
+            image.configStringToDataTable = New Hashtable From {{"Address", "25"}, {"Manufacturer", "151,0"}, {"ID", "0-65535"}}
+            Assert.True(sim.Net.globalECUProgrammer.StartGlobalJ1939Update(image))
+            WaitUntil(Function() reports.Contains("Programmed 1 of 1 ECUs"), 5000)
+            RemoveHandler GlobalECUProgramming.ProgrammingStatus, handler
+        End Using
+    End Sub
 End Class
