@@ -47,6 +47,7 @@ Public Class CoreTests
         AddHandler NetworkMgt.CanMsgRxEvent, rx
         AddHandler Network.AddressTableUpdate, tu
         AddHandler ECUPartner.UpdateECUStatus, su
+        NetworkMgt.StartAddressClaim(102)
         Try
             ' The adapter's key may come back as another numeric type.
             Assert.True(NetworkMgt.AddReceiveMessage(Frame(CByte(101), &H18EEFF25, NameBytes(151, 130, &H31234, 1)), Nothing))
@@ -74,7 +75,7 @@ Public Class CoreTests
         Assert.Equal(&H31234, Network.jGetSerialNo(ecu.name))
         Assert.Equal(2, Network.jGetIndGrp(ecu.name))
         Assert.Equal(1, Network.jGetArbCapBit(ecu.name))
-        Assert.Equal("ABC*", ecu.SoftwareID.Substring(0, 4))
+        Assert.Equal("ABC*", ecu.SoftwareID)
         Assert.False(CType(net1.MyAddressToECUPartnerTable(CByte(&H30)), ECUPartner).addressClaimed)
         Dim other = CType(net2.MyAddressToECUPartnerTable(CByte(&H25)), ECUPartner)
         Assert.Equal(33, Network.jGetManfCode(other.name))
@@ -163,6 +164,43 @@ Public Class CoreTests
                                    WaitUntil(Function() net.MyAddressToECUPartnerTable.ContainsKey(CByte(&H33)))
                                End Sub)
         Assert.Equal(&H18EEFFFE, answer.Single().m_dwID)
+    End Sub
+
+    <Fact>
+    Public Sub RefreshAsksForAddressClaimsAndSendsTheToolsOwn()
+        Dim net = NewNetwork(106)
+        NetworkMgt.StartAddressClaim(106)
+        Dim refresh = Sent(106, Sub() net.ResetNetwork())
+        Assert.Equal({&H18EAFFF9, &H18EEFFF9}, refresh.Select(Function(m) m.m_dwID))
+        Assert.Equal(BitConverter.GetBytes(net.MyName), refresh(1).m_bData.Take(8))
+    End Sub
+
+    <Fact>
+    Public Sub EchoFromAnAddressTheToolDoesNotHoldAddsNoEcu()
+        Dim net = NewNetwork(107)
+        NetworkMgt.StartAddressClaim(107)
+        ' A commanded-address BAM sent from source address 0, as the program builds it.
+        NetworkMgt.AddReceiveMessage(New LongCANMsg(8, {32, 9, 0, 2, 255, &HD8, &HFE, 0}) With {.m_dwID = &H1CECFF00, .m_Network = 107, .m_TxMsg = True}, Nothing)
+        WaitUntil(Function() net.MyMsgCount = 1)
+        Assert.Empty(net.MyECUList)
+    End Sub
+
+    <Fact>
+    Public Sub TheToolsOldAddressLeavesTheTableWhenItMoves()
+        Dim net = NewNetwork(108)
+        NetworkMgt.StartAddressClaim(108)
+        Dim ownClaim = Function(sa As Integer) New LongCANMsg(8, BitConverter.GetBytes(net.MyName)) With {.m_dwID = &H18EEFF00 Or sa, .m_Network = 108, .m_TxMsg = True}
+        NetworkMgt.AddReceiveMessage(ownClaim(&HF9), Nothing)
+        ' Lost to a lower NAME, the tool moves to 0x80; the echo of its claim at 0xF9, come late, changes nothing.
+        NetworkMgt.AddReceiveMessage(Frame(108, &H18EEFFF9, NameBytes(0, 1, 1, 0)), Nothing)
+        NetworkMgt.AddReceiveMessage(ownClaim(&HF9), Nothing)
+        NetworkMgt.AddReceiveMessage(ownClaim(&H80), Nothing)
+        WaitUntil(Function() net.MyMsgCount = 4)
+        Assert.Equal({CByte(&H80), CByte(&HF9)}, net.MyAddressToECUPartnerTable.Keys.Cast(Of Byte).OrderBy(Function(b) b))
+        Assert.Equal(1, Network.jGetSerialNo(CType(net.MyAddressToECUPartnerTable(CByte(&HF9)), ECUPartner).name))
+        ' Claiming its preferred address again drops the row of 0x80.
+        NetworkMgt.StartAddressClaim(108)
+        Assert.False(net.MyAddressToECUPartnerTable.ContainsKey(CByte(&H80)))
     End Sub
 
     <Fact>
