@@ -1,16 +1,13 @@
 Imports LongCanMsgLib
 
 ''' <summary>
-''' Names and field decoding of the NMEA 2000 GNSS PGNs, the fallback of the program's decoder.
+''' Name and field decoding of the NMEA 2000 GNSS position PGN (129029), the fallback of the program's decoder.
 ''' </summary>
 Partial Public Class Nmea2000Class
 
     Private Shared ReadOnly log As New FastPacketProtocol.DebugLog
 
-    Private Shared ReadOnly pgnNames As New Dictionary(Of Integer, String) From {
-        {126992, "System Time"}, {126993, "Heartbeat"}, {127250, "Vessel Heading"},
-        {129025, "Position, Rapid Update"}, {129026, "COG & SOG, Rapid Update"},
-        {129029, "GNSS Position Data"}, {129539, "GNSS DOPs"}, {129540, "GNSS Sats in View"}}
+    Private Shared ReadOnly pgnNames As New Dictionary(Of Integer, String) From {{129029, "GNSS Position Data"}}
 
     Private Shared ReadOnly gnssTypes() As String = {"GPS", "GLONASS", "GPS+GLONASS", "GPS+SBAS/WAAS",
         "GPS+SBAS/WAAS+GLONASS", "Chayka", "Integrated", "Surveyed", "Galileo"}
@@ -32,16 +29,6 @@ Partial Public Class Nmea2000Class
     Public Shared Function GetParsedDataFromPGN(ByRef list As List(Of CANParse.ParsedSignalStruct), ByVal msg As LongCANMsg) As Boolean
         Dim d = msg.m_bData
         Select Case msg.GetPGN()
-            Case 129025
-                If msg.m_bDLC < 8 Then Return False
-                Add(list, msg, "Latitude", BitConverter.ToInt32(d, 0) * 0.0000001, "deg")
-                Add(list, msg, "Longitude", BitConverter.ToInt32(d, 4) * 0.0000001, "deg")
-            Case 129026
-                If msg.m_bDLC < 6 Then Return False
-                Add(list, msg, "SID", d(0))
-                Add(list, msg, "COG Reference", d(1) And 3, "", If((d(1) And 3) = 0, "True", If((d(1) And 3) = 1, "Magnetic", "")))
-                Add(list, msg, "COG", BitConverter.ToUInt16(d, 2) * 0.0001 * 180 / Math.PI, "deg")
-                Add(list, msg, "SOG", BitConverter.ToUInt16(d, 4) * 0.01, "m/s")
             Case 129029
                 If msg.m_bDLC < 43 Then Return False
                 Dim days = BitConverter.ToUInt16(d, 1)

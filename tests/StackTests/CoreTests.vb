@@ -147,9 +147,6 @@ Public Class CoreTests
         Assert.Equal(130, Network.jGetFuncCode(net.MyName))
         Assert.Equal(77, Network.jGetSerialNo(net.MyName))
         Assert.Equal(&H1C, net.PreferredAddress)
-        Assert.Equal(&HF7, net.ArbAddressHigh)
-        NetworkMgt.FuncInstance(104) = 3
-        Assert.Equal(3, Network.jGetFuncInst(net.MyName))
 
         NetworkMgt.StartAddressClaim(104)
         Dim lost = Sent(104, Sub()

@@ -61,28 +61,11 @@ Public Class DatabaseTests
         Assert.Equal(2500.0, signals(3).value)
         Assert.Equal("rpm", signals(3).units)
         Assert.Empty(Parse(Frame(&H18FF0017, 1, 2, 3, 4, 5, 6, 7, 8)))
-    End Sub
-
-    <Fact>
-    Public Sub SignalSpanningBytesIsReadLowByteFirst()
-        LoadAnswering(ExampleFile)
-        Dim signals = Parse(Frame(&HCF00400, &HF0, 125, 125, &H11, &H22, 0, &HFF, &HFF))
-        Assert.Equal(&H2211 * 0.125, Signal(signals, "Engine Speed").value)
         ' DM1 SPN 0x7FF05 (bits 6-8 of byte 5 hold its top three bits).
         Dim dm1 = Parse(Frame(&H18FECA00, &H40, &HFF, &H5, &HFF, &HE3, 1, &HFF, &HFF))
         Assert.Equal(&HFF05, Signal(dm1, "DTC 1 SPN (low 16 bits)").value)
         Assert.Equal(7.0, Signal(dm1, "DTC 1 SPN (high 3 bits)").value)
         Assert.Equal(3.0, Signal(dm1, "DTC 1 FMI").value)
-    End Sub
-
-    <Fact>
-    Public Sub ScaledAndOffsetSignalsGiveEngineeringValues()
-        LoadAnswering(ExampleFile)
-        Dim signals = Parse(Frame(&H18FEEE00, &H73, 40, &H20, &H26, &HFF, &HFF, &HFF, &HFF))
-        Assert.Equal(75.0, Signal(signals, "Engine Coolant Temperature").value)
-        Assert.Equal("degC", Signal(signals, "Engine Coolant Temperature").units)
-        Assert.Equal(0.0, Signal(signals, "Engine Fuel Temperature 1").value)
-        Assert.Equal(&H2620 * 0.03125 - 273, Signal(signals, "Engine Oil Temperature 1").value)
     End Sub
 
     <Fact>

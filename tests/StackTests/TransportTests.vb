@@ -88,12 +88,13 @@ Public Class TransportTests
 
     <Fact>
     Public Sub BamPacketsOutsideTheTimingRuleAreFlagged()
+        NetworkMgt.TpBamTimeOverrideProp = False
         Using bus As New Bus(302)
             bus.Feed(&H1CECFF32, 0, 32, 9, 0, 2, 255, &HDA, &HFE, 0)
             bus.Feed(&H1CEBFF32, 0.06, 1, 1, 2, 3, 4, 5, 6, 7)
             bus.Feed(&H1CEBFF32, 0.061, 2, 8, 9, 255, 255, 255, 255, 255)
             WaitUntil(Function() bus.Received.Count = 1)
-            Assert.Equal(NetworkMgt.TpBamTimeOverrideProp, bus.Received(0).MyEString = "")
+            Assert.Equal("BAM packet 2 came 1 ms after the previous frame (50-200 ms). ", bus.Received(0).MyEString)
         End Using
     End Sub
 
