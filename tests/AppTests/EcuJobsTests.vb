@@ -354,8 +354,8 @@ Public Class EcuJobsTests : Inherits MainFormHarness
         Assert.Empty(failures)
     End Sub
 
-    <Fact>
-    Public Sub AnAutomationScriptRunsOnTheEcuToItsEndAndRunsAgain()
+    ''' <summary>The full window connected to the ECU, whose memory holds 01 02 03 04 at 2000h.</summary>
+    Private Function ShowWithScriptEcu() As MainForm
         WriteSpecials("<Version>1", "Advanced")
         Dim form As MainForm = ShowMainForm()
         Dim memory As New EcuMemory
@@ -364,15 +364,26 @@ Public Class EcuJobsTests : Inherits MainFormHarness
         Next
         Connect(form, Nothing, memory)
         Assert.True(WaitFor(Function() EcuRow(form) IsNot Nothing), "no row for the ECU")
+        Return form
+    End Function
+
+    ''' <summary>Runs the script file on the ECU's row, as Run Script of its menu does.</summary>
+    Private Sub RunScriptOnTheEcu(ByVal form As MainForm, ByVal script As String)
+        ClickRow(EcuRow(form))
+        dialogPaths.Enqueue(Path.GetFullPath(script))
+        form.RunScriptToolStripMenuItem.PerformClick()
+    End Sub
+
+    <Fact>
+    Public Sub AnAutomationScriptRunsOnTheEcuToItsEndAndRunsAgain()
+        Dim form As MainForm = ShowWithScriptEcu()
         Dim channel As String = CStr(form.dgvHardwareConnection.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("clmStatus").Value) = "Connected").Cells("clmChNo").Value)
         File.WriteAllLines("script.txt", {"a script for the ECU at 25", "<RunScript>", "<Version>1.0.0.0",
                                           "<Log SaveAs Prompt>C:\JohnAlyzer User Data\auto.txt", "<Log Start>",
                                           "<TxMsgDef>" & channel & ",18EA25F9,3,DA,FE,00", "<Sleep>100",
                                           "<MemDirectReadRequest>""C:\JohnAlyzer User Data\dump_:TAG_ID_NUM_BASE:.hex"" {0x2000, 4}"})
 
-        ClickRow(EcuRow(form))
-        dialogPaths.Enqueue(Path.GetFullPath("script.txt"))
-        form.RunScriptToolStripMenuItem.PerformClick()
+        RunScriptOnTheEcu(form, "script.txt")
         Assert.True(WaitFor(Function() answered.Where(Function(a) a.StartsWith("Run Script")).Count() = 2), "the script did not report its end twice: " & String.Join("; ", answered))
         Assert.NotEmpty(peer.SentFrames(&H18EA25F9, -1, &HDA, &HFE, &H0))
         Assert.Equal({":020000040000FA", ":0420000001020304D2", ":00000001FF"}, File.ReadAllLines(SettingsFolder & "\dump_9029.hex"))
@@ -391,19 +402,10 @@ Public Class EcuJobsTests : Inherits MainFormHarness
 
     <Fact>
     Public Sub AScriptsMemoryReadInAnOnRxMsgBlockRunsWhenItsMessageArrives()
-        WriteSpecials("<Version>1", "Advanced")
-        Dim form As MainForm = ShowMainForm()
-        Dim memory As New EcuMemory
-        For i As Integer = 0 To 3
-            memory.Memory(&H2000 + i) = CByte(i + 1)
-        Next
-        Connect(form, Nothing, memory)
-        Assert.True(WaitFor(Function() EcuRow(form) IsNot Nothing), "no row for the ECU")
+        Dim form As MainForm = ShowWithScriptEcu()
         File.WriteAllLines("script.txt", {"<RunScript>", "<Version>1.0.0.0", "<OnRxMsg>X,18FF77XX,X",
                                           "<EvtMemDirectReadRequest>""C:\JohnAlyzer User Data\event.hex"" {0x2000, 4}", "<EndOnRxMsg>"})
-        ClickRow(EcuRow(form))
-        dialogPaths.Enqueue(Path.GetFullPath("script.txt"))
-        form.RunScriptToolStripMenuItem.PerformClick()
+        RunScriptOnTheEcu(form, "script.txt")
         Pump(1500)
         Assert.Empty(peer.SentFrames(&HD92500, &HFFFF00))
 
