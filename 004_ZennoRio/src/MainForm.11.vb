@@ -330,13 +330,11 @@ Partial Public Class MainForm
         ' CAN message list view box we want to update the display
         If (rxListPaused = False) And (IsNothing(CanMsgListView) = False) And ((tabControlAdvancedUser.SelectedTab Is tabPageRxMsgs) Or (rxMsgsWindowConfig.floating)) Then
             If (CanMsgListView.Items.Count > 0) AndAlso CanMsgListView.Visible = True Then
-                ' The list is held in BeginUpdate between ticks, so rows added by the receive path
-                ' are painted in one batch here. The list then scrolls to the newest row and is
-                ' frozen again.
+                ' Rows added by the receive path are painted here, and the list scrolls to the
+                ' newest row.
                 CanMsgListView.EndUpdate()
                 CanMsgListView.Update()
                 CanMsgListView.EnsureVisible(CanMsgListView.Items.Count - 1)
-                CanMsgListView.BeginUpdate()
             End If
         End If
         ' If the list is greater than the program defaults then clear it

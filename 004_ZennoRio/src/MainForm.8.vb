@@ -15,8 +15,8 @@ Partial Public Class MainForm
     ''' structural error. Any other version, including 0, loads no scripts.
     ''' </summary>
     Private Function DecodeTxMesssageScriptFile(ByVal fileName As String) As Boolean
-        ' The folder is the part of the path before the last backslash.
-        Dim folderName As String = fileName.Substring(0, fileName.LastIndexOf("\"))
+        ' The folder is the part of the path before the last backslash or slash.
+        Dim folderName As String = fileName.Substring(0, fileName.LastIndexOfAny("\/".ToCharArray()))
 
         ' Does the folder exist?
         If Directory.Exists(folderName) Then

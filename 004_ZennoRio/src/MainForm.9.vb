@@ -404,11 +404,11 @@ Partial Public Class MainForm
     End Sub
 
     Public Function SaveScript(ByVal scriptName As String, ByVal index As Integer, ByVal removeAdd As Boolean, ByVal sequential As Boolean, ByVal loopBack As Boolean) As Boolean
-        ' txScriptFileName must contain at least one backslash, otherwise LastIndexOf returns -1
-        ' and Substring(0, -1) throws.
-        Dim fileDir As String = txScriptFileName.Substring(0, txScriptFileName.LastIndexOf("\"))
-        ' fileName keeps its leading backslash.
-        Dim fileName As String = txScriptFileName.Substring(txScriptFileName.LastIndexOf("\"))
+        ' txScriptFileName must contain at least one backslash or slash, otherwise LastIndexOfAny
+        ' returns -1 and Substring(0, -1) throws.
+        Dim fileDir As String = txScriptFileName.Substring(0, txScriptFileName.LastIndexOfAny("\/".ToCharArray()))
+        ' fileName keeps its leading separator.
+        Dim fileName As String = txScriptFileName.Substring(txScriptFileName.LastIndexOfAny("\/".ToCharArray()))
 
         ' Only slots 1 to 9 exist. Any other index writes nothing and returns False.
         If index > 0 And index < 10 Then

@@ -214,7 +214,9 @@ Public Class LiveCanTests : Inherits MainFormHarness
         Assert.True(form.btnViewScript4.Visible)
         Assert.Equal("Sim", form.lblScript4.Text)
 
-        Dim saved As String = Path.Combine(work, SettingsFolder & "\Saved.txt")
+        ' A folder path as Mono's file dialog gives it, with no backslash.
+        Dim saved As String = Path.Combine(work, "scripts", "Saved.txt")
+        Directory.CreateDirectory(Path.GetDirectoryName(saved))
         dialogPaths.Enqueue(saved)
         form.SaveTxScriptFileAsToolStripMenuItem.PerformClick()
         Assert.Equal(saved, form.txtTxScript.Text)
@@ -273,6 +275,15 @@ Public Class LiveCanTests : Inherits MainFormHarness
         form.tabControlAdvancedUser.SelectedTab = form.tabPageRxMsgs
         PeerSends(&H18FEF125, 1, 2, 3, 4, 5, 6, 7, 8)
         Assert.True(WaitFor(Function() RxRows().Any(Function(r) r.Contains("|18FEF125|8|01 02 03 04 05 06 07 08|"))))
+        ' Frames keep arriving while another tab is shown and then the Rx tab again.
+        For i As Byte = 1 To 80
+            PeerSends(&H18FEF225, i)
+            If i = 20 Then form.tabControlAdvancedUser.SelectedTab = form.tabPageTxMsgs
+            If i = 30 Then form.tabControlAdvancedUser.SelectedTab = form.tabPageRxMsgs
+            Pump(50)
+        Next
+        Assert.True(WaitFor(Function() RxRows().Where(Function(r) r.Contains("|18FEF225|")).Count() = 80))
+        Assert.Empty(failures)
 
         Dim pgnView As Boolean = form.RxMsgsPGNViewToolStripMenuItem.Checked
         form.RxMsgsPGNViewToolStripMenuItem.PerformClick()
