@@ -167,7 +167,7 @@ Partial Public Class Network
             ecu.ProcessMessage(msg)
             If isNew OrElse claimChanged Then RaiseEvent AddressTableUpdate()
             If ecu.status <> ECUPartner.ECUStatus.Self Then
-                If isNew AndAlso NetworkMgt.SendECUInfoRequests Then
+                If isNew AndAlso NetworkMgt.SendECUInfoRequests AndAlso MyAddress <> NULL_ADDRESS Then
                     ecu.SendSoftwareIDRequest()
                     ecu.SendECUIDRequest()
                 End If

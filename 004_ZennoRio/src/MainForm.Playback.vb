@@ -100,10 +100,11 @@ Partial Public Class MainForm
 
     ''' <summary>
     ''' Sends a trace message on the bus when TransmitMsgsFromTracePlayback lets it, where the
-    ''' hardware's echo brings it back; otherwise receives it as a frame from the hardware.
+    ''' hardware's echo brings it back; otherwise receives it as a frame from the hardware. An
+    ''' error entry (MyEString) is a recorded bus event, not a frame: it is only received.
     ''' </summary>
     Private Sub PlayTraceMsg(ByVal lMsg As LongCANMsg)
-        If Not TransmitMsgsFromTracePlayback(lMsg) Then
+        If lMsg.MyEString <> Nothing OrElse Not TransmitMsgsFromTracePlayback(lMsg) Then
             CanRxMsgEvent(lMsg, Nothing)
         End If
     End Sub

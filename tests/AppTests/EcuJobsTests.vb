@@ -452,10 +452,10 @@ Public Class EcuJobsTests : Inherits MainFormHarness
     End Sub
 
     <Fact>
-    Public Sub TheLoadedNameFileGivesTheClaimOnConnect()
+    Public Sub TheLoadedNameFileGivesTheClaimOnConnectAndNoRequestLeavesOnceTheClaimIsLost()
         WriteSpecials("<Version>1", "Advanced")
         Dim form As MainForm = ShowMainForm()
-        File.WriteAllLines("name.txt", {"<Version>1", "Function = 130;", "Serial Number = 7;", "Preferred Address = 0x80;"})
+        File.WriteAllLines("name.txt", {"<Version>1", "Address Arbitration = 0;", "Function = 130;", "Serial Number = 7;", "Preferred Address = 0x80;"})
         Try
             dialogPaths.Enqueue(Path.GetFullPath("name.txt"))
             form.LoadToolStripMenuItem1.PerformClick()
@@ -467,6 +467,15 @@ Public Class EcuJobsTests : Inherits MainFormHarness
             Assert.Equal(130, CInt(name(5)))
             Assert.Equal("0x80", form.txtPreferredAddress.Text)
             Assert.Contains("Preferred Address = 0x80;", File.ReadAllLines(SettingsFolder & "\J1939Info.txt"))
+
+            ' A NAME of higher priority takes 0x80: the tool, unable to arbitrate, holds the null
+            ' address and sends only Cannot Claim Address; a newly seen ECU gets no requests.
+            peer.Send(&H18EEFF80, {1, 0, 0, 0, 0, 0, 0, 0})
+            Assert.True(WaitFor(Function() peer.SentFrames(&H18EEFFFE, -1).Count > 0), "no Cannot Claim Address")
+            peer.Send(&H18EEFF33, {2, 0, 0, 0, 0, 0, 0, &H80})
+            Assert.True(WaitFor(Function() form.ISONodeListView.Items.Cast(Of ListViewItem).Any(Function(i) i.Text.Trim() = "33")), "no row for the new ECU")
+            Pump(500)
+            Assert.Empty(peer.SentFrames(&HEA00FE, &HFF00FF))
         Finally
             Global.ZennoRio.My.MySettings.Default.J1939FilePath = ""
             Global.ZennoRio.My.MySettings.Default.Save()

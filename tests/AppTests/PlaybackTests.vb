@@ -123,16 +123,23 @@ Public Class PlaybackTests : Inherits MainFormHarness
     End Sub
 
     <Fact>
-    Public Sub WhileABusIsConnectedAFrameOfAChannelWithoutANetworkIsShown()
+    Public Sub WhileABusIsConnectedAFrameOfAChannelWithoutANetworkAndAnErrorEntryAreShownNotSent()
         Using peer As New Net.Sockets.UdpClient(New Net.IPEndPoint(Net.IPAddress.Loopback, 0))
             DropStackNetworks()
             Try
-                Dim form As MainForm = ShowWithTrace("raven.txt", Raven)
+                Dim form As MainForm = ShowWithTrace(Families(0).Item1, Families(0).Item2)
                 ConnectUdpRow(form, FreeUdpPort(), CType(peer.Client.LocalEndPoint, Net.IPEndPoint).Port)
                 form.PlaybackSpeedMax.PerformClick()
                 form.btnPlay.PerformClick()
-                ' The frame of the trace's channel 2, which no network serves, comes in as received.
-                Assert.True(WaitFor(Function() RxRows(form).Contains(Raven3(2))), String.Join("; ", RxRows(form)))
+                ' The frame of the trace's channel 2, which no network serves, comes in as received;
+                ' so does the error entry, a recorded bus event.
+                Assert.True(WaitFor(Function() RxRows(form).Contains(Raven3(2)) AndAlso RxRows(form).Contains(Families(0).Item3(4))), String.Join("; ", RxRows(form)))
+                Dim sentIDs As New List(Of Integer)
+                While peer.Available > 0
+                    sentIDs.Add(BitConverter.ToInt32(peer.Receive(Nothing), 0))
+                End While
+                Assert.Contains(&H18FEF100, sentIDs)
+                Assert.DoesNotContain(-1, sentIDs)
                 Assert.Empty(failures)
             Finally
                 DropStackNetworks()
