@@ -142,15 +142,15 @@ Module LoadHexFile
                         ' Counts only the bytes of type 0 data records.
                         retVal.totalByteCount += CType(numOfBytes, UInteger)
                         If Not initialDataRecord Then 'starts with new record
-                            nextAddress = (address_high << &H10) + address16bitLow
+                            nextAddress = address_high + address16bitLow
                             address1 = nextAddress
                             dataCount = 0
                             initialDataRecord = True
-                        ElseIf nextAddress <> (address_high << 16) + address16bitLow Then
+                        ElseIf nextAddress <> address_high + address16bitLow Then
                             'completes previous record
                             'starts new record
                             AddDataBundleToDataList(dataToProgram, dataCount, address1, retVal.ProgrammingData, retVal.dataChecksum)
-                            nextAddress = (address_high << 16) + address16bitLow
+                            nextAddress = address_high + address16bitLow
                             address1 = nextAddress
                             dataCount = 0
                         End If
@@ -214,10 +214,9 @@ Module LoadHexFile
 
                             AddDataBundleToDataList(dataToProgram, dataCount, address1, retVal.ProgrammingData, retVal.dataChecksum)
                         End If
-                        ' A type 2 segment value is shifted right by 12 here and left by 16 when
-                        ' addresses are built. Together this equals the segment times 16. For
-                        ' example, segment &H1000 gives address_high 1, which gives base &H10000.
-                        address_high = (CType("&H" & lHexFile(fileNum).Substring(9, 4), UInt32) >> 12)
+                        ' A type 2 segment value times 16 is the base address. For example, segment
+                        ' &H1000 gives base &H10000, and segment &H0123 gives base &H1230.
+                        address_high = (CType("&H" & lHexFile(fileNum).Substring(9, 4), UInt32) << 4)
 
                     Case &H3
                         For Each char1 As Char In lHexFile(fileNum)
@@ -242,7 +241,7 @@ Module LoadHexFile
                         End If
                         ' For type 4, the 16-bit value becomes the upper half of the 32-bit
                         ' address directly.
-                        address_high = Val("&H" & lHexFile(fileNum).Substring(9, 4))
+                        address_high = CType("&H" & lHexFile(fileNum).Substring(9, 4), UInt32) << 16
                     Case &H5
                         For Each char1 As Char In lHexFile(fileNum)
                             If lineByteCount > UInt64.MaxValue - &HFF Then
@@ -364,7 +363,8 @@ Module LoadHexFile
             retVal.SendBLCommand = True
         Else
             ' The 17 default ST10F276 regions apply only when the file has no type 10
-            ' configuration and no region records.
+            ' configuration and no region records. They are known only now, so each bank that
+            ' holds loaded data is flagged for erasure here.
             If retVal.Flash.numOfRegions = 0 Then
                 With retVal.Flash
                     .numOfRegions = NUM_OF_BANKS
@@ -374,6 +374,11 @@ Module LoadHexFile
                     ReDim .banksToErase(CInt(.numOfRegions - 1))
                     For num1 = 0 To .numOfRegions - 1
                         .banksToErase(num1) = 0
+                        For Each block As HexFileInfoClass.ProgramLineData In retVal.ProgrammingData
+                            If block.address <= .regions(num1, 1) And block.address + block.length - 1 >= .regions(num1, 0) Then
+                                .banksToErase(num1) = 1
+                            End If
+                        Next
                     Next
                 End With
             End If
@@ -779,9 +784,9 @@ Module LoadHexFile
                      (CType("&H" & kvpKey.Substring(4, 2), UInteger) << 8) +
                      (CType("&H" & kvpKey.Substring(6, 2), UInteger)))
             subStr = Split(kvp1.Value)
-            ' The value splits into leading empty entries, then the length, then one more empty
-            ' entry. For example, "  16  01 02" gives "", "", "16", "", "01", "02", so i stops at
-            ' 2 and the data starts at 4.
+            ' The value splits into leading empty entries (none for a four-digit length), then the
+            ' length, then one more empty entry. For example, "  16  01 02" gives "", "", "16", "",
+            ' "01", "02", so i stops at 2 and the data starts at 4.
             i = 1
             While subStr(i) = ""
                 i += 1
@@ -843,7 +848,7 @@ Module LoadHexFile
                 Next
 
             ElseIf (writeBack <> 0) And (writeBack = firstAddress) Then
-                '  successive record, append value
+                '  first or successive record, append value
                 For byteIndx = 0 To dataCount - 1
                     outputStr = outputStr & subStr(byteIndx + i) & " "
                     writeBack += 1

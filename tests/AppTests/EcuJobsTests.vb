@@ -354,6 +354,19 @@ Public Class EcuJobsTests : Inherits MainFormHarness
         Assert.Empty(failures)
     End Sub
 
+    <Fact>
+    Public Sub APlainHexFileLoadsAtItsSegmentsAddressAndFlagsItsDefaultBankForErasure()
+        WriteSpecials("<Version>1")
+        ShowMainForm()
+        ' Segment 0123h gives base 1230h, in the first default bank (0 to 1FFFh).
+        File.WriteAllLines("plain.hex", {":020000020123D8", ":04000000DEADBEEFC4", ":00000001FF"})
+        dialogPaths.Enqueue(Path.GetFullPath("plain.hex"))
+        Global.ZennoRio.My.MyProject.Forms.BasicGUI.btnBrowse.PerformClick()
+        Assert.Equal(&H1230UI, LoadHexFile.currentHexFile.ProgrammingData.Single().address)
+        Assert.Equal("10000000000000000", String.Concat(LoadHexFile.currentHexFile.Flash.banksToErase))
+        Assert.Empty(failures)
+    End Sub
+
     ''' <summary>The full window connected to the ECU, whose memory holds 01 02 03 04 at 2000h.</summary>
     Private Function ShowWithScriptEcu() As MainForm
         WriteSpecials("<Version>1", "Advanced")
