@@ -18,7 +18,7 @@ Module LoadHexFile
     Public sortedDict1 As New SortedDictionary(Of String, String)
     Public sortedDataToProgram As New List(Of ProgramLineData)
     Public alignedDataToProgram As New List(Of ProgramLineData)
-    Private l_hexRecordLength As Record_Length
+    Private l_hexRecordLength As Record_Length = Record_Length.RECORD_LENGTH16
     Public currentHexFile As HexFileInfoClass
     Private fileTable As New Hashtable
     Public ReadOnly Property FileName() As String
@@ -550,7 +550,7 @@ Module LoadHexFile
                 sortedStrList.Clear()
                 For Each kvp1 In sortedDict1
                     lProgData = New ProgramLineData
-                    lProgData.address = CType("&H" & kvp1.Key, UInteger)
+                    lProgData.address = CType("&H" & kvp1.Key.Substring(0, 8), UInteger)
                     ' The value is the length right-aligned in four characters followed by the
                     ' data bytes. Splitting on a single space leaves empty entries, and these are
                     ' skipped.
@@ -787,7 +787,7 @@ Module LoadHexFile
             ' The value splits into leading empty entries (none for a four-digit length), then the
             ' length, then one more empty entry. For example, "  16  01 02" gives "", "", "16", "",
             ' "01", "02", so i stops at 2 and the data starts at 4.
-            i = 1
+            i = 0
             While subStr(i) = ""
                 i += 1
             End While
@@ -847,7 +847,7 @@ Module LoadHexFile
                     End If
                 Next
 
-            ElseIf (writeBack <> 0) And (writeBack = firstAddress) Then
+            ElseIf writeBack = firstAddress Then
                 '  first or successive record, append value
                 For byteIndx = 0 To dataCount - 1
                     outputStr = outputStr & subStr(byteIndx + i) & " "

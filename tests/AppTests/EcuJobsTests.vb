@@ -367,6 +367,21 @@ Public Class EcuJobsTests : Inherits MainFormHarness
         Assert.Empty(failures)
     End Sub
 
+    <Fact>
+    Public Sub SortingAndRealigningKeepARepeatedAddressAndALongBlockAtZero()
+        Dim block As New LoadHexFile.ProgramLineData With {.address = 0, .length = 1000, .data = Enumerable.Range(0, 1000).Select(Function(n) CByte(n And &HFF)).ToArray()}
+        Dim repeat As New LoadHexFile.ProgramLineData With {.address = 0, .length = 2, .data = {7, 7}}
+        Dim sorted As New List(Of LoadHexFile.ProgramLineData)
+        Assert.Equal("SUCCESS", LoadHexFile.Sort_DataBundle_List(New List(Of LoadHexFile.ProgramLineData) From {block, repeat}, sorted))
+        Assert.Equal(2, sorted.Count)
+        LoadHexFile.alignedDataToProgram.Clear()
+        LoadHexFile.Realign_Hex_Records("", 0)
+        ' 16-byte lines from 0, the last (3E0h) ending in FF; the overlapping repeat is left out.
+        Assert.Equal(63, LoadHexFile.alignedDataToProgram.Count)
+        Assert.Equal(&H3E0UI, LoadHexFile.alignedDataToProgram(62).address)
+        Assert.Equal(New Byte() {&HE6, &HE7, &HFF}, LoadHexFile.alignedDataToProgram(62).data.Skip(6).Take(3))
+    End Sub
+
     ''' <summary>The full window connected to the ECU, whose memory holds 01 02 03 04 at 2000h.</summary>
     Private Function ShowWithScriptEcu() As MainForm
         WriteSpecials("<Version>1", "Advanced")
