@@ -1164,6 +1164,10 @@ Module LoadHexFile
             Return
         End If
         ecu1 = foundEcu
+        If IsNothing(ecu1) Then
+            MsgBox("Target ECU not available", MsgBoxStyle.OkOnly, "No ECU at the target address!")
+            Return
+        End If
 
         If memoryAddress.Contains("0x") Then
             maRequestData.pointer = CType("&H" & memoryAddress.Remove(0, 2), Integer)

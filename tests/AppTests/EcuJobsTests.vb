@@ -312,6 +312,9 @@ Public Class EcuJobsTests : Inherits MainFormHarness
         access.btnStart.PerformClick()
         Assert.True(WaitFor(Function() File.Exists(dump) AndAlso File.ReadAllText(dump).Contains(":00000001FF")), "no complete hex file")
         Assert.Equal({":020000040000FA", ":10100000A0A1A2A3A4A5A6A7A8A9AAABACADAEAF68", ":00000001FF"}, File.ReadAllLines(dump))
+        ' A hex file's memory access to an address where no ECU is: refused with a message.
+        LoadHexFile.LoadHexFile_With_MemoryAccess("0x30", "0x1000", "4", "0", Nothing, RavenVBJ1939Stack.MemAccess.MAPointerType.DIRECT, RavenVBJ1939Stack.MemAccess.MACommandByteEnum.SET_READ)
+        Assert.Contains(answered, Function(a) a.Contains("Target ECU not available"))
         Assert.Empty(failures)
     End Sub
 
