@@ -643,6 +643,9 @@ Partial Public Class MainForm
             If (hexFileName <> "") And my_HexFile.Count Then
                 StatusStripProgBar1.Value = 0
                 hexFileInfo = LoadIntelHexFileToServiceToolMemory(my_HexFile, hexFileName)
+                ' Nothing means the file failed its checks, which the loader has already shown.
+                If IsNothing(hexFileInfo) Then Exit Sub
+                transferSize = hexFileInfo.totalByteCount
                 transferSize = CULng(transferSize + transferSize / 7 + transferSize / 1785)
 
                 StatusStripProgBar1.Maximum = CInt(transferSize)

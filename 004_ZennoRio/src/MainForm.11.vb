@@ -20,7 +20,7 @@ Partial Public Class MainForm
     '-------------------------------------------------------------------------------------------------------------
     Public Sub btnBrowseProgrammingFileName_Click(sender As Object, e As EventArgs) Handles btnBrowseProgrammingFileName.Click
         Dim fileNametoLoad As String
-        Dim iHexType As ULong = 1000
+        Dim iHexType As ULong
 
         fileNametoLoad = ""
         LoadHexFile.SelectAndLoadHexFileToList(fileNametoLoad, my_HexFile)
@@ -38,7 +38,9 @@ Partial Public Class MainForm
         ' And evaluates both sides, so my_HexFile is read even when no file was chosen.
         If (fileNametoLoad <> "") And (my_HexFile.Count <> 0) Then
             StatusStripProgBar1.Value = 0
-            LoadHexFile.LoadIntelHexFileToServiceToolMemory(my_HexFile, fileNametoLoad)
+            Dim hexFileInfo As HexFileInfoClass = LoadHexFile.LoadIntelHexFileToServiceToolMemory(my_HexFile, fileNametoLoad)
+            ' The data byte count of the file; 0 when it failed its checks or holds no data.
+            iHexType = If(IsNothing(hexFileInfo), 0, hexFileInfo.totalByteCount)
 
             If iHexType = 0 Then
                 txtISOProgrammingFileName.Text = ""
