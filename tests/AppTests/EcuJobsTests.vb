@@ -312,6 +312,9 @@ Public Class EcuJobsTests : Inherits MainFormHarness
         access.btnStart.PerformClick()
         Assert.True(WaitFor(Function() File.Exists(dump) AndAlso File.ReadAllText(dump).Contains(":00000001FF")), "no complete hex file")
         Assert.Equal({":020000040000FA", ":10100000A0A1A2A3A4A5A6A7A8A9AAABACADAEAF68", ":00000001FF"}, File.ReadAllLines(dump))
+        ' A hex file's memory access to an address where no ECU is: refused with a message.
+        LoadHexFile.LoadHexFile_With_MemoryAccess("0x30", "0x1000", "4", "0", Nothing, RavenVBJ1939Stack.MemAccess.MAPointerType.DIRECT, RavenVBJ1939Stack.MemAccess.MACommandByteEnum.SET_READ)
+        Assert.Contains(answered, Function(a) a.Contains("Target ECU not available"))
         Assert.Empty(failures)
     End Sub
 
@@ -352,6 +355,34 @@ Public Class EcuJobsTests : Inherits MainFormHarness
         Assert.Equal(form.StatusStripProgBar1.Maximum, form.StatusStripProgBar1.Value)
         Assert.True(WaitFor(Function() EcuRow(form).SubItems(17).Text = "J1939"))
         Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub APlainHexFileLoadsAtItsSegmentsAddressAndFlagsItsDefaultBankForErasure()
+        WriteSpecials("<Version>1")
+        ShowMainForm()
+        ' Segment 0123h gives base 1230h, in the first default bank (0 to 1FFFh).
+        File.WriteAllLines("plain.hex", {":020000020123D8", ":04000000DEADBEEFC4", ":00000001FF"})
+        dialogPaths.Enqueue(Path.GetFullPath("plain.hex"))
+        Global.ZennoRio.My.MyProject.Forms.BasicGUI.btnBrowse.PerformClick()
+        Assert.Equal(&H1230UI, LoadHexFile.currentHexFile.ProgrammingData.Single().address)
+        Assert.Equal("10000000000000000", String.Concat(LoadHexFile.currentHexFile.Flash.banksToErase))
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub SortingAndRealigningKeepARepeatedAddressAndALongBlockAtZero()
+        Dim block As New LoadHexFile.ProgramLineData With {.address = 0, .length = 1000, .data = Enumerable.Range(0, 1000).Select(Function(n) CByte(n And &HFF)).ToArray()}
+        Dim repeat As New LoadHexFile.ProgramLineData With {.address = 0, .length = 2, .data = {7, 7}}
+        Dim sorted As New List(Of LoadHexFile.ProgramLineData)
+        Assert.Equal("SUCCESS", LoadHexFile.Sort_DataBundle_List(New List(Of LoadHexFile.ProgramLineData) From {block, repeat}, sorted))
+        Assert.Equal(2, sorted.Count)
+        LoadHexFile.alignedDataToProgram.Clear()
+        LoadHexFile.Realign_Hex_Records("", 0)
+        ' 16-byte lines from 0, the last (3E0h) ending in FF; the overlapping repeat is left out.
+        Assert.Equal(63, LoadHexFile.alignedDataToProgram.Count)
+        Assert.Equal(&H3E0UI, LoadHexFile.alignedDataToProgram(62).address)
+        Assert.Equal(New Byte() {&HE6, &HE7, &HFF}, LoadHexFile.alignedDataToProgram(62).data.Skip(6).Take(3))
     End Sub
 
     ''' <summary>The full window connected to the ECU, whose memory holds 01 02 03 04 at 2000h.</summary>
