@@ -11,8 +11,11 @@ Public Class AddressClaim
             laData(lnIndex) = &H0
         Next  'We are setting the default data bytes to ZERO.
         ' Only the source address is required; any other blank or non-numeric field leaves its
-        ' bits zero.
-        If IsNumeric(txtSA.Text) = False Then MsgBox("Invalid Source Address!", MsgBoxStyle.OkOnly, vbNullString) : Return
+        ' bits zero. A number outside 0 to 255 in the source address or a one-byte field is refused.
+        If IsNumeric(txtSA.Text) = False OrElse CDbl(txtSA.Text) < 0 OrElse CDbl(txtSA.Text) > 255 Then MsgBox("Invalid Source Address!", MsgBoxStyle.OkOnly, vbNullString) : Return
+        For Each lField As TextBox In {txtAA, txtECUInst, txtFC, txtFI, txtIG, txtVS, txtVSI}
+            If IsNumeric(lField.Text) AndAlso (CDbl(lField.Text) < 0 OrElse CDbl(lField.Text) > 255) Then MsgBox(lField.Text & " is outside 0 to 255!", MsgBoxStyle.OkOnly, vbNullString) : Return
+        Next
         If IsNumeric(txtAA.Text) Then RavenVBJ1939Stack.Network.jSetArbCap(laData, CByte(txtAA.Text))
         If (IsNumeric(txtSN.Text)) And (IsNumeric(txtPF.Text)) Then
             ' Product Family goes above bit 16 of the serial value, e.g. serial 5 and family 2
@@ -34,7 +37,7 @@ Public Class AddressClaim
             J1939Data.m_bData(lnIndex) = laData(lnIndex)   'Creating Final Payload.
         Next
         ' The identifier is priority 6, PGN EE00 (Address Claimed), destination FF (global), with
-        ' the source address in the low byte; CByte throws if the value is outside 0 to 255.
+        ' the source address, checked above to be 0 to 255, in the low byte.
         J1939Data.m_dwID = (&H18EEFF00 Or CByte(txtSA.Text)) 'Creating Final Address.
         J1939Data.m_bDLC = 8
         Dim pPartner As RavenVBJ1939Stack.ECUPartner = Nothing

@@ -400,6 +400,14 @@ Public Class LiveCanTests : Inherits MainFormHarness
         claim.btnSendAddrClaim.PerformClick()
         Assert.True(WaitFor(Function() HeardFrames(&H18EEFF80).Count = 1))
         Assert.Equal("18EEFF80 05 00 80 0C 00 00 00 00", HeardFrames(&H18EEFF80)(0))
+        ' A source address or a one-byte field outside 0 to 255 is refused with a message.
+        claim.txtSA.Text = "300"
+        claim.btnSendAddrClaim.PerformClick()
+        claim.txtSA.Text = "128"
+        claim.txtFC.Text = "300"
+        claim.btnSendAddrClaim.PerformClick()
+        Assert.Equal({"ZennoRio: Invalid Source Address!", "ZennoRio: 300 is outside 0 to 255!"}, answered.Skip(answered.Count - 2))
+        Assert.Equal(1, HeardFrames(&H18EEFF80).Count)
         claim.Close()
 
         form.btnSPNChangeReq.PerformClick()
