@@ -34,8 +34,11 @@ Partial Public Class MainForm
         Else
             Exit Sub
         End If
-        ' CInt throws on text that is not a number and rounds fractional text, so the value sent
-        ' can differ from what was typed.
+        ' Only a whole number that fits in 32 bits is sent, as typed.
+        If Not IsNumeric(txtParamValue.Text) OrElse CDbl(txtParamValue.Text) <> Int(CDbl(txtParamValue.Text)) OrElse Math.Abs(CDbl(txtParamValue.Text)) > Integer.MaxValue Then
+            MsgBox("Please enter a whole number for the value!")
+            Exit Sub
+        End If
         Dim signalValue As Integer = CInt(txtParamValue.Text)
         ' The ID range picks the frame layout. 1..0xFF uses a one-byte ID, up to 0x7FFFF uses
         ' opcode B1 with three ID bytes, and below 0x100000 uses opcode B5. Larger IDs send

@@ -496,6 +496,12 @@ Public Class EcuJobsTests : Inherits MainFormHarness
         Assert.True(WaitFor(Function() form.parseListView.Items.Cast(Of ListViewItem).Any(Function(i) i.SubItems(2).Text = "Engine Speed")), "no parsed signal")
         form.parseListView.Items.Cast(Of ListViewItem).First(Function(i) i.SubItems(2).Text = "Engine Speed").Selected = True
 
+        ' Empty, non-numeric or fractional text is refused with a message; nothing is sent.
+        For Each text As String In {"", "abc", "1500.4"}
+            form.txtParamValue.Text = text
+            form.btnSetValue.PerformClick()
+        Next
+        Assert.Equal(3, answered.Where(Function(a) a.EndsWith("Please enter a whole number for the value!")).Count())
         form.txtParamValue.Text = "1500"
         form.btnSetValue.PerformClick()
         Assert.True(WaitFor(Function() peer.SentFrames(&H18EF2500, &HFFFFFF00, &HB1, &H34, &H12, &H18, &HDC, &H5, 0, 0).Count = 1), "no Set Value command to the ECU")
