@@ -180,7 +180,8 @@ Partial Public Class MainForm
 
                             Dim ListViewEntry As ListViewItem
                             ' Here we will try to find the PGN and this time value in the list
-                            ListViewEntry = parseListView.FindItemWithText(parseItemText(0))
+                            ' (the whole key, not a row whose key merely begins with it)
+                            ListViewEntry = parseListView.FindItemWithText(parseItemText(0), False, 0, False)
 
                             If IsNothing(ListViewEntry) Then
                                 ' the PGN & SA are not present in the list, so this is the first time this log entry has been added, insert it

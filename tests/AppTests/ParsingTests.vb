@@ -76,6 +76,24 @@ Public Class ParsingTests : Inherits MainFormHarness
     End Sub
 
     <Fact>
+    Public Sub AMessageWhoseKeyBeginsAnotherRowsKeyGetsARowOfItsOwn()
+        WriteSpecials("<Version>1", "Advanced")
+        Dim form As MainForm = ShowMainForm()
+        form.tabControlAdvancedUser.SelectedTab = form.tabPageParsing
+        ' Without a database, TC process data for DDI 37 from address 0 is keyed "CB00.0025".
+        Feed(&HCCBFF00, 1.0, &H3, &H0, &H25, &H0, &H1, &H0, &H0, &H0)
+        Assert.True(WaitFor(Function() form.parseListView.Items.Count = 1))
+        ' A database that decodes PGN CB00 keys the same message "CB00.00".
+        File.WriteAllLines("tc.csv", {"PGN,Message Name,Signal Name,Start Byte,Start Bit,Length,Byte Order,Scale,Offset,Units,Enumeration,Input ID,Color", "51968,TC,TC Command,1,1,4,Intel,1,0,,,,"})
+        dialogPaths.Enqueue(Path.GetFullPath("tc.csv"))
+        form.LoadToolStripMenuItem.PerformClick()
+        Feed(&HCCBFF00, 2.0, &H3, &H0, &H25, &H0, &H1, &H0, &H0, &H0)
+        Assert.True(WaitFor(Function() Row(form, "TC Command") IsNot Nothing), "no row of its own for the database's signal")
+        Assert.Equal("1", Row(form, "Actual Volume Per Time Application Rate").SubItems(3).Text)
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
     Public Sub ViewCurrentWithoutADatabaseSaysNoneIsLoaded()
         WriteSpecials("<Version>1", "Advanced")
         Dim form As MainForm = ShowMainForm()
