@@ -139,6 +139,8 @@ Partial Public Class ECUProgrammingClass
         For Each kv As KeyValuePair(Of String, String) In ListRow(ecu)
             If table.ContainsKey(kv.Key) AndAlso Not MatchesList(CStr(table(kv.Key)), kv.Value, kv.Key = "ECU P/N") Then Return False
         Next
+        ' The ID of the NAME (low 16 bits of its serial number) must match the "ID" list too.
+        If table.ContainsKey("ID") AndAlso Not MatchesList(CStr(table("ID")), CStr(Network.jGetSerialNo(ecu.name) And 65535), False) Then Return False
         Return True
     End Function
 

@@ -310,6 +310,8 @@ Public Module ISONodeListMod
                     End If
                 Next
                 If currentFileText.Contains("ID") And flashReady Then
+                    ' The ID of the unit's NAME (low 16 bits of its serial number) must match too.
+                    flashReady = False
                     str = CStr(currentFileText.Item("ID"))
                     sArray = str.Split(",")
                     For i As Integer = 0 To sArray.GetUpperBound(0)
@@ -319,7 +321,7 @@ Public Module ISONodeListMod
                             If CULng(Network.jGetSerialNo(lECU.name) And 65535) <= num2 And CULng(Network.jGetSerialNo(lECU.name) And 65535) >= num1 Then
                                 flashReady = True
                             End If
-                        ElseIf Network.jGetSerialNo(lECU.name) And 65535 = sArray(i) Then
+                        ElseIf (Network.jGetSerialNo(lECU.name) And 65535) = sArray(i) Then
                             flashReady = True
                         End If
                     Next

@@ -354,6 +354,28 @@ Public Class EcuJobsTests : Inherits MainFormHarness
         Assert.Empty(failures)
     End Sub
 
+    <Fact>
+    Public Sub AnEcuWhoseNameIDIsNotInTheFilesIDListIsNotFlashReady()
+        WriteSpecials("<Version>1", "Advanced")
+        Dim form As MainForm = ShowMainForm()
+        ' The ECU ID puts ID 77 in the list's ID column; the ECU's NAME has ID 9029.
+        Dim ecuID() As Byte = System.Text.Encoding.ASCII.GetBytes("P999,A1*77*Cab*Boom Control*")
+        Connect(form, New Dictionary(Of Integer, IEnumerable(Of Tuple(Of Integer, Byte()))) From {{&HFDC5, Bam(&HFDC5, ecuID)}})
+        Assert.True(WaitFor(Function() EcuRow(form) IsNot Nothing), "no row for the ECU")
+        EcuRow(form).Selected = True
+        form.SendECUIDReqToolStripMenuItem.PerformClick()
+        Assert.True(WaitFor(Function() EcuRow(form).SubItems(4).Text = "77"), "ECU ID not shown")
+        form.tabControlAdvancedUser.SelectedTab = form.tabPageISOProgramming
+        File.WriteAllLines("raven.hex", RavenHex)
+        dialogPaths.Enqueue(Path.GetFullPath("raven.hex"))
+        form.btnBrowseProgrammingFileName.PerformClick()
+        Assert.Equal(Drawing.Color.Cyan, EcuRow(form).BackColor)
+        LoadHexFile.currentHexFile.configStringToDataTable("ID") = "77"
+        form.UpdateAddressTable()
+        Assert.Equal(Drawing.Color.White, EcuRow(form).BackColor)
+        Assert.Empty(failures)
+    End Sub
+
     ''' <summary>The full window connected to the ECU, whose memory holds 01 02 03 04 at 2000h.</summary>
     Private Function ShowWithScriptEcu() As MainForm
         WriteSpecials("<Version>1", "Advanced")

@@ -368,6 +368,12 @@ Public Class MemAccessTests
             image.configStringToDataTable = New Hashtable From {{"Manufacturer", "151"}, {"ID", "0-65535"}}
             Assert.True(sim.Net.globalECUProgrammer.StartGlobalJ1939Update(image))
             Assert.Equal("No ECU on the network matches the file", reports.Single())
+            ' The ECU ID's ID 2 is the list's; the NAME's ID 1 must be in the file's list too.
+            sim.Ecu.ECUID = "P1,A*2*"
+            image.configStringToDataTable = New Hashtable From {{"ID", "2"}}
+            Assert.True(sim.Net.globalECUProgrammer.StartGlobalJ1939Update(image))
+            Assert.Equal({"No ECU on the network matches the file", "No ECU on the network matches the file"}, reports)
+            sim.Ecu.ECUID = Nothing
             image.configStringToDataTable = New Hashtable From {{"Address", "25"}, {"Manufacturer", "151,0"}, {"ID", "0-65535"}}
             Assert.True(sim.Net.globalECUProgrammer.StartGlobalJ1939Update(image))
             WaitUntil(Function() reports.Contains("Programmed 1 of 1 ECUs"), 5000)
