@@ -385,6 +385,28 @@ Public Class EcuJobsTests : Inherits MainFormHarness
         Assert.Equal(New Byte() {&HE6, &HE7, &HFF}, LoadHexFile.alignedDataToProgram(62).data.Skip(6).Take(3))
     End Sub
 
+    <Fact>
+    Public Sub AnEcuWhoseNameIDIsNotInTheFilesIDListIsNotFlashReady()
+        WriteSpecials("<Version>1", "Advanced")
+        Dim form As MainForm = ShowMainForm()
+        ' The ECU ID puts ID 77 in the list's ID column; the ECU's NAME has ID 9029.
+        Dim ecuID() As Byte = System.Text.Encoding.ASCII.GetBytes("P999,A1*77*Cab*Boom Control*")
+        Connect(form, New Dictionary(Of Integer, IEnumerable(Of Tuple(Of Integer, Byte()))) From {{&HFDC5, Bam(&HFDC5, ecuID)}})
+        Assert.True(WaitFor(Function() EcuRow(form) IsNot Nothing), "no row for the ECU")
+        EcuRow(form).Selected = True
+        form.SendECUIDReqToolStripMenuItem.PerformClick()
+        Assert.True(WaitFor(Function() EcuRow(form).SubItems(4).Text = "77"), "ECU ID not shown")
+        form.tabControlAdvancedUser.SelectedTab = form.tabPageISOProgramming
+        File.WriteAllLines("raven.hex", RavenHex)
+        dialogPaths.Enqueue(Path.GetFullPath("raven.hex"))
+        form.btnBrowseProgrammingFileName.PerformClick()
+        Assert.Equal(Drawing.Color.Cyan, EcuRow(form).BackColor)
+        LoadHexFile.currentHexFile.configStringToDataTable("ID") = "77"
+        form.UpdateAddressTable()
+        Assert.Equal(Drawing.Color.White, EcuRow(form).BackColor)
+        Assert.Empty(failures)
+    End Sub
+
     ''' <summary>The full window connected to the ECU, whose memory holds 01 02 03 04 at 2000h.</summary>
     Private Function ShowWithScriptEcu() As MainForm
         WriteSpecials("<Version>1", "Advanced")
@@ -527,6 +549,12 @@ Public Class EcuJobsTests : Inherits MainFormHarness
         Assert.True(WaitFor(Function() form.parseListView.Items.Cast(Of ListViewItem).Any(Function(i) i.SubItems(2).Text = "Engine Speed")), "no parsed signal")
         form.parseListView.Items.Cast(Of ListViewItem).First(Function(i) i.SubItems(2).Text = "Engine Speed").Selected = True
 
+        ' Empty, non-numeric or fractional text is refused with a message; nothing is sent.
+        For Each text As String In {"", "abc", "1500.4"}
+            form.txtParamValue.Text = text
+            form.btnSetValue.PerformClick()
+        Next
+        Assert.Equal(3, answered.Where(Function(a) a.EndsWith("Please enter a whole number for the value!")).Count())
         form.txtParamValue.Text = "1500"
         form.btnSetValue.PerformClick()
         Assert.True(WaitFor(Function() peer.SentFrames(&H18EF2500, &HFFFFFF00, &HB1, &H34, &H12, &H18, &HDC, &H5, 0, 0).Count = 1), "no Set Value command to the ECU")
