@@ -188,11 +188,14 @@ NextIteration:
             If figTable(figNum).open Then
 
 
+                ' Held so the thread never sees the slot taken before its signal list exists.
+                matlabDisplayMutex.WaitOne()
                 figTable(figNum).open = False
 
                 ReDim figTable(figNum).signalData(0)
                 figTable(figNum).signalData(0).signalName = name
                 figTable(figNum).signalData(0).color = color
+                matlabDisplayMutex.ReleaseMutex()
                 execStr = "dat" & name.Replace(" ", "")
 
                 matlab.PutWorkspaceData(execStr, "base", initVal)
@@ -279,7 +282,7 @@ AddSignalToRTPlotter_RET:
 
             Dim newData As RTDataStruct
             newData = DirectCast(RTDataViewer.Item(signalName), RTDataStruct)
-            figNumArray(newData.figNum) = 0
+            figNumArray(newData.figNum - 1) = 0
             matlab.execute("close(h" & newData.figNum & ");")
             RTDataViewer.Remove(signalName)
         ElseIf (state = True) And (RTDataViewer.Contains(signalName)) = False Then
@@ -363,6 +366,11 @@ AddSignalToRTPlotter_RET:
         If (Not IsNothing(matlab)) And (Not IsNothing(signalTable)) Then
             If signalTable.ContainsKey(key) Then
                 Dim tempStructure As RTPDataStruct = DirectCast(signalTable(key), RTPDataStruct)
+                ' A full buffer restarts with its latest sample at index 0, as adding a signal does.
+                If tempStructure.dataEnd = tempStructure.data.Length Then
+                    tempStructure.data(0) = tempStructure.data(tempStructure.dataEnd - 1)
+                    tempStructure.dataEnd = 1
+                End If
                 tempStructure.data(tempStructure.dataEnd) = newData
                 tempStructure.time(tempStructure.dataEnd) = newTime
                 tempStructure.dataEnd += 1

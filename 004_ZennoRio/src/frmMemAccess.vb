@@ -21,9 +21,9 @@ Public Class frmMemAccess
 
 
         If (txtDestAddress.Text <> "") Then
-            ' Only the last two characters are parsed as hex, so the list entry "0x1A" becomes 26.
-            ' This matches the "0x" plus two-digit format that UpdateDestAddrBox writes.
-            destAddr = "&H" & txtDestAddress.Text.Substring(txtDestAddress.Text.Length - 2)
+            ' Read as req.address is below: "0x" text as hex, so the list entry "0x1A" becomes 26,
+            ' and other text as decimal.
+            destAddr = CInt(txtDestAddress.Text.Replace("0x", "&H"))
         Else
             MsgBox("Destination address must be specified!", MsgBoxStyle.OkOnly, "Target Address Missing")
             Return
@@ -53,6 +53,10 @@ Public Class frmMemAccess
             Return
         End If
         ECU_Partner = FoundECUPartner
+        If ECU_Partner Is Nothing Then
+            MsgBox("No ECU has the destination address!", MsgBoxStyle.OkOnly, "Target Address Not Found")
+            Return
+        End If
 
         ' A "0x" prefix is swapped for VB's "&H" so the implicit conversion reads the text as hex.
         ' Without a prefix, the text is read as decimal.
@@ -63,7 +67,7 @@ Public Class frmMemAccess
         End If
 
         Dim tmp As Integer = req.pointer
-        If rbDirectAccess.Checked Then
+        If rbDirectAccess.Checked Or rbErase.Checked Or rbBootload.Checked Then
             req.pointerType = MemAccess.MAPointerType.DIRECT
             ' Direct addresses carry their top byte as the pointer extension and keep only the low
             ' 24 bits as the pointer. For example, 0x12345678 becomes extension 0x12 and pointer
@@ -76,19 +80,20 @@ Public Class frmMemAccess
                 req.pointerExtension = Val("&H" & txtSPACE.Text.Remove(0, 2))
             ElseIf (Not (txtSPACE.Text = "")) And (IsNumeric(txtSPACE.Text)) Then
                 req.pointerExtension = txtSPACE.Text
-            ElseIf txtSPACE.Text = "" Then
+            Else
                 MsgBox("The spatial access space must be specified", MsgBoxStyle.OkOnly, "Missing Request Parameter")
+                Return
             End If
         End If
 
-        If rbDirectAccess.Checked Then
+        If rbDirectAccess.Checked Or rbErase.Checked Or rbBootload.Checked Then
             If txtMemAccessLength.Text.Contains("0x") Then
                 lenCnt = Val("&H" & txtMemAccessLength.Text.Remove(0, 2))
             Else
                 lenCnt = txtMemAccessLength.Text
             End If
         Else
-            ' Spatial access always requests length 1, and the length box is ignored.
+            ' Spatial reads and writes always request length 1, and the length box is ignored.
             lenCnt = 1
         End If
         If txtDestAddress.Text.Contains("0x") Then
@@ -100,8 +105,9 @@ Public Class frmMemAccess
         If rbDirectAccess.Checked Or rbSpatialAccess.Checked Then
             req.lengthRequested = lenCnt
             If rbRead.Checked Then
-                ' A handler is added on every read. A read that never reports SUCCESS_FINISHED
-                ' leaves its handler attached.
+                ' A handler is added on every read. The one of an earlier read that failed or never
+                ' reported SUCCESS_FINISHED is removed first, so each record is written once.
+                If ma IsNot Nothing Then RemoveHandler ma.MemAccessOPComplete, AddressOf MemAccessOpCompleteWindow
                 AddHandler ECU_Partner.ma.MemAccessOPComplete, AddressOf MemAccessOpCompleteWindow
                 If memAccessFileName.Text <> String.Empty Then
                     ' This creates or truncates the output file before the read starts. Records
@@ -124,7 +130,7 @@ Public Class frmMemAccess
                 Dim t() As String = txtDataToWrite.Text.Split(New Char() {","c})
                 ' The number of comma-separated values must equal the length box. For example, "1,
                 ' 2, 0x03" needs length 3.
-                If t.Length <> CInt(txtMemAccessLength.Text) Then
+                If t.Length <> CInt(txtMemAccessLength.Text.Replace("0x", "&H")) Then
                     MsgBox("Assigned data length does not match data entered in input box!")
                     Exit Sub
                 End If
@@ -133,9 +139,9 @@ Public Class frmMemAccess
                     t(x) = t(x).Trim(New Char() {" "c})
                     If t(x).Contains("0x") Then
                         t(x) = t(x).Remove(0, 2)
-                        ' Hex items are turned into their decimal byte value here. The numeric and
+                        ' Hex items are turned into their decimal value here. The numeric and
                         ' range checks below then work the same for both forms.
-                        t(x) = CByte("&h" & t(x))
+                        t(x) = CInt("&h" & t(x))
                     End If
                     If Not IsNumeric(t(x)) Then
                         MsgBox("Error in comma-separated data!")

@@ -312,6 +312,62 @@ Public Class EcuJobsTests : Inherits MainFormHarness
         access.btnStart.PerformClick()
         Assert.True(WaitFor(Function() File.Exists(dump) AndAlso File.ReadAllText(dump).Contains(":00000001FF")), "no complete hex file")
         Assert.Equal({":020000040000FA", ":10100000A0A1A2A3A4A5A6A7A8A9AAABACADAEAF68", ":00000001FF"}, File.ReadAllLines(dump))
+
+        ' A read that the ECU leaves unanswered fails; the next read still writes each record once.
+        Dim answer = peer.Answer
+        peer.Answer = Nothing
+        access.btnStart.PerformClick()
+        Pump(2500)
+        peer.Answer = answer
+        access.btnStart.PerformClick()
+        Assert.True(WaitFor(Function() File.Exists(dump) AndAlso File.ReadAllText(dump).Contains(":00000001FF")), "no complete hex file after the failed read")
+        Pump(300)
+        Assert.Equal(3, File.ReadAllLines(dump).Length)
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub TheMemoryAccessWindowTakesItsDecimalAndHexFormsAndRefusesWhatItCannotSend()
+        WriteSpecials("<Version>1", "Advanced")
+        Dim form As MainForm = ShowMainForm()
+        Dim memory As New EcuMemory
+        Connect(form, Nothing, memory)
+        Assert.True(WaitFor(Function() EcuRow(form) IsNot Nothing), "no row for the ECU")
+        form.btnMemAccess.PerformClick()
+        Dim access As frmMemAccess = Application.OpenForms.OfType(Of frmMemAccess).Single()
+
+        ' A decimal destination and a length in hex; then a hex item above FF, and a destination no ECU has.
+        access.rbWrite.Checked = True
+        access.txtDestAddress.Text = "37"
+        access.txtStartAddress.Text = "0x2000"
+        access.txtMemAccessLength.Text = "0x2"
+        access.txtDataToWrite.Text = "0x10, 0x20"
+        access.btnStart.PerformClick()
+        Assert.True(WaitFor(Function() memory.Log.Contains("write 2000 2")), "no write: " & String.Join("; ", memory.Log))
+        access.txtMemAccessLength.Text = "1"
+        access.txtDataToWrite.Text = "0x100"
+        access.btnStart.PerformClick()
+        Assert.Contains(answered, Function(a) a.Contains("Values must be less than 256!"))
+        access.txtDestAddress.Text = "0x30"
+        access.btnStart.PerformClick()
+        Assert.Contains(answered, Function(a) a.StartsWith("Target Address Not Found"))
+
+        ' A spatial read without its space is not sent; an erase, which has no spatial form, is
+        ' sent direct with its sector count although spatial access was chosen before.
+        access.txtDestAddress.Text = "0x25"
+        access.rbSpatialAccess.Checked = True
+        access.rbRead.Checked = True
+        access.btnStart.PerformClick()
+        Assert.Contains(answered, Function(a) a.StartsWith("Missing Request Parameter"))
+        access.txtSPACE.Text = "1"
+        access.rbWrite.Checked = True
+        access.rbErase.Checked = True
+        access.txtStartAddress.Text = "0x3000"
+        access.txtMemAccessLength.Text = "2"
+        access.btnStart.PerformClick()
+        Assert.True(WaitFor(Function() memory.Log.Contains("erase 3000")), "no direct erase: " & String.Join("; ", memory.Log))
+        Assert.Equal(2, peer.SentFrames(&H18D92500, &HFFFFFF00).Last()(0))
+        Assert.Empty(peer.SentFrames(&H18D92500, &HFFFFFF00).Where(Function(d) (d(1) And &H10) <> 0))
         Assert.Empty(failures)
     End Sub
 
