@@ -348,6 +348,7 @@ Public Class EcuJobsTests : Inherits MainFormHarness
         access.txtDataToWrite.Text = "0x100"
         access.btnStart.PerformClick()
         Assert.Contains(answered, Function(a) a.Contains("Values must be less than 256!"))
+        access.txtDataToWrite.Text = "0x10"
         access.txtDestAddress.Text = "0x30"
         access.btnStart.PerformClick()
         Assert.Contains(answered, Function(a) a.StartsWith("Target Address Not Found"))
