@@ -110,8 +110,9 @@ Public Class TxMsgClass
                     i = 0
                     While (i <= maxIndex)
                         ' A deltaTime of 0 makes the message one-shot. It is removed once it is
-                        ' sent.
-                        If Not ((txMessageList.Item(i).txTimeStamp + txMessageList.Item(i).deltaTime) > timeStamp) Then
+                        ' sent. The time since the last send is taken modulo the masked scale, so
+                        ' it stays right when the tick count wraps.
+                        If Not (((timeStamp - txMessageList.Item(i).txTimeStamp) And Integer.MaxValue) < txMessageList.Item(i).deltaTime) Then
                             netInfo = RavenVBJ1939Stack.NetworkMgt.NetworkInfo(txMessageList.Item(i).txMsg.m_Network)
                             txMsgStruct = txMessageList.Item(i)
                             txMsgStruct.txTimeStamp = timeStamp
@@ -134,15 +135,18 @@ Public Class TxMsgClass
                     ' Check if there is more than just one message to transmit
                     txListMutex.WaitOne()
                     ' A new list restarts the sequence at its first message, due immediately.
-                    If txMessageListUpdated Then
+                    If txMessageListUpdated AndAlso txMessageList.Count > 0 Then
                         txMessageListUpdated = False
                         i = 0
                         txMsgStruct = txMessageList.Item(i)
                         txMsgStruct.txTimeStamp = timeStamp
                     End If
                     ' txMsgStruct is only a local copy holding the due time of message i. In these
-                    ' modes the list entries' time stamps are never written.
-                    If Not (timeStamp < txMsgStruct.txTimeStamp) Then
+                    ' modes the list entries' time stamps are never written. Due times are on the
+                    ' masked scale: a message is due while the time past its due time, modulo that
+                    ' scale, is under half of it, so a wrap of the tick count neither stops nor
+                    ' hastens the sequence. A list emptied since the check above sends nothing.
+                    If txMessageList.Count > 0 AndAlso ((timeStamp - txMsgStruct.txTimeStamp) And Integer.MaxValue) < &H40000000 Then
                         ' Time to transmit this message and increment i 
                         netInfo = RavenVBJ1939Stack.NetworkMgt.NetworkInfo(txMessageList.Item(i).txMsg.m_Network)
                         RavenVBJ1939Stack.NetworkMgt.TxMsgHandler(txMessageList.Item(i).txMsg, Nothing, netInfo, Nothing)
@@ -155,18 +159,18 @@ Public Class TxMsgClass
                         ' update time stamp 
                         ResetTimeStamp = txMsgStruct.deltaTime
                         txMsgStruct = txMessageList.Item(i)
-                        txMsgStruct.txTimeStamp = timeStamp + ResetTimeStamp
+                        txMsgStruct.txTimeStamp = CInt((CLng(timeStamp) + ResetTimeStamp) And Integer.MaxValue)
                     End If    ' Else keep waiting for the right time to transmit
                     txListMutex.ReleaseMutex()
                 ElseIf MyMsgTxType = MsgTxTypeEnum.NON_CYCLIC_DEPENDANT Then
                     txListMutex.WaitOne()
-                    If txMessageListUpdated Then
+                    If txMessageListUpdated AndAlso txMessageList.Count > 0 Then
                         txMessageListUpdated = False
                         i = 0
                         txMsgStruct = txMessageList.Item(i)
                         txMsgStruct.txTimeStamp = timeStamp
                     End If
-                    If Not (timeStamp < txMsgStruct.txTimeStamp) Then
+                    If txMessageList.Count > 0 AndAlso ((timeStamp - txMsgStruct.txTimeStamp) And Integer.MaxValue) < &H40000000 Then
                         ' Time to transmit this message and increment i 
                         netInfo = RavenVBJ1939Stack.NetworkMgt.NetworkInfo(txMessageList.Item(i).txMsg.m_Network)
                         RavenVBJ1939Stack.NetworkMgt.TxMsgHandler(txMessageList.Item(i).txMsg, Nothing, netInfo, Nothing)
@@ -176,7 +180,7 @@ Public Class TxMsgClass
                             ' update time stamp
                             ResetTimeStamp = txMsgStruct.deltaTime
                             txMsgStruct = txMessageList.Item(i)
-                            txMsgStruct.txTimeStamp = timeStamp + ResetTimeStamp
+                            txMsgStruct.txTimeStamp = CInt((CLng(timeStamp) + ResetTimeStamp) And Integer.MaxValue)
                         Else
                             i = 0
                             ' The last message's deltaTime is never used. Clearing the list puts
