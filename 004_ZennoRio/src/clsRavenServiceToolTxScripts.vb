@@ -7,7 +7,7 @@ Public Class clsRavenServiceToolTxScripts
     ''' Written into every saved file and compared with each loaded file's version. Changing it
     ''' changes which files are rewritten on load.
     ''' </summary>
-    Private TX_SCRIPT_FILE_VERSION As String = "3"
+    Private TX_SCRIPT_FILE_VERSION As String = "4"
     Private l_txScripts As New List(Of TransmitScript)
     Private l_TxScriptNameList As New List(Of String)
     Private txScriptSelected As Integer
@@ -218,8 +218,8 @@ Public Class clsRavenServiceToolTxScripts
                     'Get next line in reader
                     versionLine = myTxMessageStreamReader.ReadLine()
                     ' <Version> must begin the line, because Remove strips the first nine
-                    ' characters and CInt converts the rest. The version is only taken when more
-                    ' lines follow it. An empty file, or a file without the tag, gives version 0.
+                    ' characters and CInt converts the rest. The tag may be the last line. An
+                    ' empty file, or a file without the tag, gives version 0.
                     versionIdxIdentifier = "<Version>"
 
                     'Read until the end of the file or until the version line is found
@@ -229,7 +229,7 @@ Public Class clsRavenServiceToolTxScripts
                     Loop
 
                     ' If the end of the file is reached without finding the file version then assume version 0
-                    If myTxMessageStreamReader.EndOfStream Then
+                    If Not versionLine.Contains(versionIdxIdentifier) Then
                         fileVersion = 0
                         Exit Do
                     Else
@@ -807,6 +807,12 @@ Public Class clsRavenServiceToolTxScripts
 
                             End If
 
+                            ' As in version 3, processing stops at the first failure, whose line
+                            ' has closed the reader.
+                            If returnString.Contains("FAIL") Then
+                                Exit Do
+                            End If
+
                         Loop
 
                 End Select
@@ -825,7 +831,8 @@ Public Class clsRavenServiceToolTxScripts
                 End If
 
                 ' If the current version is not the file version, then convert the file and save in the current version
-                If Not CStr(fileVersion) = TX_SCRIPT_FILE_VERSION Then
+                ' A file that failed to load is left as it is.
+                If Not CStr(fileVersion) = TX_SCRIPT_FILE_VERSION And Not returnString.Contains("FAIL") Then
                     For y As Integer = 0 To l_txScripts.Count - 1
                         If l_txScripts(y).txScriptValid Then
                             ' With removeAdd True nothing is invalidated, so the index passed here
@@ -870,7 +877,7 @@ Public Class clsRavenServiceToolTxScripts
         End If
 
         ' CreateText truncates any existing file, and the whole file is rebuilt from l_txScripts.
-        myTxMesssageStreamWriter = File.CreateText(myFileName & "\" & myDir)
+        myTxMesssageStreamWriter = File.CreateText(myFileName & myDir)
 
         'Populate Version Information
         myTxMesssageStreamWriter.WriteLine("<Version>" & TX_SCRIPT_FILE_VERSION)
@@ -904,6 +911,8 @@ Public Class clsRavenServiceToolTxScripts
                         ' CInt rounds to even. Example: 0.0125 s becomes 12.
                         myTxMesssageStreamWriter.WriteLine("      <MsgInterval> " & CInt(l_txScripts(x).txScriptCANMessages(y).m_dblTime * 1000.0).ToString)
                         myTxMesssageStreamWriter.WriteLine("      <MsgTag>      " & l_txScripts(x).txScriptCANMessages(y).MyTag.ToString)
+                        ' A message without a channel is written on channel 0.
+                        myTxMesssageStreamWriter.WriteLine("      <MsgChannel>  " & CInt(l_txScripts(x).txScriptCANMessages(y).m_Network).ToString)
 
                         csvLine = "      <MsgData>     "
                         ' With m_bDLC 0 no byte is added, and the Remove below drops the last
