@@ -367,8 +367,9 @@ Partial Public Class MainForm
         lblScript9.Visible = False
         btnViewScript9.Visible = False
         btnTxScript9.Visible = False
-        ' Both arrays must already hold at least nine entries.
+        ' The three arrays must already hold at least nine entries.
         For i As Integer = 0 To 8
+            txScriptValid(i) = False
             txScriptRunAsSequence(i) = False
             txScriptLoopBack(i) = False
         Next

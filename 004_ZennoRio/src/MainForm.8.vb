@@ -43,7 +43,8 @@ Partial Public Class MainForm
                         s = sr.ReadLine
                     End While
 
-                    If sr.EndOfStream Then
+                    ' A file without the tag has version 0. The tag may be its last line.
+                    If Not s.Contains(strToFind) Then
                         m = 0
                         Exit While
                     End If

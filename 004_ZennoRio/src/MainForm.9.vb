@@ -515,21 +515,22 @@ Partial Public Class MainForm
         openFileDialog1.FilterIndex = 1
         openFileDialog1.RestoreDirectory = True
 
-        ' Every slot is marked invalid before the dialog opens, so all slots stay invalid in
-        ' memory even if the dialog is cancelled or loading fails.
-        For z = 0 To 8
-            txScriptValid(z) = False
-        Next
-
         If openFileDialog1.ShowDialog() = DialogResult.OK Then
             txScriptFileName = openFileDialog1.FileName
+
+            ' Every slot is marked invalid once a file is chosen; a cancelled dialog keeps the
+            ' scripts loaded.
+            For z = 0 To 8
+                txScriptValid(z) = False
+            Next
 
             If InitializeTXScripting(txScriptFileName) Then
                 txtTxScript.Text = txScriptFileName
             Else
                 ' If loading fails, the script file name goes back to the path shown in the text
-                ' box.
+                ' box, and that file's scripts are loaded again.
                 txScriptFileName = txtTxScript.Text
+                InitializeTXScripting(txScriptFileName)
             End If
         End If
 

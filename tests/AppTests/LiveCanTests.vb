@@ -435,6 +435,60 @@ Public Class LiveCanTests : Inherits MainFormHarness
     End Sub
 
     <Fact>
+    Public Sub AScriptFileWhoseVersionTagIsItsLastLineLoads()
+        WriteSpecials("<Version>1", "Advanced")
+        form = ShowMainForm()
+        Dim last As String = Path.Combine(work, "Last.txt")
+        File.WriteAllLines(last, {"<StartTxScript>5", "<Script Name>Tag last", "<EndTxScript>5", "<Version>6"})
+        dialogPaths.Enqueue(last)
+        form.LoadTxScriptFileToolStripMenuItem.PerformClick()
+        Assert.True(form.btnViewScript5.Visible)
+        Assert.Equal("Tag last", form.lblScript5.Text)
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub AFailedOrCancelledLoadKeepsTheLoadedScriptsForTheNextSave()
+        WriteSpecials("<Version>1", "Advanced")
+        form = ShowMainForm()
+        typed.Enqueue("1")
+        typed.Enqueue("One")
+        form.btnSaveScript.PerformClick()
+        Dim bad As String = Path.Combine(work, "Bad.txt")
+        File.WriteAllLines(bad, {"<Version>6", "<EndTxScript>2"})
+        dialogPaths.Enqueue(bad)
+        form.LoadTxScriptFileToolStripMenuItem.PerformClick()
+        Using cancel As New Timer With {.Interval = 50, .Enabled = True}
+            AddHandler cancel.Tick, Sub() Application.OpenForms.Cast(Of Form).Where(Function(b) b.Modal AndAlso b.CancelButton IsNot Nothing).ToList().ForEach(Sub(b) b.CancelButton.PerformClick())
+            form.LoadTxScriptFileToolStripMenuItem.PerformClick()
+        End Using
+        typed.Enqueue("2")
+        typed.Enqueue("Two")
+        form.btnSaveScript.PerformClick()
+        Assert.True(form.btnViewScript1.Visible)
+        Dim saved As String = File.ReadAllText(SettingsFolder & "\TxScript.txt")
+        Assert.Contains("<Script Name>One", saved)
+        Assert.Contains("<Script Name>Two", saved)
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub TheScriptClassKeepsTheChannelsOfAVersion4FileAndReportsAFormatError()
+        Directory.CreateDirectory(SettingsFolder)
+        Dim file4 As String = SettingsFolder & "\Tx4.txt"
+        File.WriteAllLines(file4, {"<Version>4", "<StartTxScript>1", "<Script Name>On 1", "<StartMsgDef>1", "<MsgID>18FF01F9", "<MsgLength>1",
+                                   "<MsgTag>t", "<MsgChannel>1", "<MsgData>0A", "<EndMsgDef>1", "<EndTxScript>1"})
+        Dim scripts As New clsRavenServiceToolTxScripts With {.TxScriptFileName = file4}
+        Assert.StartsWith("SUCCESS", scripts.InitializeTXScripting(file4))
+        scripts.SaveScript("On 1", 1, True, False, False)
+        Assert.StartsWith("SUCCESS", scripts.InitializeTXScripting(file4))
+        Assert.Equal(1, CInt(scripts.GetTransmitScriptFromName("On 1").txScriptCANMessages(0).m_Network))
+        Assert.Equal("<Version>4", File.ReadAllLines(file4)(0))
+        File.WriteAllLines(file4, {"<Version>4", "<EndTxScript>1"})
+        Assert.StartsWith("FAIL", scripts.InitializeTXScripting(file4))
+    End Sub
+
+    <Fact>
     Public Sub EditingAListedMessageSendsTheEditedFrameAndDeletingItStopsItsSending()
         ShowAndConnect()
         AddMessage("18FF03F9", "03", "0.05", "")
