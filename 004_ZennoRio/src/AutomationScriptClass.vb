@@ -137,7 +137,9 @@ Public Class AutomationScriptClass
                     ' Acts only before or after a run; within a run the tag is ignored and
                     ' onEventList keeps its entries.
                     If automationState = AUTOMATION_STATE_ENUM.AS_SCRIPT_NOT_STARTED Or automationState = AUTOMATION_STATE_ENUM.AS_SCRIPT_FINISHED Then
-                        onEventList.Clear()
+                        SyncLock onEventList
+                            onEventList.Clear()
+                        End SyncLock
                         'we have to wait for version tag so we know that automation script understandable
                         automationState = AUTOMATION_STATE_ENUM.AS_WAITING_FOR_VERSION
                     End If
@@ -351,11 +353,13 @@ Public Class AutomationScriptClass
 
 
                 ' A block is registered only here, so an OnRxMsg block with no closing EndOnRxMsg
-                ' never reacts to messages.
+                ' never reacts to messages, nor does one whose OnRxMsg line had a bad field.
                 Case "EndOnRxMsg"
                     If automationState = AUTOMATION_STATE_ENUM.AS_ON_EVENT Then
                         automationState = AUTOMATION_STATE_ENUM.AS_IDLE
-                        If Not IsNothing(tempOnEvent) Then onEventList.Add(tempOnEvent)
+                        SyncLock onEventList
+                            If Not IsNothing(tempOnEvent.eventTrigger) Then onEventList.Add(tempOnEvent)
+                        End SyncLock
                     Else
                         MsgBox("Invalid command 'EndOnRxMsg' at line " & lineNumber)
                     End If
@@ -377,12 +381,12 @@ Public Class AutomationScriptClass
                                 If filename.Contains("\") Then
                                     mFileToWrite = filename
                                 ElseIf Not IsNothing(mScriptFileName) Then
-                                    Dim scriptPath As String = mScriptFileName.Remove(mScriptFileName.LastIndexOf("\"))
-                                    filename = scriptPath & "\" & filename
+                                    Dim scriptPath As String = mScriptFileName.Remove(mScriptFileName.LastIndexOfAny("\/".ToCharArray()) + 1)
+                                    filename = scriptPath & filename
                                     mFileToWrite = filename
                                 End If
-                                filename = filename.Remove(filename.LastIndexOf("\"))
-                                If Not System.IO.Directory.Exists(filename) Then
+                                filename = filename.Remove(Math.Max(filename.LastIndexOfAny("\/".ToCharArray()), 0))
+                                If filename <> "" AndAlso Not System.IO.Directory.Exists(filename) Then
                                     System.IO.Directory.CreateDirectory(filename)
                                 End If
                             End If
@@ -461,14 +465,14 @@ Public Class AutomationScriptClass
                             If filename.Contains("\") Then
                                 mFileToWrite = filename
                             ElseIf Not IsNothing(mScriptFileName) Then
-                                Dim scriptPath As String = mScriptFileName.Remove(mScriptFileName.LastIndexOf("\"))
-                                filename = scriptPath & "\" & filename
+                                Dim scriptPath As String = mScriptFileName.Remove(mScriptFileName.LastIndexOfAny("\/".ToCharArray()) + 1)
+                                filename = scriptPath & filename
                                 mFileToWrite = filename
                             End If
                             ' Creates the output folder before the read starts so the hex file can
-                            ' be written when data arrives.
-                            filename = filename.Remove(filename.LastIndexOf("\"))
-                            If Not System.IO.Directory.Exists(filename) Then
+                            ' be written when data arrives; a name with no folder needs none.
+                            filename = filename.Remove(Math.Max(filename.LastIndexOfAny("\/".ToCharArray()), 0))
+                            If filename <> "" AndAlso Not System.IO.Directory.Exists(filename) Then
                                 System.IO.Directory.CreateDirectory(filename)
                             End If
                         End If
@@ -506,6 +510,7 @@ Public Class AutomationScriptClass
                             End If
                         Next
                         If dataOK Then
+                            RemoveHandler mECUPartner.ma.MemAccessOPComplete, AddressOf MemAccessOpCompleteWindow
                             AddHandler mECUPartner.ma.MemAccessOPComplete, AddressOf MemAccessOpCompleteWindow
                             mMAActiveID = mECUPartner.ma.InitializeMAReqSession(tempMARequest, 2000, Nothing, Nothing, Nothing)
                         End If
@@ -552,15 +557,17 @@ skipThisMsgIfError:
         'Check if the details of each RxMsg event correspond to this message,
         'if so, execute its actions
 
-        For Each onEventCheck As EventTriggerStruct In onEventList
-            If onEventCheck.eventTriggerType = ON_EVENT_ENUM.ON_RX_MSG Then
+        SyncLock onEventList
+            For Each onEventCheck As EventTriggerStruct In onEventList
+                If onEventCheck.eventTriggerType = ON_EVENT_ENUM.ON_RX_MSG Then
 
 
-                If CheckCANMsgFilter(lMsg, CType(onEventCheck.eventTrigger, CanMsgFilterClass)) Then
-                    ProcessActions(onEventCheck.actions)
+                    If CheckCANMsgFilter(lMsg, CType(onEventCheck.eventTrigger, CanMsgFilterClass)) Then
+                        ProcessActions(onEventCheck.actions)
+                    End If
                 End If
-            End If
-        Next
+            Next
+        End SyncLock
         Return True
     End Function
 
@@ -642,6 +649,7 @@ skipThisMsgIfError:
                     Case EVENT_ACTION_ENUM.MA_READ_REQ
                         Dim tempCMD As List(Of RavenVBJ1939Stack.MemAccess.MARequestStruct) = CType(actionList(i).thingToDo, List(Of RavenVBJ1939Stack.MemAccess.MARequestStruct))
                         If Not IsNothing(mECUPartner) Then
+                            RemoveHandler mECUPartner.ma.MemAccessOPComplete, AddressOf MemAccessOpCompleteWindow
                             AddHandler mECUPartner.ma.MemAccessOPComplete, AddressOf MemAccessOpCompleteWindow
                             ' The session ID is kept so the completion handler can ignore
                             ' other sessions on the same ECU.
@@ -651,7 +659,7 @@ skipThisMsgIfError:
 
             Next
         End If
-        MsgBox("Event returned value!")
+        Debug.WriteLine("Event returned value!")
         Return True
     End Function
 
@@ -669,6 +677,7 @@ skipThisMsgIfError:
                 RaiseEvent AutomationScriptComplete(scriptName, True, mECUPartner)
                 mECUPartner = Nothing
             ElseIf status = RavenVBJ1939Stack.MemAccess.MAOpStatus.MA_FAIL_REQ Then
+                RemoveHandler mECUPartner.ma.MemAccessOPComplete, AddressOf MemAccessOpCompleteWindow
                 RaiseEvent AutomationScriptComplete(scriptName, False, mECUPartner)
                 mECUPartner = Nothing
             End If

@@ -403,7 +403,8 @@ Public Class EcuJobsTests : Inherits MainFormHarness
     <Fact>
     Public Sub AScriptsMemoryReadInAnOnRxMsgBlockRunsWhenItsMessageArrives()
         Dim form As MainForm = ShowWithScriptEcu()
-        File.WriteAllLines("script.txt", {"<RunScript>", "<Version>1.0.0.0", "<OnRxMsg>X,18FF77XX,X",
+        ' The first block's data field is refused, so that block is dropped.
+        File.WriteAllLines("script.txt", {"<RunScript>", "<Version>1.0.0.0", "<OnRxMsg>X,18FF77XX,X,1", "<EndOnRxMsg>", "<OnRxMsg>X,18FF77XX,X",
                                           "<EvtMemDirectReadRequest>""C:\JohnAlyzer User Data\event.hex"" {0x2000, 4}", "<EndOnRxMsg>"})
         RunScriptOnTheEcu(form, "script.txt")
         Pump(1500)
@@ -413,6 +414,30 @@ Public Class EcuJobsTests : Inherits MainFormHarness
         Assert.True(WaitFor(Function() answered.Contains("Run Script: Script Completed Successfully!")), "the read did not complete: " & String.Join("; ", answered))
         Pump(300)
         Assert.Equal({":020000040000FA", ":0420000001020304D2", ":00000001FF"}, File.ReadAllLines(SettingsFolder & "\event.hex"))
+        Assert.DoesNotContain(answered, Function(a) a.Contains("Automation RX Error") OrElse a.Contains("Event returned value!"))
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub AScriptsMemoryReadsLeaveNoHandlerOnTheEcuWhenTheyEndOrFail()
+        Dim form As MainForm = ShowWithScriptEcu()
+        Dim handlers As Func(Of Object) = Function() GetType(RavenVBJ1939Stack.MemAccess).GetField("MemAccessOPCompleteEvent", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(CType(EcuRow(form).Tag, RavenVBJ1939Stack.ECUPartner).ma)
+        ' Two reads, into a file named without a folder: it is written beside the script.
+        File.WriteAllLines("script.txt", {"<RunScript>", "<Version>1.0.0.0", "<MemDirectReadRequest>""dump.hex"" {0x2000, 4}", "<MemDirectReadRequest>""dump.hex"" {0x2000, 4}"})
+        RunScriptOnTheEcu(form, "script.txt")
+        Assert.True(WaitFor(Function() answered.Contains("Run Script: Script Completed Successfully!")), "the reads did not complete: " & String.Join("; ", answered))
+        ' The script's thread ends a second after its last line.
+        Pump(1500)
+        Assert.Equal({":020000040000FA", ":0420000001020304D2", ":00000001FF"}, File.ReadAllLines("dump.hex"))
+        Assert.Null(handlers())
+
+        ' A read the ECU does not answer.
+        peer.Answer = Nothing
+        File.WriteAllLines("fail.txt", {"<RunScript>", "<Version>1.0.0.0", "<MemDirectReadRequest>""fail.hex"" {0x2000, 4}"})
+        RunScriptOnTheEcu(form, "fail.txt")
+        Assert.True(WaitFor(Function() answered.Contains("Run Script: Script Failure!"), 8000), "the read did not fail: " & String.Join("; ", answered))
+        Pump(300)
+        Assert.Null(handlers())
         Assert.Empty(failures)
     End Sub
 
