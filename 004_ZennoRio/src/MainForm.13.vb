@@ -190,6 +190,7 @@ Partial Public Class MainForm
             Do While textfile.EndOfStream = False
                 configFileAry.Add(textfile.ReadLine)
             Loop
+            textfile.Close()
 
             If Not IsNothing(lECURef) Then
             End If
@@ -495,7 +496,7 @@ Partial Public Class MainForm
                 answer = answer.Remove(0, 2)
                 answer = answer.Insert(0, "&H")
             End If
-            If IsNumeric(answer) Then
+            If IsNumeric(answer) AndAlso CDbl(answer) >= 0 AndAlso CDbl(answer) <= 255 Then
                 ' Nine data bytes: the unit's 64-bit name low byte first in bytes 0 to 7, then the
                 ' new address in byte 8.
                 Dim msg As New LongCANMsg(9, Nothing, LongCANMsg.IDTypeEnum.Extended) With {.m_dwID = Val(&H18FED800), .m_dblTime = 0.0, .m_bDLC = 9}
@@ -507,8 +508,8 @@ Partial Public Class MainForm
                 msg.m_bData(5) = (ecu.name >> 40) And &HFF
                 msg.m_bData(6) = (ecu.name >> 48) And &HFF
                 msg.m_bData(7) = (ecu.name >> 56) And &HFF
-                ' CByte raises OverflowException for values above 255 (e.g. &H100), so the mask
-                ' never trims a larger address.
+                ' Addresses outside 0 to 255 (e.g. &H100) were refused above, so CByte never
+                ' overflows.
                 msg.m_bData(8) = CByte(answer) And &HFF
                 Dim net As Network = Nothing
                 Dim status As MessageStatus = Nothing
@@ -524,6 +525,7 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub RunScriptToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles RunScriptToolStripMenuItem.Click
+        If ISONodeListView.SelectedItems.Count = 0 Then Exit Sub
         ' The selected unit is passed so its script state can be set and cleared.
         Dim targetECU As ECUPartner = ISONodeListView.SelectedItems.Item(0).Tag
         RunAutomationScript(Nothing, targetECU)
@@ -531,6 +533,7 @@ Partial Public Class MainForm
 
     Private Sub SendPropRequestsToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SendPropRequestsToolStripMenuItem.Click
         If CANHardware.AnyHardwareRunning = True Then
+            If ISONodeListView.SelectedItems.Count = 0 Then Exit Sub
             Dim targetECU As ECUPartner = ISONodeListView.SelectedItems.Item(0).Tag
             ' Requests go only to units whose manufacturer code, read from the name, is 151; other
             ' units are skipped without a message.

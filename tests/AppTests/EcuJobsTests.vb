@@ -473,6 +473,23 @@ Public Class EcuJobsTests : Inherits MainFormHarness
         Assert.Single(peer.SentFrames(&HECFF00, &HFFFF00, 32, 9, 0, 2, &HFF, &HD8, &HFE, 0))
         Assert.Equal(New Byte() {1, &H45, &H23, 1, 0, 0, 0, 0}, peer.SentFrames(&HEBFF00, &HFFFF00, 1).Single())
         Assert.Equal(New Byte() {2, &H80, &H30}, peer.SentFrames(&HEBFF00, &HFFFF00, 2).Single().Take(3))
+
+        ' An address above 255 is refused.
+        typed.Enqueue("300")
+        form.SetAddressToolStripMenuItem.PerformClick()
+        Assert.True(WaitFor(Function() answered.Any(Function(a) a.Contains("Invalid address has been entered"))), String.Join("; ", answered))
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub RunScriptAndSendProprietaryRequestsWithNoEcuSelectedDoNothing()
+        WriteSpecials("<Version>1", "Advanced")
+        Dim form As MainForm = ShowMainForm()
+        Connect(form)
+        Assert.True(WaitFor(Function() EcuRow(form) IsNot Nothing), "no row for the ECU")
+        Assert.Empty(form.ISONodeListView.SelectedItems)
+        form.RunScriptToolStripMenuItem.PerformClick()
+        form.SendPropRequestsToolStripMenuItem.PerformClick()
         Assert.Empty(failures)
     End Sub
 
