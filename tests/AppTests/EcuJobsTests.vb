@@ -513,7 +513,8 @@ Public Class EcuJobsTests : Inherits MainFormHarness
     <Fact>
     Public Sub AScriptsMemoryReadInAnOnRxMsgBlockRunsWhenItsMessageArrives()
         Dim form As MainForm = ShowWithScriptEcu()
-        File.WriteAllLines("script.txt", {"<RunScript>", "<Version>1.0.0.0", "<OnRxMsg>X,18FF77XX,X",
+        ' The first block's data field is refused, so that block is dropped.
+        File.WriteAllLines("script.txt", {"<RunScript>", "<Version>1.0.0.0", "<OnRxMsg>X,18FF77XX,X,1", "<EndOnRxMsg>", "<OnRxMsg>X,18FF77XX,X",
                                           "<EvtMemDirectReadRequest>""C:\JohnAlyzer User Data\event.hex"" {0x2000, 4}", "<EndOnRxMsg>"})
         RunScriptOnTheEcu(form, "script.txt")
         Pump(1500)
@@ -523,6 +524,30 @@ Public Class EcuJobsTests : Inherits MainFormHarness
         Assert.True(WaitFor(Function() answered.Contains("Run Script: Script Completed Successfully!")), "the read did not complete: " & String.Join("; ", answered))
         Pump(300)
         Assert.Equal({":020000040000FA", ":0420000001020304D2", ":00000001FF"}, File.ReadAllLines(SettingsFolder & "\event.hex"))
+        Assert.DoesNotContain(answered, Function(a) a.Contains("Automation RX Error") OrElse a.Contains("Event returned value!"))
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub AScriptsMemoryReadsLeaveNoHandlerOnTheEcuWhenTheyEndOrFail()
+        Dim form As MainForm = ShowWithScriptEcu()
+        Dim handlers As Func(Of Object) = Function() GetType(RavenVBJ1939Stack.MemAccess).GetField("MemAccessOPCompleteEvent", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(CType(EcuRow(form).Tag, RavenVBJ1939Stack.ECUPartner).ma)
+        ' Two reads, into a file named without a folder: it is written beside the script.
+        File.WriteAllLines("script.txt", {"<RunScript>", "<Version>1.0.0.0", "<MemDirectReadRequest>""dump.hex"" {0x2000, 4}", "<MemDirectReadRequest>""dump.hex"" {0x2000, 4}"})
+        RunScriptOnTheEcu(form, "script.txt")
+        Assert.True(WaitFor(Function() answered.Contains("Run Script: Script Completed Successfully!")), "the reads did not complete: " & String.Join("; ", answered))
+        ' The script's thread ends a second after its last line.
+        Pump(1500)
+        Assert.Equal({":020000040000FA", ":0420000001020304D2", ":00000001FF"}, File.ReadAllLines("dump.hex"))
+        Assert.Null(handlers())
+
+        ' A read the ECU does not answer.
+        peer.Answer = Nothing
+        File.WriteAllLines("fail.txt", {"<RunScript>", "<Version>1.0.0.0", "<MemDirectReadRequest>""fail.hex"" {0x2000, 4}"})
+        RunScriptOnTheEcu(form, "fail.txt")
+        Assert.True(WaitFor(Function() answered.Contains("Run Script: Script Failure!"), 8000), "the read did not fail: " & String.Join("; ", answered))
+        Pump(300)
+        Assert.Null(handlers())
         Assert.Empty(failures)
     End Sub
 
@@ -558,6 +583,23 @@ Public Class EcuJobsTests : Inherits MainFormHarness
         Assert.Single(peer.SentFrames(&HECFF00, &HFFFF00, 32, 9, 0, 2, &HFF, &HD8, &HFE, 0))
         Assert.Equal(New Byte() {1, &H45, &H23, 1, 0, 0, 0, 0}, peer.SentFrames(&HEBFF00, &HFFFF00, 1).Single())
         Assert.Equal(New Byte() {2, &H80, &H30}, peer.SentFrames(&HEBFF00, &HFFFF00, 2).Single().Take(3))
+
+        ' An address above 255 is refused.
+        typed.Enqueue("300")
+        form.SetAddressToolStripMenuItem.PerformClick()
+        Assert.True(WaitFor(Function() answered.Any(Function(a) a.Contains("Invalid address has been entered"))), String.Join("; ", answered))
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub RunScriptAndSendProprietaryRequestsWithNoEcuSelectedDoNothing()
+        WriteSpecials("<Version>1", "Advanced")
+        Dim form As MainForm = ShowMainForm()
+        Connect(form)
+        Assert.True(WaitFor(Function() EcuRow(form) IsNot Nothing), "no row for the ECU")
+        Assert.Empty(form.ISONodeListView.SelectedItems)
+        form.RunScriptToolStripMenuItem.PerformClick()
+        form.SendPropRequestsToolStripMenuItem.PerformClick()
         Assert.Empty(failures)
     End Sub
 
