@@ -92,9 +92,11 @@ Public Class CANInterfaceClass : Implements IDisposable
 
     ''' <summary>
     ''' Shared: every instance logs to the same writer, a later constructor with a log directory
-    ''' replaces it, and disposing any instance closes it for all.
+    ''' replaces it, and disposing any instance closes it for all. The worker threads of every
+    ''' instance write to it, so each write and the close hold fWriterLock.
     ''' </summary>
     Private Shared fWriter As StreamWriter
+    Private Shared ReadOnly fWriterLock As New Object
 
     Private connectedToHardware As Boolean
 
@@ -117,10 +119,12 @@ Public Class CANInterfaceClass : Implements IDisposable
     End Property
 
     Friend Shared Sub WriteLineToDebugFile(line As String)
-        If IsNothing(fWriter) = False Then
-            line = line.Insert(0, Date.Now.ToString("ddd MMM dd,yyyy  hh:mm:ss:fff tt") & " :  ")
-            fWriter.WriteLine(line)
-        End If
+        SyncLock fWriterLock
+            If IsNothing(fWriter) = False Then
+                line = line.Insert(0, Date.Now.ToString("ddd MMM dd,yyyy  hh:mm:ss:fff tt") & " :  ")
+                fWriter.WriteLine(line)
+            End If
+        End SyncLock
     End Sub
 
     Public Sub New(Optional logDir As String = Nothing)
@@ -594,11 +598,13 @@ Public Class CANInterfaceClass : Implements IDisposable
                 StatusThread = Nothing
             End If
 
-            If Not IsNothing(fWriter) Then
-                fWriter.Flush()
-                fWriter.Close()
-                fWriter = Nothing
-            End If
+            SyncLock fWriterLock
+                If Not IsNothing(fWriter) Then
+                    fWriter.Flush()
+                    fWriter.Close()
+                    fWriter = Nothing
+                End If
+            End SyncLock
 
         End If
         ' Set on every call, so a second Dispose does nothing.
