@@ -413,10 +413,13 @@ Public Class CANInterfaceClass : Implements IDisposable
             connectedToHardware = True
         End If
 
-        ' Runs even after a failed attempt, so the stored status reflects the returned value.
-        info = CType(probeTable.Item(key), InterfaceInfoStruct)
-        info.connected = status
-        probeTable.Item(key) = CType(info, Object)
+        ' Runs even after a failed attempt, so the stored status of a registered probe reflects the
+        ' returned value; an unknown key adds no entry.
+        If probeTable.ContainsKey(key) Then
+            info = CType(probeTable.Item(key), InterfaceInfoStruct)
+            info.connected = status
+            probeTable.Item(key) = CType(info, Object)
+        End If
 
         RaiseEvent CANConnectionStatusChange(probeTable, HWConnectionStatusEnum.HW_STATUS_UPDATE)
 
@@ -426,12 +429,13 @@ Public Class CANInterfaceClass : Implements IDisposable
     ''' <summary>
     ''' Hashtable order is unspecified, so which channel-0 physical probe is tried first is not
     ''' registration order. key is only written on success; otherwise the last status tried is
-    ''' returned, or CH_NOT_CONNECTED if none was tried.
+    ''' returned, or CH_NOT_CONNECTED if none was tried. The scan runs over a copy of probeTable,
+    ''' which each attempt rewrites.
     ''' </summary>
     Public Function ConnectToFirstAvailableHardwareProbe(ByRef key As Object, Optional ByVal lAppHandle As Object = Nothing) As ChannelConnectionStatusEnum
         Dim status As ChannelConnectionStatusEnum = ChannelConnectionStatusEnum.CH_NOT_CONNECTED
         Dim info As InterfaceInfoStruct
-        With probeTable.GetEnumerator
+        With CType(probeTable.Clone(), Hashtable).GetEnumerator
             While .MoveNext
                 info = CType(CType(.Current, DictionaryEntry).Value, InterfaceInfoStruct)
                 If info.isPhysicalHardware = True Then
@@ -496,9 +500,11 @@ Public Class CANInterfaceClass : Implements IDisposable
             WriteLineToDebugFile("Error trying to disconnect from probe in CANHardwareClass!  " & ex.ToString)
         End Try
 
-        info = CType(probeTable.Item(key), InterfaceInfoStruct)
-        info.connected = status
-        probeTable.Item(key) = CType(info, Object)
+        If probeTable.ContainsKey(key) Then
+            info = CType(probeTable.Item(key), InterfaceInfoStruct)
+            info.connected = status
+            probeTable.Item(key) = CType(info, Object)
+        End If
 
         RaiseEvent CANConnectionStatusChange(probeTable, HWConnectionStatusEnum.HW_STATUS_UPDATE)
 
