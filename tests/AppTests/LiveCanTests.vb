@@ -35,6 +35,7 @@ Public Class LiveCanTests : Inherits MainFormHarness
         MyBase.Dispose()
         peer.Close()
         Environment.SetEnvironmentVariable("USBCAN_BUS_PEER", Nothing)
+        Environment.SetEnvironmentVariable("IXXAT_BUS_PEER", Nothing)
         DropStackNetworks()
     End Sub
 
@@ -379,6 +380,27 @@ Public Class LiveCanTests : Inherits MainFormHarness
         Assert.True(WaitFor(Function() form.dgvHardwareConnection.Rows.Cast(Of DataGridViewRow).All(Function(r) CStr(r.Cells("clmStatus").Value) = "Available")))
         Assert.Equal(Color.Firebrick, form.but_ConnectChannel1.BackColor)
         basic.Close()
+        Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub TheBasicWindowsConnectButtonTriesTheNextAdapterWhenTheFirstFails()
+        ' The USB-CAN adapter, tried first, cannot open its port; the IXXAT adapter is tried next.
+        Dim usbPort As Integer = FreeUdpPort()
+        Environment.SetEnvironmentVariable("USBCAN_BUS_PEER", usbPort & ":" & FreeUdpPort())
+        Environment.SetEnvironmentVariable("IXXAT_BUS_PEER", FreeUdpPort() & ":" & FreeUdpPort())
+        Using taken As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp) With {.ExclusiveAddressUse = True}
+            taken.Bind(New IPEndPoint(IPAddress.Loopback, usbPort))
+            WriteSpecials("<Version>1")
+            form = ShowMainForm()
+            form.but_ConnectChannel1.PerformClick()
+            Dim adapters = form.dgvHardwareConnection.Rows.Cast(Of DataGridViewRow).Take(2).ToList()
+            Assert.True(WaitFor(Function() CStr(adapters(1).Cells("clmStatus").Value) = "Connected"))
+            Assert.Equal("Available", CStr(adapters(0).Cells("clmStatus").Value))
+            Assert.Equal(Color.Green, form.but_ConnectChannel1.BackColor)
+        End Using
+        form.but_ConnectChannel1.PerformClick()
+        Global.ZennoRio.My.MyProject.Forms.BasicGUI.Close()
         Assert.Empty(failures)
     End Sub
 
