@@ -155,14 +155,19 @@ Public Class TCPClientCANClass
         Dim stream As NetworkStream = Nothing
 
         Do
-            ' Retries the connection on every pass until it succeeds or the stop flag is set.
+            ' Retries the connection on every pass until it succeeds or the stop flag is set,
+            ' pausing after each failed attempt.
             If Not rxClient.Connected Then
                 Try
                     rxClient.Connect(targetIPAddress, rxPortNumber)
                 Catch ex As Exception
+                    Thread.Sleep(100)
                 End Try
             Else
                 stream = rxClient.GetStream()
+                ' The text after the last line feed of the reads so far: the start of a line that
+                ' a later read ends.
+                Dim partLine As String = ""
 
                 Do
                     Try
@@ -171,18 +176,23 @@ Public Class TCPClientCANClass
                         If stream.CanRead Then
                             ' Loop to receive all the data sent by the client.
                             i = stream.Read(bytes, 0, rxClient.ReceiveBufferSize)
+                            ' Zero bytes: the peer closed the connection, which is made again
+                            ' below.
+                            If i = 0 Then Exit Do
 
                             ' Translate data bytes to a ASCII string.
                             dataStr = System.Text.Encoding.ASCII.GetString(bytes)
                             ' ASCII maps one byte to one char, so the first i chars are
-                            ' exactly the bytes read.
-                            dataStr = dataStr.Substring(0, i)
+                            ' exactly the bytes read; they continue the line begun before.
+                            dataStr = partLine & dataStr.Substring(0, i)
                             ' Drops text before the first "(". If a chunk has no "(", IndexOf
                             ' gives -1, Remove throws, and the outer Catch skips the whole
                             ' chunk.
                             dataStr = dataStr.Remove(0, dataStr.IndexOf("("))
                             Dim lines As String() = dataStr.Split(New Char() {vbLf})
-                            For q As Integer = 0 To lines.Count - 1
+                            ' The last piece has no line feed yet and waits for the next read.
+                            partLine = lines(lines.Count - 1)
+                            For q As Integer = 0 To lines.Count - 2
                                 'breakout and check each line
                                 Dim words As String() = lines(q).Split(New String() {" "}, StringSplitOptions.RemoveEmptyEntries)
                                 ' Needs at least "(time)", a "can" port name and "ID#DATA".
@@ -195,10 +205,10 @@ Public Class TCPClientCANClass
                                             'valid line now loop through and assign values to the canmessage
                                             newCanMsg = New LongCanMsg()
 
-                                            ' The string converts implicitly to Double, keeping
-                                            ' time modulo 100000. For example, "123456.5"
+                                            ' The time is read with a point whatever the culture,
+                                            ' keeping time modulo 100000. For example, "123456.5"
                                             ' becomes 23456.5.
-                                            newCanMsg.m_dblTime = portTimeString Mod 100000
+                                            newCanMsg.m_dblTime = Double.Parse(portTimeString, Globalization.CultureInfo.InvariantCulture) Mod 100000
 
                                             'now parsed the hex
                                             canIDStr = words(2).Split(New Char() {"#"c})
@@ -230,6 +240,9 @@ Public Class TCPClientCANClass
                             Next
                         End If
 
+                    Catch ex As IO.IOException
+                        ' The connection broke; it is made again below.
+                        Exit Do
                     Catch ex As Exception
                     End Try
                 Loop While (Not TCPThreadStop)
@@ -237,6 +250,8 @@ Public Class TCPClientCANClass
                     stream.Flush()
                     stream.Close()
                 End If
+                ' A closed client cannot connect again, so the next pass connects a new one.
+                If Not TCPThreadStop Then rxClient = New TcpClient
             End If
             If Not IsNothing(stream) Then
                 stream.Flush()
@@ -268,13 +283,15 @@ Public Class TCPClientCANClass
                 End If
                 ' Get a stream object for reading and writing
                 Dim byteArr As Byte()
-                If txClient.Connected Then
-                    stream = txClient.GetStream()
+                ' Disconnect may have set txClient to Nothing meanwhile, so it is read once.
+                Dim client As TcpClient = txClient
+                If Not IsNothing(client) AndAlso client.Connected Then
+                    stream = client.GetStream()
                     Try
                         If stream.CanWrite Then
                             ' For example, time 1.5, ID &H1AB and data 01 02 give "(1.5000)
-                            ' can1 000001AB#0102".
-                            toTransmit = "(" & canMsg.m_dblTime & "000) can1 " & Hex(canMsg.m_dwID).PadLeft(8, "0"c) & "#"
+                            ' can1 000001AB#0102"; the time has a point whatever the culture.
+                            toTransmit = "(" & canMsg.m_dblTime.ToString("0.0000##", Globalization.CultureInfo.InvariantCulture) & ") can1 " & Hex(canMsg.m_dwID).PadLeft(8, "0"c) & "#"
                             For idx As Integer = 0 To canMsg.m_bDLC - 1
                                 toTransmit = toTransmit & Hex(canMsg.m_bData(idx)).PadLeft(2, "0"c)
                             Next
