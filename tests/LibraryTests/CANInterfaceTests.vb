@@ -100,6 +100,8 @@ Public Class CANInterfaceTests : Implements IClassFixture(Of CANInterfaceFixture
     Public Sub TcpInterfaceSendsAndReceivesFrames()
         Dim rxListener As New TcpListener(IPAddress.Loopback, 35124), txListener As New TcpListener(IPAddress.Loopback, 35125)
         rxListener.Start() : txListener.Start()
+        ' The interface's threads run in a culture with a decimal comma; the lines keep a point.
+        Globalization.CultureInfo.DefaultThreadCurrentCulture = New Globalization.CultureInfo("de-DE")
         Try
             Assert.Equal(ChannelConnectionStatusEnum.CH_CONNECTED, ConnectAnswering("5:0.0", 3, "127.0.0.1", "35124", "35125"))
             Using toProgram = rxListener.AcceptTcpClient()
@@ -113,13 +115,27 @@ Public Class CANInterfaceTests : Implements IClassFixture(Of CANInterfaceFixture
 
                 Assert.True(can.AddTxMsgToHwdQueue(Frame(&H18EF80F9, 3, &HA, &HB)))
                 Using fromProgram = txListener.AcceptTcpClient(), reader As New IO.StreamReader(fromProgram.GetStream())
-                    Assert.EndsWith(" can1 18EF80F9#0A0B", reader.ReadLine())
+                    Assert.Matches("^\(\d+\.\d{4,6}\) can1 18EF80F9#0A0B$", reader.ReadLine())
+                End Using
+                ' The peer closes the connection and the program connects again; a line then written
+                ' in two parts arrives as one frame.
+                toProgram.Close()
+                Dim again = rxListener.AcceptTcpClientAsync()
+                Assert.True(again.Wait(5000), "the receive connection was not made again")
+                Using back = again.Result
+                    For Each part In {"(13.5) can0 18FECA00#0102", "0304" & vbLf}
+                        back.GetStream().Write(Text.Encoding.ASCII.GetBytes(part), 0, part.Length)
+                        Threading.Thread.Sleep(300)
+                    Next
+                    Dim whole = NextFrame(False)
+                    Assert.Equal(New Byte() {1, 2, 3, 4}, whole.m_bData.Take(whole.m_bDLC).ToArray())
                 End Using
                 ' Disconnected while the peer is still there: a receive thread left reading a closed
                 ' connection spins, and aborting it then can crash Mono.
                 Assert.Equal(ChannelConnectionStatusEnum.CH_NOT_CONNECTED, can.DisconnectFromCANProbe("5:0.0", 3))
             End Using
         Finally
+            Globalization.CultureInfo.DefaultThreadCurrentCulture = Nothing
             rxListener.Stop() : txListener.Stop()
         End Try
     End Sub
