@@ -55,7 +55,9 @@ Public Class IXXATCanProbeHWInterface
         If Not probeTable.ContainsKey(myHandle) Then Return ChannelConnectionStatusEnum.CH_NOT_CONNECTED
         Dim value As ProbeTableValue = probeTable(myHandle)
         If Not value.device.OpenChannel(CInt(myHandle.Split(".")(1))) Then Return ChannelConnectionStatusEnum.CH_NOT_CONNECTED
-        If value.appHandle Is Nothing Then AddHandler value.device.MessageReceived, AddressOf Device_MessageReceived
+        ' One handler per device serves all its channels: removed first, it stays attached once.
+        RemoveHandler value.device.MessageReceived, AddressOf Device_MessageReceived
+        AddHandler value.device.MessageReceived, AddressOf Device_MessageReceived
         value.appHandle = lAppHandle
         probeTable(myHandle) = value
         Return ChannelConnectionStatusEnum.CH_CONNECTED

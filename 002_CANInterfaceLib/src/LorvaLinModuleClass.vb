@@ -229,9 +229,12 @@ Public Class LorvaLinModuleClass
                 probeTableValue.appHandle = lAppHandle
 
                 ' The handlers attach to the shared instance, so they receive events for every
-                ' device and channel and filter by key.
+                ' device and channel and filter by key; each is removed first, so a reconnect or a
+                ' second channel leaves it attached once.
+                RemoveHandler probeTableValue.usbCANInstance.CanMsgReceivedEvent, AddressOf USBCan_ReceiveEvent
                 AddHandler probeTableValue.usbCANInstance.CanMsgReceivedEvent, AddressOf USBCan_ReceiveEvent
 
+                RemoveHandler probeTableValue.usbCANInstance.StatusEvent, AddressOf USBCan_StatusEvent
                 AddHandler probeTableValue.usbCANInstance.StatusEvent, AddressOf USBCan_StatusEvent
 
                 Dim lBaud As USBcanServer.eUcanBaudrate
@@ -310,12 +313,14 @@ Public Class LorvaLinModuleClass
             Dim probeTableValue As ProbeTableValue = probeTable(probeKey)
 
             ' Each read returns at most 5 frames; the loop keeps reading until the driver returns
-            ' anything other than success, which empties its buffer in one callback.
+            ' anything other than success, which empties its buffer in one callback. A read that
+            ' throws ends the loop as a failed read does.
             Do
                 Try
                     'Read message from USB to CAN buffer
                     returnValue = probeTableValue.usbCANInstance.ReadCanMsg(channel, canMsg, nCount)
                 Catch ex As Exception
+                    returnValue = USBcanServer.ReturnCodeEnum.USBCAN_ERR_ILLHW
                 End Try
 
                 If (returnValue = USBcanServer.ReturnCodeEnum.USBCAN_SUCCESSFUL) Then
