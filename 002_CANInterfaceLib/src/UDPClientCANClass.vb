@@ -106,6 +106,9 @@ Public Class UDPClientCANClass
                 Return ChannelConnectionStatusEnum.CH_CONNECTED
             Catch ex As Exception
                 MsgBox(ex.Message)
+                ' The sockets made before the failure are closed, so their port is free again.
+                If Not IsNothing(txClient) Then txClient.Close()
+                If Not IsNothing(rxClient) Then rxClient.Close()
                 Return ChannelConnectionStatusEnum.CH_NOT_CONNECTED
             End Try
         Else
@@ -198,9 +201,8 @@ Public Class UDPClientCANClass
         For msgIndex = 0 To lMsg.m_bDLC - 1
             dataVar(5 + msgIndex) = CByte(lMsg.m_bData(msgIndex))
         Next
-        ' CInt throws once elapsed time exceeds Integer.MaxValue milliseconds, about 24.8 days
-        ' after construction.
-        Dim lTimeVar As Integer = CInt((DateTime.Now - Me.initialTime).TotalMilliseconds)
+        ' The milliseconds wrap to 0 after Integer.MaxValue, about 24.8 days after construction.
+        Dim lTimeVar As Integer = CInt(CLng((DateTime.Now - Me.initialTime).TotalMilliseconds) And Integer.MaxValue)
         dataVar(5 + msgIndex + 1) = CByte(lTimeVar And &HFF)
         dataVar(5 + msgIndex + 2) = CByte(lTimeVar >> 8 And &HFF)
         dataVar(5 + msgIndex + 3) = CByte(lTimeVar >> 16 And &HFF)
