@@ -94,6 +94,7 @@ Public Class DBListView1
             cDef.name = name
             cDef.textAlignment = Windows.Forms.TextFormatFlags.Default
             cDef.stringFormat.Alignment = Drawing.StringAlignment.Near
+            cDef.color = New Drawing.SolidBrush(Drawing.Color.Black)
 
             columns.Add(cDef)
         End Sub

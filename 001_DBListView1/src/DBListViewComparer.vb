@@ -41,14 +41,14 @@ Public Class DBListViewComparer
             ' Numbers win over dates, which win over text, and both cells must qualify. For
             ' example "10" and "9" compare as 10 > 9, where plain text would put "10" first.
             If IsNumeric(string_x) And IsNumeric(string_y) Then
-                Return Val(string_x).CompareTo(Val(string_y))
+                Return CDbl(string_x).CompareTo(CDbl(string_y))
             ElseIf IsDate(string_x) And IsDate(string_y) Then
                 Return Date.Parse(string_x).CompareTo(Date.Parse(string_y))
             End If
             Return String.Compare(string_x, string_y)
         Else
             If IsNumeric(string_x) And IsNumeric(string_y) Then
-                Return Val(string_y).CompareTo(Val(string_x))
+                Return CDbl(string_y).CompareTo(CDbl(string_x))
             ElseIf IsDate(string_x) And IsDate(string_y) Then
                 Return Date.Parse(string_y).CompareTo(Date.Parse(string_x))
             End If

@@ -10,6 +10,9 @@ Public Class PartsTests
         Public Sub ClickAt(ByVal x As Integer, ByVal y As Integer)
             OnMouseClick(New MouseEventArgs(MouseButtons.Left, 1, x, y, 0))
         End Sub
+        Public Sub DrawCell(ByVal g As Drawing.Graphics, ByVal item As ListViewItem, ByVal column As Integer)
+            OnDrawSubItem(New DrawListViewSubItemEventArgs(g, item.SubItems(column).Bounds, item, item.SubItems(column), item.Index, column, Columns(column), 0))
+        End Sub
     End Class
 
     <Fact>
@@ -43,6 +46,16 @@ Public Class PartsTests
             list.ListViewItemSorter = New DBListView1.DBListViewComparer(0, SortOrder.Descending)
             list.Sort()
             Assert.Equal("b", list.Items(0).Text)
+            ' A thousands separator is part of the number: 1,000 sorts after 999.
+            Assert.True(New DBListView1.DBListViewComparer(1, SortOrder.Ascending).Compare(New ListViewItem({"b", "1,000"}), New ListViewItem({"a", "999"})) > 0)
+
+            ' A row named after a layout of column names alone draws its black cells.
+            list.Add("b", {"Name", "Count"})
+            list.Items(0).Name = "b"
+            list.Items(0).SubItems(1).ForeColor = Drawing.Color.Black
+            Using g As Drawing.Graphics = list.CreateGraphics()
+                list.DrawCell(g, list.Items(0), 1)
+            End Using
         End Using
     End Sub
 
