@@ -100,6 +100,7 @@ namespace Graphing
                             sArgs.Add( argsString );
                             argsString = "";
                             i          += 1;
+                            continue;
                         } // if
 
                     if( pCount != 0 )
@@ -120,12 +121,13 @@ namespace Graphing
                 try
                 {
                     // GetMethod by name alone throws when System.Math has overloads, as it does
-                    // for Abs or Max; the fallback then picks the single-double overload.
+                    // for Abs or Max; the fallback then picks the overload taking one double per
+                    // argument.
                     m = type.GetMethod( functionName );
                 }
                 catch( Exception ex )
                 {
-                    m = type.GetMethod( functionName , new Type[] { typeof( double ) } );
+                    m = type.GetMethod( functionName , Enumerable.Repeat( typeof( double ) , dArgs.Count ).ToArray() );
                 }
                 object[]   o   = new object[ dArgs.Count ];
                 dArgs.ToArray().CopyTo( o , 0 );

@@ -125,7 +125,7 @@ namespace Graphing
             yIsEquation.Add(isEquation);
 
             //Put values as 0 if there are other values that aren't 0
-            if (yValues.Count > 1)
+            if (xValues.Count > 0)
             {
                 // A line added after data exists starts with a 0 to 0 range and is padded with
                 // zeros up to the length of the first list, keeping all lists aligned.
@@ -309,7 +309,9 @@ namespace Graphing
 
                         for (int i = 0; i < yNames.Count; i++)
                         {
-                            yValueAxisLineGap.Add(getSpecifiedDigit((maximumY[i] - minimumY[i]) / yLinesThereSouldBet, 1));
+                            // A line with no value yet keeps its unset range, maximum below
+                            // minimum, and counts as flat.
+                            yValueAxisLineGap.Add(getSpecifiedDigit(Math.Max(maximumY[i] - minimumY[i], 0) / yLinesThereSouldBet, 1));
                             yValueAxisNumOfDigits.Add(1);
                             temp = Math.Abs(maximumY[i]);
                             while (yValueAxisLineGap[i] < temp)

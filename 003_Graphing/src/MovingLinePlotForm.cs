@@ -53,6 +53,8 @@ namespace Graphing
             this.MinimumSize = new System.Drawing.Size(400, 400);
 
             this.ResizeEnd += new EventHandler(movingLinePlotForm_ResizeEnd);
+            // Maximizing or restoring the window raises no ResizeEnd.
+            this.Resize += new EventHandler(movingLinePlotForm_Resize);
 
             this.MouseDown += new MouseEventHandler(MovingLinePlotForm_MouseDown);
             this.MouseMove += new MouseEventHandler(MovingLinePlotForm_MouseMove);
@@ -145,6 +147,16 @@ namespace Graphing
         private void movingLinePlotForm_ResizeEnd(object sender, EventArgs e)
         {
             resizePlot();
+        }
+
+        private FormWindowState lastWindowState = FormWindowState.Normal;
+        private void movingLinePlotForm_Resize(object sender, EventArgs e)
+        {
+            if (WindowState != lastWindowState && WindowState != FormWindowState.Minimized)
+            {
+                lastWindowState = WindowState;
+                resizePlot();
+            }
         }
 
         private void resizePlot()

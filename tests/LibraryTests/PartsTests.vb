@@ -82,5 +82,21 @@ Public Class PartsTests
         plot.AddNewMovingLine("(#61444: Engine Speed#-100)/2+Sqrt(16)", True, Drawing.Color.Blue)
         plot.AddCoordinate(1.0F, 300.0F, "61444: Engine Speed")
         Assert.Equal(104.0F, plot.GetMaximumYValue(1))
+        ' A second argument may start with a bracketed group.
+        plot.AddNewMovingLine("Pow(2,(1+1)*2)", True, Drawing.Color.Green)
+        plot.AddCoordinate(2.0F, 300.0F, "61444: Engine Speed")
+        Assert.Equal(16.0F, plot.GetMaximumYValue(2))
+    End Sub
+
+    <Fact>
+    Public Sub APlotIsDrawnWhileItsFirstLineHasNoValueYet()
+        Dim plot As New Graphing.MovingLinePlotClass()
+        plot.AddNewMovingLine("A", False, Drawing.Color.Red)
+        plot.AddNewMovingLine("B", False, Drawing.Color.Blue)
+        plot.AddCoordinate(1.0F, 5.0F, "B")
+        plot.AddCoordinate(2.0F, 6.0F, "B")
+        Using bmp As New Drawing.Bitmap(300, 300), g As Drawing.Graphics = Drawing.Graphics.FromImage(bmp)
+            Assert.True(Threading.Tasks.Task.Run(Sub() plot.DrawGraph(Nothing, New PaintEventArgs(g, New Drawing.Rectangle(0, 0, 300, 300)))).Wait(5000))
+        End Using
     End Sub
 End Class
