@@ -186,7 +186,7 @@ Public Class DDINameLookup
             DDITable.Add(27, tempStruct)
 
             tempStruct = New DDIDecodeStruct
-            tempStruct.label = "Default Mass Per MassA pplication Rate"
+            tempStruct.label = "Default Mass Per Mass Application Rate"
             tempStruct.units = "mg/kg"
             tempStruct.resolution = 1
             DDITable.Add(28, tempStruct)

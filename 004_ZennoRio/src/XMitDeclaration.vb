@@ -9,9 +9,9 @@ Public Class XMitDeclaration
     Public msgTag As String
     ''' <summary>
     ''' Holds every data byte of the message from index 0. The eight text boxes show a window onto
-    ''' it.
+    ''' it; the last page of a 1785-byte message starts at byte 1785 and shows up to data(1791).
     ''' </summary>
-    Dim data(1785) As Byte
+    Dim data(1791) As Byte
 
     Private Sub btnAdd_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAdd.Click
 
@@ -61,7 +61,7 @@ Public Class XMitDeclaration
         ' Bytes never entered default to 255 (FF). This must run before the edit-mode copy so
         ' bytes past the stored length stay FF.
         startingDataIndex = 1
-        For num = 0 To 1784
+        For num = 0 To 1791
             data(num) = 255
         Next
 

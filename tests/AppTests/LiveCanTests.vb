@@ -198,6 +198,19 @@ Public Class LiveCanTests : Inherits MainFormHarness
         Dim sent As Integer = HeardCount()
         Pump(500)
         Assert.Equal(sent, HeardCount())
+
+        ' The longest message pages forward to its last byte.
+        form.btnAddMsgTx.PerformClick()
+        Dim decl As XMitDeclaration = Global.ZennoRio.My.MyProject.Forms.XMitDeclaration
+        Pump(200)
+        decl.ActiveControl = decl.txtLen
+        decl.txtLen.Text = "1785"
+        decl.ActiveControl = decl.txtID
+        While decl.btnNextData.Visible
+            decl.btnNextData.PerformClick()
+        End While
+        Assert.Equal({"1785", "FF"}, {decl.lblDataIndex1.Text, decl.txtData0.Text})
+        decl.Close()
         Assert.Empty(failures)
     End Sub
 
