@@ -53,12 +53,13 @@ Public Class ECUInfoFloatWindow
     End Sub
 
     Private Sub ECUInfoFloatWindow_LocationChanged(sender As Object, e As EventArgs) Handles Me.LocationChanged
-        ' The location is recorded even when the panel is not in this window.
-        MainForm.ecuInfoMsgsWindowConfig.location = Me.Location
+        ' The location is recorded even when the panel is not in this window, but not the
+        ' off-screen one of the minimized window.
+        If Me.WindowState <> FormWindowState.Minimized Then MainForm.ecuInfoMsgsWindowConfig.location = Me.Location
     End Sub
 
     Private Sub ECUInfoFloatWindow_SizeChanged(sender As Object, e As EventArgs) Handles Me.SizeChanged
-        If Me.Controls.Contains(MainForm.pnlECUInfo) Then
+        If Me.Controls.Contains(MainForm.pnlECUInfo) AndAlso Me.WindowState <> FormWindowState.Minimized Then
             ' The panel and the list view grow in both directions. The browse label, button, text
             ' box and refresh button only move down. Growing from 415x338 to 515x388 gives an
             ' offset of 100x50: the panel goes from 400x300 to 500x350 and the controls shift 50
@@ -95,13 +96,13 @@ Public Class ECUInfoFloatWindow
             Dim numOfScreens As Integer
             ' Force location to be on a screen
             numOfScreens = Screen.AllScreens.Length
-            ' Only the last entry of Screen.AllScreens is checked. A location is used only if the
-            ' window's right edge stays within that screen's right edge and Y is no more than the
-            ' screen's height. Otherwise it is ignored and the config keeps its old value. With
+            ' A location is used only if it lies on one of the screens, any of them, and the
+            ' window's right edge stays within that screen's right edge. Otherwise it is ignored
+            ' and the config keeps its old value. With a screen at
             ' bounds X 1920 and width 1920, a 415-wide window at X 3500 would end at 3915, so it
             ' is rejected.
-            Dim screenBounds As Rectangle = Screen.AllScreens(numOfScreens - 1).Bounds
-            If screenBounds.Width + screenBounds.X >= lLocation.X + Me.Size.Width AndAlso screenBounds.Height >= lLocation.Y Then
+            Dim screenBounds As Rectangle = Screen.FromPoint(lLocation).Bounds
+            If screenBounds.Width + screenBounds.X >= lLocation.X + Me.Size.Width AndAlso screenBounds.Contains(lLocation) Then
                 Me.Location = lLocation
                 MainForm.ecuInfoMsgsWindowConfig.location = Me.Location
             End If

@@ -273,17 +273,18 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub MainForm_LocationChanged(sender As Object, e As EventArgs) Handles Me.LocationChanged
-        ' mainFormWindowConfig must be created before the form first moves.
-        mainFormWindowConfig.location = Me.Location
+        ' mainFormWindowConfig must be created before the form first moves. The off-screen
+        ' location of the minimized window is not recorded.
+        If Me.WindowState <> FormWindowState.Minimized Then mainFormWindowConfig.location = Me.Location
     End Sub
 
     Public Sub SetWindowLocation(lLocation As Point)
         Dim screenCount As Integer = Screen.AllScreens.Length
-        ' Only the last screen in AllScreens is checked. With bounds X 1920 and width 1920, the
+        ' The screen the location lies on is checked. With bounds X 1920 and width 1920, the
         ' limit is 3840. A location at X 3000 for a 1000-wide window would end at 4000, so the
-        ' saved location is not applied and the window stays where it is.
-        Dim laptopBounds As Rectangle = Screen.AllScreens(screenCount - 1).Bounds
-        If laptopBounds.Width + laptopBounds.X < lLocation.X + Me.Size.Width Then
+        ' saved location is not applied and the window stays where it is; so too off all screens.
+        Dim laptopBounds As Rectangle = Screen.FromPoint(lLocation).Bounds
+        If laptopBounds.Width + laptopBounds.X < lLocation.X + Me.Size.Width OrElse Not laptopBounds.Contains(lLocation) Then
 
         Else
             Me.Location = lLocation

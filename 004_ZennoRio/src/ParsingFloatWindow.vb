@@ -43,14 +43,15 @@ Public Class ParsingFloatWindow
     End Sub
 
     ''' <summary>
-    ''' Records the location even when the panel is not hosted here.
+    ''' Records the location even when the panel is not hosted here, but not the off-screen one
+    ''' of the minimized window.
     ''' </summary>
     Private Sub ParsingFloatWindow_LocationChanged(sender As Object, e As EventArgs) Handles MyBase.LocationChanged
-        MainForm.parsingMsgsWindowConfig.location = Location
+        If WindowState <> FormWindowState.Minimized Then MainForm.parsingMsgsWindowConfig.location = Location
     End Sub
 
     Private Sub ParsingFloatWindow_SizeChanged(sender As Object, e As EventArgs) Handles MyBase.SizeChanged
-        If Controls.Contains(MainForm.pnlParsing) Then
+        If Controls.Contains(MainForm.pnlParsing) AndAlso WindowState <> FormWindowState.Minimized Then
             ' jSize is the growth beyond the load-time window; widening by 100 px widens panel and
             ' list by 100 and moves the clear button 100 right.
             Dim jSize As Size = Size - originalFrmSize
@@ -82,11 +83,11 @@ Public Class ParsingFloatWindow
     Public Sub SetWindowLocation(lLocation As Point)
         If Controls.Contains(MainForm.pnlParsing) Then
             Dim screencnt As Integer = System.Windows.Forms.Screen.AllScreens.Length
-            ' Only the last entry of Screen.AllScreens is checked. The move is applied only if the
+            ' The move is applied only if the location lies on one of the screens and the
             ' window's right edge stays within that screen's right edge; otherwise location and
             ' config stay unchanged.
-            Dim outerScreen As Rectangle = System.Windows.Forms.Screen.AllScreens(screencnt - 1).Bounds
-            If outerScreen.Width + outerScreen.X >= lLocation.X + Size.Width Then
+            Dim outerScreen As Rectangle = System.Windows.Forms.Screen.FromPoint(lLocation).Bounds
+            If outerScreen.Width + outerScreen.X >= lLocation.X + Size.Width AndAlso outerScreen.Contains(lLocation) Then
                 Me.Location = lLocation
                 MainForm.parsingMsgsWindowConfig.location = Location
             End If

@@ -49,11 +49,11 @@ Public Class RxMsgsFloatWindow
     End Sub
 
     Private Sub RxMsgsFloatWindow_LocationChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.LocationChanged
-        MainForm.rxMsgsWindowConfig.location = Me.Location
+        If Me.WindowState <> FormWindowState.Minimized Then MainForm.rxMsgsWindowConfig.location = Me.Location
     End Sub
 
     Private Sub RxMsgsFloatWindow_SizeChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.SizeChanged
-        If Me.Controls.Contains(MainForm.pnlRxMsgs) Then
+        If Me.Controls.Contains(MainForm.pnlRxMsgs) AndAlso Me.WindowState <> FormWindowState.Minimized Then
             ' The list grows and the buttons shift by the same amount, e.g. a window 100 wider
             ' makes the list 100 wider and moves the buttons 100 right.
             Dim delta As Size = Me.Size - originalFrmSize
@@ -83,12 +83,12 @@ Public Class RxMsgsFloatWindow
 
     Public Sub SetWindowLocation(ByVal lLocation As Point)
         If Me.Controls.Contains(MainForm.pnlRxMsgs) Then
-            'Get Number of screens, and size of last screen (last to left to right)
+            'Get Number of screens, and size of the screen the location lies on
             Dim numberOfScreens As Integer = Screen.AllScreens.Length
-            ' The last entry in Screen.AllScreens counts as the rightmost screen. A location that
-            ' would push the right edge past it is ignored, and the old saved location stays.
-            Dim lastScreen As System.Drawing.Rectangle = Screen.AllScreens(numberOfScreens - 1).Bounds
-            If Not ((lastScreen.Width + lastScreen.X) < (lLocation.X + Me.Size.Width)) Then
+            ' A location on none of the screens, or that would push the right edge past the screen
+            ' it lies on, is ignored, and the old saved location stays.
+            Dim lastScreen As System.Drawing.Rectangle = Screen.FromPoint(lLocation).Bounds
+            If Not ((lastScreen.Width + lastScreen.X) < (lLocation.X + Me.Size.Width)) AndAlso lastScreen.Contains(lLocation) Then
                 Me.Location = lLocation
                 MainForm.rxMsgsWindowConfig.location = Me.Location
             End If

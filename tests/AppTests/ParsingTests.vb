@@ -197,11 +197,17 @@ Public Class ParsingTests : Inherits MainFormHarness
         Dim window As Form = form.pnlParsing.FindForm()
         window.Size = New Size(400, 300)
         window.Location = New Point(123, 77)
+        ' A place off all screens is not taken back at the start.
+        form.cmTabMenu.Tag = form.tabPageISOProgramming.Text
+        form.FloatToolStripMenuItem.PerformClick()
+        Dim ecuWindow As Form = form.pnlECUInfo.FindForm()
+        ecuWindow.Location = New Point(-5000, 77)
         form.ExitToolStripMenuItem.PerformClick()
         Assert.True(form.IsDisposed)
         Assert.Contains("ParsingWnd:float,true;", Settings.WindowConfig)
         Assert.Contains("RxWnd:float,false;", Settings.WindowConfig)
         window.Close()
+        ecuWindow.Close()
 
         form = ShowMainForm()
         window = form.pnlParsing.FindForm()
@@ -211,6 +217,7 @@ Public Class ParsingTests : Inherits MainFormHarness
         Assert.Equal(New Size(400, 300), window.Size)
         Assert.Equal(New Size(400 - 15, 300 - 38), form.pnlParsing.Size)
         Assert.DoesNotContain(form.tabPageParsing, form.tabControlAdvancedUser.TabPages.Cast(Of TabPage))
+        Assert.NotEqual(New Point(-5000, 77), form.pnlECUInfo.FindForm().Location)
         window.Close()
         Assert.Same(form.tabPageParsing, form.pnlParsing.Parent)
         Assert.Empty(failures)
