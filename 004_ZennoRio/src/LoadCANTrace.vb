@@ -292,7 +292,7 @@ Module LoadCANTrace
                     ' second comma field of "0" is skipped.
                     If strTempArray.Length = 4 And Not strTempString.Contains("//") Then
                         strTempArray = strTempString.Split(","c)
-                        If strTempArray(1) = "0" Then
+                        If strTempArray.Length < 2 OrElse strTempArray(1) = "0" Then
                             foundValidLine = False
                         Else
                             foundValidLine = True
@@ -311,7 +311,7 @@ Module LoadCANTrace
                         strTempArray = strTempString.Split(":"c)
                         If strTempArray.Length = 4 And Not strTempString.StartsWith("//") Then
                             strTempArray = strTempString.Split(","c)
-                            If strTempArray(1) = "0" Then
+                            If strTempArray.Length < 2 OrElse strTempArray(1) = "0" Then
                                 foundValidLine = False
                             Else
                                 foundValidLine = True
@@ -430,7 +430,7 @@ Module LoadCANTrace
                         longMsg.m_bDLC = "&H" & strTempArray(4)
 
                         For x As Integer = 0 To longMsg.m_bDLC - 1
-                            If Not strTempArray.Length < 5 + x Then
+                            If Not strTempArray.Length < 6 + x Then
                                 longMsg.m_bData(x) = "&H" & strTempArray(5 + x)
                             End If
                         Next
@@ -492,7 +492,7 @@ Module LoadCANTrace
                                     longMsg.m_dwID = "&H" & strTempArray(6)
                                     If IsNumeric(strTempArray(7)) Then
                                         longMsg.m_bDLC = CInt(strTempArray(7))
-                                        If strTempArray.Length >= 8 + longMsg.m_bDLC - 1 Then
+                                        If strTempArray.Length >= 8 + longMsg.m_bDLC Then
                                             For x As Integer = 0 To longMsg.m_bDLC - 1
                                                 longMsg.m_bData(x) = "&H" & strTempArray(8 + x)
                                             Next
@@ -543,6 +543,14 @@ Module LoadCANTrace
                                     foundValidLine = False
                                 End Try
                             End If
+                            If foundValidLine = False Then
+                                strTempString = fStream.ReadLine()
+                                ' Reached the end of the file.
+                                If strTempString Is Nothing Then
+                                    fStream.Close()
+                                    Return longMsg
+                                End If
+                            End If
                         ElseIf strTempArray.Length >= 5 AndAlso strTempArray(0).Contains("(") And strTempArray(2).Contains("can") And strTempArray(4).Contains("[") Then
                             foundValidLine = True
                             Try
@@ -571,6 +579,11 @@ Module LoadCANTrace
                             End Try
                             If foundValidLine = False Then
                                 strTempString = fStream.ReadLine()
+                                ' Reached the end of the file.
+                                If strTempString Is Nothing Then
+                                    fStream.Close()
+                                    Return longMsg
+                                End If
                             End If
                         ElseIf strTempArray.Length >= 7 AndAlso strTempArray(0).Contains("(") And strTempArray(1).Contains("can") And strTempArray(6).Contains("[") Then
                             foundValidLine = True
@@ -593,6 +606,11 @@ Module LoadCANTrace
                             End Try
                             If foundValidLine = False Then
                                 strTempString = fStream.ReadLine()
+                                ' Reached the end of the file.
+                                If strTempString Is Nothing Then
+                                    fStream.Close()
+                                    Return longMsg
+                                End If
                             End If
                         Else
                             strTempString = fStream.ReadLine()

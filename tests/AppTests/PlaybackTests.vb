@@ -89,6 +89,26 @@ Public Class PlaybackTests : Inherits MainFormHarness
     End Sub
 
     <Fact>
+    Public Sub LinesThatDoNotParseAreSkippedAndTheLoadGoesOn()
+        Dim eec1 As String = "0CF00400 F0 7D 7D 00 00 00 F0 7D"
+        Dim et1 As String = "18FEF100 FF FF FF 40 1F FF FF FF"
+        ' A legacy header with a time, an Axiom line short of one data byte (read as 00), a log line
+        ' short of one data byte, a cut candump line, and last lines that fail their layout.
+        For Each bad In {Tuple.Create("header.csv", "Trace start 12:00:00:000" & vbLf & Families(1).Item2, et1 & "," & eec1),
+                         Tuple.Create("short.txt", Families(3).Item2.Replace("FF FF FF" & vbLf, "FF FF" & vbLf), "18FEF100 FF FF FF 40 1F FF FF 00," & eec1),
+                         Tuple.Create("short.log", Families(5).Item2.Replace("FF FF FF" & vbLf, "FF FF" & vbLf), eec1),
+                         Tuple.Create("cut.log", Families(6).Item2.Replace("FFFFFFF" & vbLf, "FFFFFF" & vbLf), eec1),
+                         Tuple.Create("ascii.log", Families(7).Item2 & " '.}}....}'", et1),
+                         Tuple.Create("cut2.log", Families(8).Item2.Substring(0, Families(8).Item2.Length - 3), et1)}
+            Dim msgs As New List(Of LongCanMsgLib.LongCANMsg)
+            Dim file As String = Trace(bad.Item1, bad.Item2)
+            Dim load As Task = Task.Run(Sub() LoadCANTrace.LoadTrace(file, msgs))
+            Assert.True(load.Wait(5000), bad.Item1 & " still loading")
+            Assert.Equal(bad.Item1 & ": " & bad.Item3, bad.Item1 & ": " & String.Join(",", msgs.Select(Function(m) m.m_dwID.ToString("X8") & " " & BitConverter.ToString(m.m_bData, 0, m.m_bDLC).Replace("-", " "))))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub LoadTraceMenuPlaysTheChosenFileAtMaxSpeed()
         Dim form As MainForm = ShowPlayback()
         Dim file As String = Trace("menu.txt", Raven)
