@@ -24,6 +24,7 @@ Partial Public Class MainForm
             Exit Sub
         End If
 
+        Try
         ' A checked menu item selects the first trace layout. Otherwise the second layout is
         ' written, while logging is on and a writer exists.
         If loggingActive And (Not IsNothing(f1Writer)) And SaveInVectorFormatToolStripMenuItem.Checked Then
@@ -168,8 +169,11 @@ Partial Public Class MainForm
 
         End If
 
-        ' This is the only release for every path that gets past the length filter.
-        writeFileMutex.ReleaseMutex()
+        Finally
+            ' This is the only release for every path that gets past the length filter, a
+            ' failed write included.
+            writeFileMutex.ReleaseMutex()
+        End Try
     End Sub
 
     Private Sub UpdateRxMsgDisplay(ByVal lv As ListViewItem)

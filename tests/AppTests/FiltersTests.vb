@@ -187,6 +187,20 @@ Public Class FiltersTests : Inherits MainFormHarness
     End Sub
 
     <Fact>
+    Public Sub AFrameOfANetworkNamedWithoutDigitsLeavesTheLogFileFree()
+        Dim form As MainForm = ShowAdvanced()
+        form.tbox_OutputFileName.Text = Path.Combine(work, "trace.txt")
+        form.ckbx_EnableFileLogging.Checked = True
+        Dim unnumbered As LongCANMsg = Frame(&H25)
+        unnumbered.m_Network = "Rx"
+        ReceiveUntilListed(form, unnumbered, Frame(&H26))
+        Assert.True(form.writeFileMutex.WaitOne(1000))
+        form.writeFileMutex.ReleaseMutex()
+        form.ckbx_EnableFileLogging.Checked = False
+        Assert.Contains("18FEF126", File.ReadAllText(Path.Combine(work, "trace.txt")))
+    End Sub
+
+    <Fact>
     Public Sub AutomationScriptLogStartStartsLogging()
         Directory.CreateDirectory(SettingsFolder)
         File.WriteAllLines(SettingsFolder & "\log.txt", {"<RunScript>", "<Version>1.0.0.0", "<Log SaveAs Prompt>C:\Logs Here\auto.txt", "<Log Start>"})
