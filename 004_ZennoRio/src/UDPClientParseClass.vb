@@ -75,6 +75,9 @@ Public Class UDPClientParseClass
                     End If
                 Catch ex As Exception
                     MsgBox(ex.ToString)
+                    ' A send client left unconnected would throw on Send; without it TransmitMsg
+                    ' returns False.
+                    txClient = Nothing
                 End Try
             End If
         End If
@@ -146,7 +149,7 @@ Public Class UDPClientParseClass
             ' values.
             msgLength += signal.signalName.Length
             msgLength += 1       ' 1 Byte for comma
-            msgLength += Math.Round(signal.value, 4).ToString.Length
+            msgLength += Math.Round(signal.value, 4).ToString(Globalization.CultureInfo.InvariantCulture).Length
             msgLength += 1       ' 1 Byte for ':'
         Next
 
@@ -166,7 +169,7 @@ Public Class UDPClientParseClass
             ' Add the comma between signal name and signal value
             udpMsg(arrayIndex) = System.Text.Encoding.ASCII.GetBytes(",")(0)
             arrayIndex += 1
-            arrayStr = Math.Round(signal.value, 4).ToString
+            arrayStr = Math.Round(signal.value, 4).ToString(Globalization.CultureInfo.InvariantCulture)
             txByte = System.Text.Encoding.ASCII.GetBytes(arrayStr)
             For i = 0 To txByte.Length - 1
                 udpMsg(arrayIndex) = txByte(i)

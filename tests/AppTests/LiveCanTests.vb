@@ -344,6 +344,18 @@ Public Class LiveCanTests : Inherits MainFormHarness
     End Sub
 
     <Fact>
+    Public Sub WithThePassThroughPortTakenBusFramesStillReachTheRxTab()
+        Using taken As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
+            ' Held alone, as another program holds it; Mono shares a port by default.
+            taken.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, False)
+            taken.Bind(New IPEndPoint(IPAddress.Loopback, 0))
+            ShowAndConnect("UDP-PT-CAN ""127.0.0.1"" """ & CType(taken.LocalEndPoint, IPEndPoint).Port & """ """ & FreeUdpPort() & """", "UDP-PT CAN On")
+            PeerSends(&HCF00425, 9, 8, 7)
+            Assert.True(WaitFor(Function() RxRows().Any(Function(r) r.Contains("|0CF00425|3|09 08 07|"))), String.Join(vbLf, RxRows()))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub UdpParsingPassThroughSendsTheParsedSignals()
         Using partner As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
             ShowAndConnect("UDP-PT-Parse ""127.0.0.1"" ""x"" """ & CType(partner.Client.LocalEndPoint, IPEndPoint).Port & """")
@@ -363,6 +375,22 @@ Public Class LiveCanTests : Inherits MainFormHarness
                                 End Function), String.Join(vbLf, texts))
         End Using
         Assert.Empty(failures)
+    End Sub
+
+    <Fact>
+    Public Sub ParsedSignalValuesKeepTheirPointUnderACommaCulture()
+        Using partner As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+            Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Using client As New UDPClientParseClass(Nothing, "127.0.0.1", 0, CType(partner.Client.LocalEndPoint, IPEndPoint).Port)
+                client.TransmitMsg(New List(Of RavenVBJ1939Stack.CANParse.ParsedSignalStruct) From {New RavenVBJ1939Stack.CANParse.ParsedSignalStruct With {.signalName = "Engine Speed", .value = 1500.125}})
+            End Using
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+            partner.Client.ReceiveTimeout = 3000
+            Dim from As New IPEndPoint(IPAddress.Any, 0)
+            Dim d As Byte() = partner.Receive(from)
+            Assert.Equal("Engine Speed,1500.125:", System.Text.Encoding.ASCII.GetString(d, 2, d(0)))
+        End Using
     End Sub
 
     <Fact>
