@@ -286,7 +286,8 @@ Partial Public Class MainForm
             ' Counts every row, including expanded PGN rows.
             txtECUCount.Text = BusUsageListView.Items.Count
         Catch ex As Exception
-
+            ' A failed refresh still ends the BeginUpdate above, so the list keeps redrawing.
+            BusUsageListView.EndUpdate()
         End Try
 
     End Sub
