@@ -328,9 +328,10 @@ Module LoadCANTrace
                         If longMsg.m_dwID > 0 Then
                             longMsg.m_bDLC = CInt(strTempArray(2))
 
-                            ' A data token longer than two characters stops the copy.
+                            ' A missing data token, or one longer than two characters, stops the
+                            ' copy.
                             For x As Integer = 0 To longMsg.m_bDLC - 1
-                                If strTempArray(3 + x).Length <= 2 Then
+                                If strTempArray.Length > 3 + x AndAlso strTempArray(3 + x).Length <= 2 Then
                                     longMsg.m_bData(x) = Val("&H" & UCase(strTempArray(3 + x)))
                                 Else
                                     Exit For
@@ -468,7 +469,9 @@ Module LoadCANTrace
                         longMsg.m_Network = CStr(strTempArray(2))
                         longMsg.m_bDLC = "&H" & strTempArray(6)
                         For x As Integer = 0 To longMsg.m_bDLC - 1
-                            longMsg.m_bData(x) = "&H" & strTempArray(7 + x)
+                            If strTempArray.Length > 7 + x Then
+                                longMsg.m_bData(x) = "&H" & strTempArray(7 + x)
+                            End If
                         Next
                         longMsg.m_dblTime = strTempArray(1) / 1000.0
                     End If

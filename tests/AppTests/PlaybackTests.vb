@@ -92,10 +92,12 @@ Public Class PlaybackTests : Inherits MainFormHarness
     Public Sub LinesThatDoNotParseAreSkippedAndTheLoadGoesOn()
         Dim eec1 As String = "0CF00400 F0 7D 7D 00 00 00 F0 7D"
         Dim et1 As String = "18FEF100 FF FF FF 40 1F FF FF FF"
-        ' A legacy header with a time, an Axiom line short of one data byte (read as 00), a log line
-        ' short of one data byte, a cut candump line, and last lines that fail their layout.
+        ' A legacy header with a time, legacy, Axiom and PCAN lines short of a data byte (read as 00),
+        ' a log line short of one data byte, a cut candump line, and last lines that fail their layout.
         For Each bad In {Tuple.Create("header.csv", "Trace start 12:00:00:000" & vbLf & Families(1).Item2, et1 & "," & eec1),
+                         Tuple.Create("cut.csv", Families(1).Item2.Substring(0, Families(1).Item2.Length - 3), et1 & ",0CF00400 F0 7D 7D 00 00 00 F0 00"),
                          Tuple.Create("short.txt", Families(3).Item2.Replace("FF FF FF" & vbLf, "FF FF" & vbLf), "18FEF100 FF FF FF 40 1F FF FF 00," & eec1),
+                         Tuple.Create("cut.trc", Families(4).Item2.Substring(0, Families(4).Item2.Length - 3), et1 & ",0CF00400 F0 7D 7D 00 00 00 F0 00"),
                          Tuple.Create("short.log", Families(5).Item2.Replace("FF FF FF" & vbLf, "FF FF" & vbLf), eec1),
                          Tuple.Create("cut.log", Families(6).Item2.Replace("FFFFFFF" & vbLf, "FFFFFF" & vbLf), eec1),
                          Tuple.Create("ascii.log", Families(7).Item2 & " '.}}....}'", et1),
