@@ -67,7 +67,9 @@ Public Class frmMemAccess
         End If
 
         Dim tmp As Integer = req.pointer
-        If rbDirectAccess.Checked Or rbErase.Checked Or rbBootload.Checked Then
+        ' Erase and boot load have no spatial form: they are always direct requests.
+        Dim directRequest As Boolean = rbDirectAccess.Checked Or rbErase.Checked Or rbBootload.Checked
+        If directRequest Then
             req.pointerType = MemAccess.MAPointerType.DIRECT
             ' Direct addresses carry their top byte as the pointer extension and keep only the low
             ' 24 bits as the pointer. For example, 0x12345678 becomes extension 0x12 and pointer
@@ -86,7 +88,7 @@ Public Class frmMemAccess
             End If
         End If
 
-        If rbDirectAccess.Checked Or rbErase.Checked Or rbBootload.Checked Then
+        If directRequest Then
             If txtMemAccessLength.Text.Contains("0x") Then
                 lenCnt = Val("&H" & txtMemAccessLength.Text.Remove(0, 2))
             Else
