@@ -249,12 +249,12 @@ Public Class DBListView1
                 ' Rows whose Name is a SecondaryColumns key use that layout's positions and widths
                 ' instead of the header's. Header columns beyond the layout draw nothing.
                 If SecondaryColumns.ContainsKey(e.Item.Name) Then
-                    Dim CollectionKey = CType(SecondaryColumns.Item(e.Item.Name), ColumnCollectionDefinition)
+                    Dim columnCollection = CType(SecondaryColumns.Item(e.Item.Name), ColumnCollectionDefinition)
 
-                    If e.Header.Index < CollectionKey.columns.Count Then
+                    If e.Header.Index < columnCollection.columns.Count Then
                         Dim colDef As ColumnCollectionDefinition.ColumnDef
 
-                        colDef = CollectionKey.columns(e.Header.Index)
+                        colDef = columnCollection.columns(e.Header.Index)
 
                         Dim rect As New Rectangle
                         rect = e.Bounds
