@@ -55,13 +55,13 @@ namespace Graphing
                     try
                     {
                         System.Nullable< Color > tColor = pInfo.GetValue( 0 ) as System.Nullable< Color >;
-                        if( tColor.HasValue == true ) lineColorComboBox.Items.Add( tColor.Value.Name.ToString() );
+                        if( tColor.HasValue == true ) lineColorComboBox.Items.Add( tColor.Value.Name );
                     }
                     catch( Exception ex ) {}
                 }
                 // Selects the line's current colour by its name, so a colour with no matching
                 // named property gives index -1 and throws here.
-                lineColorComboBox.SelectedItem = lineColorComboBox.Items[ lineColorComboBox.Items.IndexOf( this.plot.GetLineColor( this.index ).Name.ToString() ) ];
+                lineColorComboBox.SelectedItem = lineColorComboBox.Items[ lineColorComboBox.Items.IndexOf( this.plot.GetLineColor( this.index ).Name ) ];
             }
         } // EditMovingLinePopupForm
 

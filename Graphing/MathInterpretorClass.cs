@@ -171,9 +171,9 @@ namespace Graphing
                 {
                     // Pops operators of equal or higher precedence first, which makes operators
                     // left-associative: "8-2-1" becomes "8 2 - 1 -".
-                    if( ( operatorStack.Count > 0 ) && predecessor( operatorStack.Last() , inFix[ i ] ) == true )
+                    if( ( operatorStack.Count > 0 ) && takesPrecedence( operatorStack.Last() , inFix[ i ] ) == true )
                     {
-                        while( ( operatorStack.Count > 0 ) && ( predecessor( operatorStack.Last() , inFix[ i ] ) == true ) )
+                        while( ( operatorStack.Count > 0 ) && ( takesPrecedence( operatorStack.Last() , inFix[ i ] ) == true ) )
                         {
                             operTmp = operatorStack.Last();
                             operatorStack.RemoveAt( operatorStack.Count - 1 );
@@ -205,7 +205,7 @@ namespace Graphing
             return isOperatorVal;
         } // isOperator
         //---------------------------------------------
-        private static bool predecessor( char operator1 , char operator2 )
+        private static bool takesPrecedence( char operator1 , char operator2 )
         {
             // Ranks: '(' is 0 so it is never popped by an operator, '+' and '-' are 1, '*' and '/'
             // are 2. An unlisted character gives index -1 and throws.
@@ -213,7 +213,7 @@ namespace Graphing
             int[]  preComp     = { 0 , 1 , 1 , 2 , 2 };
 
             return preComp[ oCompare.IndexOf( operator1 ) ] >= preComp[ oCompare.IndexOf( operator2 ) ];
-        } // predecessor
+        } // takesPrecedence
         //---------------------------------------------
         private static string processNumber( string equation , ref int index )
         {

@@ -289,8 +289,8 @@ namespace Graphing
                         stringFormat.Alignment = StringAlignment.Center;
 
                         //Calculate x axis labels steps, how many pixels between each y axis line, and how many digits the labels have
-                        int linesThereSouldBet = 1 + DrawingWidth / PixelsBetweeenXAxis;
-                        float xValueAxisLineGap = getSpecifiedDigit(MaximumXRange / linesThereSouldBet, 1);
+                        int linesThereShouldBe = 1 + DrawingWidth / PixelsBetweeenXAxis;
+                        float xValueAxisLineGap = getSpecifiedDigit(MaximumXRange / linesThereShouldBe, 1);
                         int xValueAxisNumOfDigits = 1;
                         // Counts decimal digits until the gap exceeds the value, so labels are
                         // rounded just finely enough to tell neighbouring grid lines apart.
@@ -302,7 +302,7 @@ namespace Graphing
                         }
 
                         //Calculate y axis labels steps, how many pixels between each y axis line, and how many digits the labels have
-                        int yLinesThereSouldBet = 1 + DrawingHeight / PixelsBetweeenYAxis;
+                        int yLinesThereShouldBe = 1 + DrawingHeight / PixelsBetweeenYAxis;
                         List<float> yValueAxisLineGap = new List<float>();
                         List<int> yValueAxisNumOfDigits = new List<int>();
                         yAxisValueMaxWidth = 0;
@@ -311,7 +311,7 @@ namespace Graphing
                         {
                             // A line with no value yet keeps its unset range, maximum below
                             // minimum, and counts as flat.
-                            yValueAxisLineGap.Add(getSpecifiedDigit(Math.Max(maximumY[i] - minimumY[i], 0) / yLinesThereSouldBet, 1));
+                            yValueAxisLineGap.Add(getSpecifiedDigit(Math.Max(maximumY[i] - minimumY[i], 0) / yLinesThereShouldBe, 1));
                             yValueAxisNumOfDigits.Add(1);
                             temp = Math.Abs(maximumY[i]);
                             while (yValueAxisLineGap[i] < temp)
@@ -323,7 +323,7 @@ namespace Graphing
                             // Measures twice as many candidate labels as are drawn so the left
                             // margin fits the widest label of any line. The same count is used
                             // when the labels are drawn.
-                            for (int j = 0; j <= yLinesThereSouldBet * 2; j++)
+                            for (int j = 0; j <= yLinesThereShouldBe * 2; j++)
                             {
                                 SizeF stringSize = e.Graphics.MeasureString(getSpecifiedDigit(minimumY[i] + (yValueAxisLineGap[i] * j), yValueAxisNumOfDigits[i]).ToString(), font);
                                 if (stringSize.Width > yAxisValueMaxWidth)
@@ -407,8 +407,8 @@ namespace Graphing
                                             //Set pen for axis lines
                                             lineReadingPen.DashPattern = new float[] { 2.0F, 2.0F };
 
-                                            //Draw N number of y axis labels where N is 1 + 2* yLinesThereShoulbebetween.
-                                            for (int j = 0; j <= yLinesThereSouldBet * 2; j++)
+                                            //Draw N number of y axis labels where N is 1 + 2 * yLinesThereShouldBe.
+                                            for (int j = 0; j <= yLinesThereShouldBe * 2; j++)
                                             {
                                                 float yValueForLabel = getSpecifiedDigit(minimumY[lineReadings] + (yValueAxisLineGap[lineReadings] * j), yValueAxisNumOfDigits[lineReadings]);
                                                 float yPositionForLable = getTranslatedToFormYValue(yValueForLabel, lineReadings);
