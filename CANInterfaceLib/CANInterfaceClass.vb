@@ -352,11 +352,8 @@ Public Class CANInterfaceClass : Implements IDisposable
             Next
         End If
 
-        Dim info As New InterfaceInfoStruct
-        info = newProbe
-
         Try
-            probeTable.Add(key, info)
+            probeTable.Add(key, newProbe)
             ' Each local key starts out mapped to itself as its app handle; ConnectToCANProbe
             ' replaces the value with the caller's handle.
             probeLocalToAppTable.Add(key, key)
@@ -418,7 +415,7 @@ Public Class CANInterfaceClass : Implements IDisposable
         If probeTable.ContainsKey(key) Then
             info = CType(probeTable.Item(key), InterfaceInfoStruct)
             info.connected = status
-            probeTable.Item(key) = CType(info, Object)
+            probeTable.Item(key) = info
         End If
 
         RaiseEvent CANConnectionStatusChange(probeTable, HWConnectionStatusEnum.HW_STATUS_UPDATE)
@@ -503,7 +500,7 @@ Public Class CANInterfaceClass : Implements IDisposable
         If probeTable.ContainsKey(key) Then
             info = CType(probeTable.Item(key), InterfaceInfoStruct)
             info.connected = status
-            probeTable.Item(key) = CType(info, Object)
+            probeTable.Item(key) = info
         End If
 
         RaiseEvent CANConnectionStatusChange(probeTable, HWConnectionStatusEnum.HW_STATUS_UPDATE)

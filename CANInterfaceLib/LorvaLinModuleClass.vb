@@ -326,11 +326,10 @@ Public Class LorvaLinModuleClass
                 If (returnValue = USBcanServer.ReturnCodeEnum.USBCAN_SUCCESSFUL) Then
                     'process the message
                     For ndx = 0 To (nCount - 1)
-                        Dim lDcl As Byte = canMsg(ndx).m_bDLC
                         Dim lCanMsg As LongCanMsg
                         ' Received frames are always created as extended-ID frames, whatever their
                         ' frame format bits say.
-                        lCanMsg = New LongCanMsg(CInt(lDcl), Nothing,
+                        lCanMsg = New LongCanMsg(CInt(canMsg(ndx).m_bDLC), Nothing,
                                                  LongCanMsg.IDTypeEnum.ExtendFrame)
                         ConvertToLongCanMsg(lCanMsg, canMsg(ndx))
                         lCanMsg.m_Network = probeTableValue.appHandle
@@ -486,7 +485,7 @@ Public Class LorvaLinModuleClass
         lMsg.m_bDLC = CANMsg.m_bDLC
         lMsg.m_dwID = CANMsg.m_dwID
         ' Milliseconds become seconds: 1250 becomes 1.25.
-        lMsg.m_dblTime = CDbl(CANMsg.m_dwTime / 1000)
+        lMsg.m_dblTime = CANMsg.m_dwTime / 1000
         For ndx = 0 To (CANMsg.m_bDLC - 1)
             lMsg.m_bData(ndx) = CANMsg.m_bData(ndx)
         Next

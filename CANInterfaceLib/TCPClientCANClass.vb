@@ -42,15 +42,15 @@ Public Class TCPClientCANClass
     ''' whichever instance raised it.
     ''' </summary>
     Friend Sub CheckForCANProbes()
-        Dim intInterfaceInfoStruct As New InterfaceInfoStruct
-        intInterfaceInfoStruct.interfaceType = InterfaceTypeEnum.TCP_CAN_INTERFACE
-        intInterfaceInfoStruct.localHandle = "TCP Connection"
-        intInterfaceInfoStruct.serialNum = "TCP Connection"
-        intInterfaceInfoStruct.myChannel = 0
-        intInterfaceInfoStruct.deviceInstance = CStr(0)
-        intInterfaceInfoStruct.isPhysicalHardware = False
-        intInterfaceInfoStruct.connected = ChannelConnectionStatusEnum.CH_NOT_CONNECTED
-        RaiseEvent RegisterCANProbes(intInterfaceInfoStruct)
+        Dim newProbe As New InterfaceInfoStruct
+        newProbe.interfaceType = InterfaceTypeEnum.TCP_CAN_INTERFACE
+        newProbe.localHandle = "TCP Connection"
+        newProbe.serialNum = "TCP Connection"
+        newProbe.myChannel = 0
+        newProbe.deviceInstance = CStr(0)
+        newProbe.isPhysicalHardware = False
+        newProbe.connected = ChannelConnectionStatusEnum.CH_NOT_CONNECTED
+        RaiseEvent RegisterCANProbes(newProbe)
     End Sub
     Friend Function CreateTCPConnection(ByRef myHandle As Object, ByVal lAppHandle As Object) As ChannelConnectionStatusEnum
         'If I get to this point I know all is good to try and create a link

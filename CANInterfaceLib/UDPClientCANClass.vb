@@ -199,7 +199,7 @@ Public Class UDPClientCANClass
         dataVar(3) = CByte(lMsg.m_dwID >> 24 And &HFF)
         dataVar(4) = CByte(lMsg.m_bDLC)
         For msgIndex = 0 To lMsg.m_bDLC - 1
-            dataVar(5 + msgIndex) = CByte(lMsg.m_bData(msgIndex))
+            dataVar(5 + msgIndex) = lMsg.m_bData(msgIndex)
         Next
         ' The milliseconds wrap to 0 after Integer.MaxValue, about 24.8 days after construction.
         Dim lTimeVar As Integer = CInt(CLng((DateTime.Now - Me.initialTime).TotalMilliseconds) And Integer.MaxValue)
