@@ -144,7 +144,7 @@ Public Class AutomationScriptClass
                         automationState = AUTOMATION_STATE_ENUM.AS_WAITING_FOR_VERSION
                     End If
                 Case "Version"
-                    If automationState = AUTOMATION_STATE_ENUM.AS_WAITING_FOR_VERSION And CBool(lineToProcess = "1.0.0.0") Then
+                    If automationState = AUTOMATION_STATE_ENUM.AS_WAITING_FOR_VERSION And lineToProcess = "1.0.0.0" Then
                         automationState = AUTOMATION_STATE_ENUM.AS_IDLE
                     End If
 
@@ -683,22 +683,22 @@ skipThisMsgIfError:
             End If
             'proccess data and add it to the storage
 
-            Dim priorityLine As New LoadHexFile.ProgramLineData
+            Dim memoryBlock As New LoadHexFile.ProgramLineData
             Dim LineData As New List(Of LoadHexFile.ProgramLineData)
 
             ' Rebuilds the full 32-bit address from the extension byte and the 24-bit pointer
             ' split in ExtractAndCreateMAReadRequest.
-            priorityLine.address = (CUInt(info.pointerExtension) << 24) Or info.pointer
-            priorityLine.length = CUInt(info.lengthRequested)
-            priorityLine.data = data
-            LineData.Add(priorityLine)
+            memoryBlock.address = (CUInt(info.pointerExtension) << 24) Or info.pointer
+            memoryBlock.length = CUInt(info.lengthRequested)
+            memoryBlock.data = data
+            LineData.Add(memoryBlock)
 
             ' Data is written for every callback with the active ID, not only on success. The
             ' start-address record is requested only when the full content has arrived.
             If mFileToWrite <> String.Empty Then
                 ' VB compares Nothing as equal to String.Empty, so nothing is written when no
                 ' quoted file name was given.
-                LoadHexFile.Make_IntelRecord_File(mFileToWrite, LoadHexFile.Reformat_Record_Data(LineData, 16), True, saveStartAddress)
+                LoadHexFile.Make_IntelRecord_File(mFileToWrite, LoadHexFile.Reformat_Record_Data(LineData, LoadHexFile.Record_Length.RECORD_LENGTH16), True, saveStartAddress)
             End If
             'clean up
             LineData.Clear()

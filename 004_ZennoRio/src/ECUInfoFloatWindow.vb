@@ -25,8 +25,7 @@ Public Class ECUInfoFloatWindow
             MainForm.txtISOProgrammingFileName.Location = programmingTxtBoxLoc
             ' This +81/-4 offset from the browse button is also used in SizeChanged and
             ' SetWindowSize. Change all three together.
-            Dim point As Point = New Point(programmingBtnLoc.X + 81, programmingBtnLoc.Y - 4)
-            MainForm.btnRefreshECUList.Location = point
+            MainForm.btnRefreshECUList.Location = New Point(programmingBtnLoc.X + 81, programmingBtnLoc.Y - 4)
             MainForm.ecuInfoMsgsWindowConfig.floating = False
         End If
     End Sub

@@ -69,7 +69,7 @@ Public Module ISONodeListMod
                             ' Pads with spaces to two characters, so address 5 shows as " 5". The
                             ' removal step trims this text and parses it as hex, so it must stay
                             ' plain hex.
-                            lArray(ADDRESS_CLM) = Hex(CInt(lECU.address)).PadLeft(2)
+                            lArray(ADDRESS_CLM) = Hex(lECU.address).PadLeft(2)
                             lArray(ECU_DESC_CLM) = lECU.MyDescription
                             lArray(ECU_STATUS_CLM) = lECU.GetECUStatus()
 
@@ -150,7 +150,7 @@ Public Module ISONodeListMod
                             ' "P" stripped. For example, "P999,A1*77" gives P/N 999 and version
                             ' A1.
                             If lECU.ECUID <> Nothing AndAlso lECU.ECUID <> Nothing Then
-                                strSplitECUIDAsterisk = lECU.ECUID.ToString.Split("*")
+                                strSplitECUIDAsterisk = lECU.ECUID.Split("*")
                                 If strSplitECUIDAsterisk.Length > 0 Then
                                     strSplitECUIDComma = strSplitECUIDAsterisk(0).Split(",")
                                     If strSplitECUIDComma(0).StartsWith("P") Then
@@ -165,7 +165,7 @@ Public Module ISONodeListMod
                                         ' The first field after "*" overwrites the ID column,
                                         ' replacing the value taken from the serial number. In the
                                         ' example above the ID becomes 77.
-                                        lArray(4) = strSplitECUIDComma(0)
+                                        lArray(ID_CLM) = strSplitECUIDComma(0)
                                     End If
                                 End If
                             End If
@@ -274,8 +274,8 @@ Public Module ISONodeListMod
                 flashReady = True
                 Dim str As String
                 Dim sArray() As String
-                Dim num1 As ULong
-                Dim num2 As ULong
+                Dim lowerLimit As ULong
+                Dim upperLimit As ULong
                 For columnNumber As Integer = 0 To lListView.Columns.Count - 1
                     str = lListView.Columns.Item(columnNumber).Text
                     ' Each matched column starts as not ready. Once a column fails, flashReady
@@ -297,9 +297,9 @@ Public Module ISONodeListMod
                                 ' For example, "10-20" accepts 10 through 20. An entry is ignored
                                 ' if either end or the cell is not numeric.
                                 If IsNumeric(sArray(i).Split("-")(0)) And IsNumeric(sArray(i).Split("-")(1)) And IsNumeric(lvi.SubItems(columnNumber).Text) Then
-                                    num1 = CULng(sArray(i).Split("-")(0))
-                                    num2 = CULng(sArray(i).Split("-")(1))
-                                    If CULng(lvi.SubItems(columnNumber).Text) <= num2 And CULng(lvi.SubItems(columnNumber).Text) >= num1 Then
+                                    lowerLimit = CULng(sArray(i).Split("-")(0))
+                                    upperLimit = CULng(sArray(i).Split("-")(1))
+                                    If CULng(lvi.SubItems(columnNumber).Text) <= upperLimit And CULng(lvi.SubItems(columnNumber).Text) >= lowerLimit Then
                                         flashReady = True
                                     End If
                                 End If
@@ -316,9 +316,9 @@ Public Module ISONodeListMod
                     sArray = str.Split(",")
                     For i As Integer = 0 To sArray.GetUpperBound(0)
                         If sArray(i).Contains("-") Then
-                            num1 = CULng(sArray(i).Split("-")(0))
-                            num2 = CULng(sArray(i).Split("-")(1))
-                            If CULng(Network.jGetSerialNo(lECU.name) And 65535) <= num2 And CULng(Network.jGetSerialNo(lECU.name) And 65535) >= num1 Then
+                            lowerLimit = CULng(sArray(i).Split("-")(0))
+                            upperLimit = CULng(sArray(i).Split("-")(1))
+                            If CULng(Network.jGetSerialNo(lECU.name) And 65535) <= upperLimit And CULng(Network.jGetSerialNo(lECU.name) And 65535) >= lowerLimit Then
                                 flashReady = True
                             End If
                         ElseIf (Network.jGetSerialNo(lECU.name) And 65535) = sArray(i) Then
@@ -330,7 +330,7 @@ Public Module ISONodeListMod
                 If Not lECU.addressClaimed And FileLineCount > 0 Then
                     If lECU.address = 241 Then
                         flashReady = True
-                    ElseIf Not MainForm.AdvancedModeToolStripMenuItem.Checked AndAlso CStr(lECU.PID) = FileName.Substring(1, 3) Then
+                    ElseIf Not MainForm.AdvancedModeToolStripMenuItem.Checked AndAlso lECU.PID = FileName.Substring(1, 3) Then
                         flashReady = True
                     ElseIf Not IsNothing(CANDef.propPIDTable) AndAlso CANDef.propPIDTable.ContainsKey(lECU.address) AndAlso CANDef.propPIDTable.Item(lECU.address) = FileName.Substring(1, 3) Then
                         flashReady = True

@@ -264,9 +264,9 @@ Module LoadCANTrace
                             tempInteger = CInt(Val(strTempArray(4)) + 7)
                             If strTempArray.Length > tempInteger Then
                                 If strTempArray(tempInteger).Contains(".") Then
-                                    strTempString = strTempArray(tempInteger).ToString()
+                                    strTempString = strTempArray(tempInteger)
                                     strTempArray = strTempString.Split("."c)
-                                    strTempString = strTempArray(0).ToString() & strTempArray(1).ToString()
+                                    strTempString = strTempArray(0) & strTempArray(1)
                                 Else
                                     strTempString = strTempArray(tempInteger)
                                 End If
@@ -466,7 +466,7 @@ Module LoadCANTrace
 
                     If foundValidLine = True Then
                         longMsg.m_dwID = "&H" & strTempArray(4)
-                        longMsg.m_Network = CStr(strTempArray(2))
+                        longMsg.m_Network = strTempArray(2)
                         longMsg.m_bDLC = "&H" & strTempArray(6)
                         For x As Integer = 0 To longMsg.m_bDLC - 1
                             If strTempArray.Length > 7 + x Then
@@ -528,8 +528,8 @@ Module LoadCANTrace
                                     ' Mod 100000 keeps only the low part of the seconds, so
                                     ' 1600000123.456 becomes 123.456.
                                     longMsg.m_dblTime = CDbl(strTempString2) Mod 100000
-                                    longMsg.m_Network = CStr(strTempArray(1))
-                                    strTempString2 = CStr(strTempArray(2))
+                                    longMsg.m_Network = strTempArray(1)
+                                    strTempString2 = strTempArray(2)
                                     strTempArray = strTempString2.Split("#"c)
                                     If strTempArray.Length >= 2 Then
                                         longMsg.m_dwID = "&H" & strTempArray(0)

@@ -140,7 +140,7 @@ Module LoadHexFile
                             lineByteCount += Asc(char1)
                         Next
                         ' Counts only the bytes of type 0 data records.
-                        retVal.totalByteCount += CType(numOfBytes, UInteger)
+                        retVal.totalByteCount += numOfBytes
                         If Not initialDataRecord Then 'starts with new record
                             nextAddress = address_high + address16bitLow
                             address1 = nextAddress
@@ -300,7 +300,7 @@ Module LoadHexFile
                             ' ReDim without Preserve clears every erase flag already set. Region
                             ' records must therefore come before any data record, or the banks
                             ' flagged by earlier data are lost.
-                            ReDim .banksToErase(CInt(.numOfRegions - 1))
+                            ReDim .banksToErase(.numOfRegions - 1)
                             For num1 = 0 To .numOfRegions - 1
                                 .banksToErase(num1) = 0
                             Next
@@ -371,7 +371,7 @@ Module LoadHexFile
                     FlashDef.SetProcessorType = FlashDef.ProcessorName.ST10F276
                     .regions = FlashDef.GetFlashRegions()
 
-                    ReDim .banksToErase(CInt(.numOfRegions - 1))
+                    ReDim .banksToErase(.numOfRegions - 1)
                     For num1 = 0 To .numOfRegions - 1
                         .banksToErase(num1) = 0
                         For Each block As HexFileInfoClass.ProgramLineData In retVal.ProgrammingData
@@ -391,7 +391,6 @@ Module LoadHexFile
     End Function
     Private Sub AddDataBundleToDataList(ByRef newData() As Byte, dataLength As UInt32, address As UInt32, ByRef dataList As List(Of HexFileInfoClass.ProgramLineData), ByRef lDataChecksum As UInt64)
         Dim data1 As HexFileInfoClass.ProgramLineData
-        Dim lData As UInt64
         Dim lNum As Integer
         Dim lData64 As UInt64
 
@@ -413,8 +412,7 @@ Module LoadHexFile
                 lData64 = lData64 Or (CULng(newData(dataLength)) << (lNum * 8))
                 lNum += 1
                 If lNum >= 4 Then
-                    lData = lData64
-                    lDataChecksum += lData
+                    lDataChecksum += lData64
 
                     lDataChecksum = lDataChecksum And &HFFFFFFFFUL
                     lData64 = &H0
@@ -476,13 +474,11 @@ Module LoadHexFile
 
     Public Sub ReadFileIntoList(fileNm1 As String, ByRef strList As List(Of String))
         Dim strStream As System.IO.StreamReader
-        Dim distLine As String
         If System.IO.File.Exists(fileNm1) Then
             strStream = System.IO.File.OpenText(fileNm1)
 
             While strStream.EndOfStream = False
-                distLine = strStream.ReadLine()
-                strList.Add(distLine)
+                strList.Add(strStream.ReadLine())
             End While
             strStream.Close()
 
@@ -1125,7 +1121,7 @@ Module LoadHexFile
 
     Public Sub LoadHexFile_With_MemoryAccess(targetAddress As String, memoryAddress As String, byteCount As String, spatialValue As String, myByteValues() As Byte, memAccessPtrType As MemAccess.MAPointerType, memAccessOperation As MemAccess.MACommandByteEnum)
         Dim maRequestData As New RavenVBJ1939Stack.MemAccess.MARequestStruct
-        Dim dataPtr As Integer
+        Dim requestedLength As Integer
         Dim sPtr As Integer
         Dim ecu1 As ECUPartner
         Dim network1 As Network = NetworkMgt.NetworkInfo(CByte(0))
@@ -1178,13 +1174,13 @@ Module LoadHexFile
         ' For pointer type 0, the top byte of the address becomes the extension and the low 24
         ' bits stay in the pointer. For example, &H12345678 gives extension &H12 and pointer
         ' &H345678.
-        If memAccessPtrType = CType(0, MemAccess.MAPointerType) Then
-            maRequestData.pointerType = CType(0, MemAccess.MAPointerType)
+        If memAccessPtrType = MemAccess.MAPointerType.DIRECT Then
+            maRequestData.pointerType = MemAccess.MAPointerType.DIRECT
             maRequestData.pointerExtension = CType((maRequestData.pointer >> 24) And &HFF, Byte)
             maRequestData.pointer = maRequestData.pointer And &HFFFFFF
         Else
             ' For any other pointer type, the extension comes from spatialValue instead.
-            maRequestData.pointerType = CType(1, MemAccess.MAPointerType)
+            maRequestData.pointerType = MemAccess.MAPointerType.SPATIAL
             If spatialValue.Contains("0x") Then
                 maRequestData.pointerExtension = CType(Val("&H" & spatialValue.Remove(0, 2)), Byte)
             Else
@@ -1195,23 +1191,23 @@ Module LoadHexFile
 
         ' The byte count follows the same "0x" rule as the addresses.
         If byteCount.Contains("0x") Then
-            dataPtr = CType(Val("&H" & byteCount.Remove(0, 2)), Integer)
+            requestedLength = CType(Val("&H" & byteCount.Remove(0, 2)), Integer)
         Else
-            dataPtr = CType(byteCount, Integer)
+            requestedLength = CType(byteCount, Integer)
         End If
         ' The request carries the target ECU address parsed above.
         maRequestData.address = compareAddress
-        maRequestData.lengthRequested = dataPtr
+        maRequestData.lengthRequested = requestedLength
 
         ' Command 0 waits 6000 instead of 2000. Only the fallback command 2 sends myByteValues.
-        If memAccessOperation = CType(1, MemAccess.MACommandByteEnum) Then
-            maRequestData.command = CType(1, MemAccess.MACommandByteEnum)
+        If memAccessOperation = MemAccess.MACommandByteEnum.SET_READ Then
+            maRequestData.command = MemAccess.MACommandByteEnum.SET_READ
             ecu1.ma.InitializeMAReqSession(maRequestData, 2000, Nothing, ecu1.Parent, Nothing)
-        ElseIf memAccessOperation = CType(0, MemAccess.MACommandByteEnum) Then
-            maRequestData.command = CType(0, MemAccess.MACommandByteEnum)
+        ElseIf memAccessOperation = MemAccess.MACommandByteEnum.ERASE_SECTORS Then
+            maRequestData.command = MemAccess.MACommandByteEnum.ERASE_SECTORS
             ecu1.ma.InitializeMAReqSession(maRequestData, 6000, Nothing, ecu1.Parent, Nothing)
         Else
-            maRequestData.command = CType(2, MemAccess.MACommandByteEnum)
+            maRequestData.command = MemAccess.MACommandByteEnum.SET_WRITE
             ecu1.ma.InitializeMAReqSession(maRequestData, 2000, myByteValues, ecu1.Parent, Nothing)
         End If
 

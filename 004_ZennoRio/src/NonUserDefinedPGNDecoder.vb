@@ -64,10 +64,8 @@ Module NonUserDefinedPGNDecoder
                     End If
 
                 Case &HE700 'ECU to VT block - autocreated from J1939
-                    Dim fn As Byte = msg.m_bData(0)
-
                     tempString = "ECU To VT -> "
-                    Select Case fn
+                    Select Case msg.m_bData(0)
                         Case &HA0
                             tempString = tempString & "Hide/Show Object"
                         Case &HA1

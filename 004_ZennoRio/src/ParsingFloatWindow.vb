@@ -52,14 +52,14 @@ Public Class ParsingFloatWindow
 
     Private Sub ParsingFloatWindow_SizeChanged(sender As Object, e As EventArgs) Handles MyBase.SizeChanged
         If Controls.Contains(MainForm.pnlParsing) AndAlso WindowState <> FormWindowState.Minimized Then
-            ' jSize is the growth beyond the load-time window; widening by 100 px widens panel and
+            ' delta is the growth beyond the load-time window; widening by 100 px widens panel and
             ' list by 100 and moves the clear button 100 right.
-            Dim jSize As Size = Size - originalFrmSize
-            MainForm.pnlParsing.Size = panelSize + jSize
-            MainForm.parseListView.Size = parseViewSize + jSize
-            MainForm.btnClearParser.Location = clearBtnLoc + jSize
+            Dim delta As Size = Size - originalFrmSize
+            MainForm.pnlParsing.Size = panelSize + delta
+            MainForm.parseListView.Size = parseViewSize + delta
+            MainForm.btnClearParser.Location = clearBtnLoc + delta
             ' The group box keeps its original Y and follows only horizontal growth.
-            MainForm.gbParamAdjust.Location = New Point(groupBoxLoc.X + New Point(jSize).X, groupBoxLoc.Y)
+            MainForm.gbParamAdjust.Location = New Point(groupBoxLoc.X + New Point(delta).X, groupBoxLoc.Y)
             MainForm.parsingMsgsWindowConfig.floating = True
             MainForm.parsingMsgsWindowConfig.size = Size
             MainForm.parsingMsgsWindowConfig.location = Location
@@ -71,11 +71,11 @@ Public Class ParsingFloatWindow
             ' Assigning Size also raises SizeChanged. The lines below recompute the same layout
             ' from the resulting Size.
             Me.Size = newSize
-            Dim jSize As Size = Size - originalFrmSize
-            MainForm.pnlParsing.Size = panelSize + jSize
-            MainForm.parseListView.Size = parseViewSize + jSize
-            MainForm.btnClearParser.Location = clearBtnLoc + jSize
-            MainForm.gbParamAdjust.Location = New Point(groupBoxLoc.X + New Point(jSize).X, groupBoxLoc.Y)
+            Dim delta As Size = Size - originalFrmSize
+            MainForm.pnlParsing.Size = panelSize + delta
+            MainForm.parseListView.Size = parseViewSize + delta
+            MainForm.btnClearParser.Location = clearBtnLoc + delta
+            MainForm.gbParamAdjust.Location = New Point(groupBoxLoc.X + New Point(delta).X, groupBoxLoc.Y)
             MainForm.parsingMsgsWindowConfig.size = Size
         End If
     End Sub
@@ -86,8 +86,8 @@ Public Class ParsingFloatWindow
             ' The move is applied only if the location lies on one of the screens and the
             ' window's right edge stays within that screen's right edge; otherwise location and
             ' config stay unchanged.
-            Dim outerScreen As Rectangle = System.Windows.Forms.Screen.FromPoint(lLocation).Bounds
-            If outerScreen.Width + outerScreen.X >= lLocation.X + Size.Width AndAlso outerScreen.Contains(lLocation) Then
+            Dim screenBounds As Rectangle = System.Windows.Forms.Screen.FromPoint(lLocation).Bounds
+            If screenBounds.Width + screenBounds.X >= lLocation.X + Size.Width AndAlso screenBounds.Contains(lLocation) Then
                 Me.Location = lLocation
                 MainForm.parsingMsgsWindowConfig.location = Location
             End If

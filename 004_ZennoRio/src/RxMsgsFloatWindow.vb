@@ -87,8 +87,8 @@ Public Class RxMsgsFloatWindow
             Dim numberOfScreens As Integer = Screen.AllScreens.Length
             ' A location on none of the screens, or that would push the right edge past the screen
             ' it lies on, is ignored, and the old saved location stays.
-            Dim lastScreen As System.Drawing.Rectangle = Screen.FromPoint(lLocation).Bounds
-            If Not ((lastScreen.Width + lastScreen.X) < (lLocation.X + Me.Size.Width)) AndAlso lastScreen.Contains(lLocation) Then
+            Dim screenBounds As System.Drawing.Rectangle = Screen.FromPoint(lLocation).Bounds
+            If Not ((screenBounds.Width + screenBounds.X) < (lLocation.X + Me.Size.Width)) AndAlso screenBounds.Contains(lLocation) Then
                 Me.Location = lLocation
                 MainForm.rxMsgsWindowConfig.location = Me.Location
             End If

@@ -193,7 +193,7 @@ Public Class clsRavenServiceToolTxScripts
 
     Private Function DecodeTxMesssageScriptFile(ByVal fileName As String) As String
 
-        Dim myTxMessageStreamReader As StreamReader, versionLine As String, separateVersion As String()
+        Dim myTxMessageStreamReader As StreamReader, versionLine As String, dataFields As String()
         Dim versionIdxIdentifier As String, strCurrLine As String
         Dim fileVersion As Integer, myScriptIndex As Integer, scriptLineStateMachine As TxMsgScriptFileProcessingState
         Dim myTxScript As TransmitScript
@@ -503,10 +503,10 @@ Public Class clsRavenServiceToolTxScripts
                                     ' the first m_bDLC of them. Example: "01,0A,FF" gives 1, 10
                                     ' and 255. A field above FF raises an OverflowException in
                                     ' CByte.
-                                    separateVersion = strCurrLine.Split(","c)
-                                    For y = 0 To separateVersion.Length - 1
-                                        If IsNumeric("&H" & separateVersion(y)) Then
-                                            myTxScript.txScriptCANMessages(myScriptIndex).m_bData(y) = CByte("&H" & separateVersion(y))
+                                    dataFields = strCurrLine.Split(","c)
+                                    For y = 0 To dataFields.Length - 1
+                                        If IsNumeric("&H" & dataFields(y)) Then
+                                            myTxScript.txScriptCANMessages(myScriptIndex).m_bData(y) = CByte("&H" & dataFields(y))
                                         Else
                                             returnString = "FAIL: Error processing " & fileName & ". '<MsgData>' must be followed by comma-separated hex bytes."
                                             Exit For
@@ -763,10 +763,10 @@ Public Class clsRavenServiceToolTxScripts
 
                                 If scriptLineStateMachine = TxMsgScriptFileProcessingState.MSG_PROCESSING Then
                                     strCurrLine = Trim(strCurrLine.Remove(0, strCurrLine.IndexOf(">") + 1))
-                                    separateVersion = strCurrLine.Split(","c)
-                                    For y = 0 To separateVersion.Length - 1
-                                        If IsNumeric("&H" & separateVersion(y)) Then
-                                            myTxScript.txScriptCANMessages(myScriptIndex).m_bData(y) = CByte("&H" & separateVersion(y))
+                                    dataFields = strCurrLine.Split(","c)
+                                    For y = 0 To dataFields.Length - 1
+                                        If IsNumeric("&H" & dataFields(y)) Then
+                                            myTxScript.txScriptCANMessages(myScriptIndex).m_bData(y) = CByte("&H" & dataFields(y))
                                         Else
                                             returnString = "FAIL: Error processing " & fileName & ". '<MsgData>' must be followed by comma-separated hex bytes."
                                             myTxMessageStreamReader.Close()
@@ -855,8 +855,8 @@ Public Class clsRavenServiceToolTxScripts
 
         ' l_txScriptFileName must be set and contain a backslash. Example: "C:\Tools\tx.txt" gives
         ' "C:\Tools" here and "\tx.txt" on the next line.
-        Dim myTxMesssageStreamWriter As StreamWriter, myFileName As String = l_txScriptFileName.Substring(0, TxScriptFileName.LastIndexOf("\"))
-        Dim myDir As String = l_txScriptFileName.Substring(TxScriptFileName.LastIndexOf("\"))
+        Dim myTxMesssageStreamWriter As StreamWriter, scriptFolder As String = l_txScriptFileName.Substring(0, TxScriptFileName.LastIndexOf("\"))
+        Dim scriptFileName As String = l_txScriptFileName.Substring(TxScriptFileName.LastIndexOf("\"))
         Dim x As Integer, i As Integer, k As Integer
         Dim csvLine As String
 
@@ -871,13 +871,13 @@ Public Class clsRavenServiceToolTxScripts
         End If
 
         ' The folder is recreated if it has been removed since the file was loaded.
-        If Not Directory.Exists(myFileName) Then
-            Directory.CreateDirectory(myFileName)
+        If Not Directory.Exists(scriptFolder) Then
+            Directory.CreateDirectory(scriptFolder)
 
         End If
 
         ' CreateText truncates any existing file, and the whole file is rebuilt from l_txScripts.
-        myTxMesssageStreamWriter = File.CreateText(myFileName & myDir)
+        myTxMesssageStreamWriter = File.CreateText(scriptFolder & scriptFileName)
 
         'Populate Version Information
         myTxMesssageStreamWriter.WriteLine("<Version>" & TX_SCRIPT_FILE_VERSION)

@@ -300,14 +300,14 @@ Public Class frmMemAccess
         ' This rebuilds the address that the direct path split apart. Extension 0x12 with pointer
         ' 0x345678 gives record address 0x12345678. For spatial reads, the SPACE value ends up in
         ' the top byte.
-        dl.address = CUInt(CUInt(CUInt(info.pointerExtension) << 24) Or info.pointer)
+        dl.address = CUInt((CUInt(info.pointerExtension) << 24) Or info.pointer)
         dl.length = info.lengthRequested
         dl.data = data
         pl.Add(dl)
 
         If memAccessFileName.Text <> String.Empty Then
             ' Read data is regrouped into Intel hex records of 16 data bytes each.
-            LoadHexFile.Make_IntelRecord_File(memAccessFileName.Text, LoadHexFile.Reformat_Record_Data(pl, 16), True, endOfFile)
+            LoadHexFile.Make_IntelRecord_File(memAccessFileName.Text, LoadHexFile.Reformat_Record_Data(pl, LoadHexFile.Record_Length.RECORD_LENGTH16), True, endOfFile)
         End If
         pl.Clear()
 
