@@ -69,7 +69,7 @@ Partial Public Class MainForm
 
         If CANHardware.AnyHardwareRunning = True Then
             If ckbx_EnableFiltering.CheckState = CheckState.Checked And cklstbx_Filters.Items.Count > 0 Then
-                Dim filterListHit As Boolean = CBool(CheckFilterListBoxForMatch(canMsgStruct_p, cklstbx_Filters, ""))
+                Dim filterListHit As Boolean = CheckFilterListBoxForMatch(canMsgStruct_p, cklstbx_Filters, "")
                 ' Filter-in sends matching messages and filter-out sends the rest. With neither
                 ' option checked, nothing passes.
                 If (radbut_FilterIn.Checked And filterListHit) Or (radbut_FilterOut.Checked And Not filterListHit) Then
@@ -586,7 +586,6 @@ Partial Public Class MainForm
         Dim enumNetworks As IDictionaryEnumerator
         Dim curNW As Network
         Dim selectedNetwork As Network = Nothing
-        Dim selectedECU As ECUPartner = Nothing
         ' The first ECU partner on any network whose address matches is taken. If none matches,
         ' ecuOfInterest stays Nothing and the connection message below is shown.
         If NetworkMgt.NetworkCount > 0 Then
@@ -602,7 +601,7 @@ Partial Public Class MainForm
                     curECU = CType(pairECU.Value, ECUPartner)
                     If curECU.address = destAddress Then
                         selectedNetwork = curNW
-                        selectedECU = curECU
+                        ecuOfInterest = curECU
                         Exit While
                     Else
                         Console.WriteLine(Hex(curECU.address))
@@ -617,7 +616,6 @@ Partial Public Class MainForm
             MsgBox("Network Interface Fail", , "No networks available!")
             Exit Sub
         End If
-        ecuOfInterest = selectedECU
 
 
         If CANHardware.AnyHardwareRunning And Not IsNothing(ecuOfInterest) Then

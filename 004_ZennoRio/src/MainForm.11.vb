@@ -20,7 +20,7 @@ Partial Public Class MainForm
     '-------------------------------------------------------------------------------------------------------------
     Public Sub btnBrowseProgrammingFileName_Click(sender As Object, e As EventArgs) Handles btnBrowseProgrammingFileName.Click
         Dim fileNametoLoad As String
-        Dim iHexType As ULong
+        Dim transferSize As ULong
 
         fileNametoLoad = ""
         LoadHexFile.SelectAndLoadHexFileToList(fileNametoLoad, my_HexFile)
@@ -40,22 +40,22 @@ Partial Public Class MainForm
             StatusStripProgBar1.Value = 0
             Dim hexFileInfo As HexFileInfoClass = LoadHexFile.LoadIntelHexFileToServiceToolMemory(my_HexFile, fileNametoLoad)
             ' The data byte count of the file; 0 when it failed its checks or holds no data.
-            iHexType = If(IsNothing(hexFileInfo), 0, hexFileInfo.totalByteCount)
+            transferSize = If(IsNothing(hexFileInfo), 0, hexFileInfo.totalByteCount)
 
-            If iHexType = 0 Then
+            If transferSize = 0 Then
                 txtISOProgrammingFileName.Text = ""
 
             Else
 
                 ' Add some extra bytes to for the hex file to set the number of maximum progress
                 ' Assumption is that programming occurs at an average of 8 bytes/msg
-                iHexType = (iHexType + (iHexType / 7) + (iHexType / 1785)) ' Raw byte count plus recommended overhead bytes + 1 - message / checksum failure (won't download some portions of hex file)
+                transferSize = (transferSize + (transferSize / 7) + (transferSize / 1785)) ' Raw byte count plus recommended overhead bytes + 1 - message / checksum failure (won't download some portions of hex file)
 
 
                 ' The maximum is the byte count plus about a seventh plus 1/1785. For 1000 bytes
                 ' that is 1000 + 142.857 + 0.560 = 1143.417, stored as 1143.
-                StatusStripProgBar1.Maximum = iHexType
-                Console.WriteLine("Hex File Byte Count: " & iHexType)
+                StatusStripProgBar1.Maximum = transferSize
+                Console.WriteLine("Hex File Byte Count: " & transferSize)
                 UpdateAddressTable() 'Revise the Address table with any updates
             End If
 
@@ -167,7 +167,7 @@ Partial Public Class MainForm
                         SendECUIDReqToolStripMenuItem.Enabled = True
                         ' Proprietary requests are offered only when the manufacturer code in the
                         ' unit name is 151.
-                        If Network.jGetManfCode(ECUin.name) = 151 Then
+                        If Network.jGetManfCode(ECUin.name) = J1939_003_DEFINED_MFG_CODES.MELVALIN_SERVICE Then
                             SendPropRequestsToolStripMenuItem.Visible = True
                         End If
 

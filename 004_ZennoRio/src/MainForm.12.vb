@@ -311,7 +311,7 @@ Partial Public Class MainForm
     Private Sub LoadWindowsConfig()
         Dim Windows() As String
         Dim mainWndSize As Size
-        Dim otherWndSize As Point
+        Dim wndLocation As Point
         Dim mainWndSizeFields As Integer = 0
         Dim mainWndLocFields As Integer = 0
 
@@ -322,7 +322,7 @@ Partial Public Class MainForm
         Windows = My.Settings.WindowConfig.Split("*")
 
         mainWndSize = New Size
-        otherWndSize = New Point
+        wndLocation = New Point
 
 
         For Each MainWindow In Windows
@@ -354,12 +354,12 @@ Partial Public Class MainForm
                         End If
                     ElseIf field_val(0).Contains("x") Then
                         If IsNumeric(field_val(1)) Then
-                            otherWndSize.X = CInt(field_val(1))
+                            wndLocation.X = CInt(field_val(1))
                             mainWndLocFields = mainWndLocFields + 1
                         End If
                     ElseIf field_val(0).Contains("y") Then
                         If IsNumeric(field_val(1)) Then
-                            otherWndSize.Y = CInt(field_val(1))
+                            wndLocation.Y = CInt(field_val(1))
                             mainWndLocFields = mainWndLocFields + 1
                         End If
                     End If
@@ -368,7 +368,7 @@ Partial Public Class MainForm
                 ' Only the location is applied to the main window, and only when both x and y were
                 ' numeric.
                 If mainWndLocFields = 2 Then
-                    SetWindowLocation(otherWndSize)
+                    SetWindowLocation(wndLocation)
                 End If
 
             ElseIf MainWindow.Contains("RxWnd" & ":") Then
@@ -402,12 +402,12 @@ Partial Public Class MainForm
                         End If
                     ElseIf field_val(0).Contains("x") Then
                         If IsNumeric(field_val(1)) Then
-                            otherWndSize.X = CInt(field_val(1))
+                            wndLocation.X = CInt(field_val(1))
                             mainWndLocFields = mainWndLocFields + 1
                         End If
                     ElseIf field_val(0).Contains("y") Then
                         If IsNumeric(field_val(1)) Then
-                            otherWndSize.Y = CInt(field_val(1))
+                            wndLocation.Y = CInt(field_val(1))
                             mainWndLocFields = mainWndLocFields + 1
                         End If
                     End If
@@ -419,7 +419,7 @@ Partial Public Class MainForm
                     End If
 
                     If mainWndLocFields = 2 Then
-                        RxMsgsFloatWindow.SetWindowLocation(otherWndSize)
+                        RxMsgsFloatWindow.SetWindowLocation(wndLocation)
                     End If
                 End If
             ElseIf MainWindow.Contains("ParsingWnd" & ":") Then
@@ -452,12 +452,12 @@ Partial Public Class MainForm
                         End If
                     ElseIf field_val(0).Contains("x") Then
                         If IsNumeric(field_val(1)) Then
-                            otherWndSize.X = CInt(field_val(1))
+                            wndLocation.X = CInt(field_val(1))
                             mainWndLocFields = mainWndLocFields + 1
                         End If
                     ElseIf field_val(0).Contains("y") Then
                         If IsNumeric(field_val(1)) Then
-                            otherWndSize.Y = CInt(field_val(1))
+                            wndLocation.Y = CInt(field_val(1))
                             mainWndLocFields = mainWndLocFields + 1
                         End If
                     End If
@@ -470,7 +470,7 @@ Partial Public Class MainForm
                     End If
 
                     If mainWndLocFields = 2 Then
-                        ParsingFloatWindow.SetWindowLocation(otherWndSize)
+                        ParsingFloatWindow.SetWindowLocation(wndLocation)
                     End If
                 End If
             ElseIf MainWindow.Contains("ECUWnd" & ":") Then
@@ -502,12 +502,12 @@ Partial Public Class MainForm
                         End If
                     ElseIf field_val(0).Contains("x") Then
                         If IsNumeric(field_val(1)) Then
-                            otherWndSize.X = CInt(field_val(1))
+                            wndLocation.X = CInt(field_val(1))
                             mainWndLocFields = mainWndLocFields + 1
                         End If
                     ElseIf field_val(0).Contains("y") Then
                         If IsNumeric(field_val(1)) Then
-                            otherWndSize.Y = CInt(field_val(1))
+                            wndLocation.Y = CInt(field_val(1))
                             mainWndLocFields = mainWndLocFields + 1
                         End If
                     End If
@@ -519,7 +519,7 @@ Partial Public Class MainForm
                     End If
 
                     If mainWndLocFields = 2 Then
-                        ECUInfoFloatWindow.SetWindowLocation(otherWndSize)
+                        ECUInfoFloatWindow.SetWindowLocation(wndLocation)
                     End If
                 End If
             End If

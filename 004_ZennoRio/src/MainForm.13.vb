@@ -284,8 +284,8 @@ Partial Public Class MainForm
         ' The screen the location lies on is checked. With bounds X 1920 and width 1920, the
         ' limit is 3840. A location at X 3000 for a 1000-wide window would end at 4000, so the
         ' saved location is not applied and the window stays where it is; so too off all screens.
-        Dim laptopBounds As Rectangle = Screen.FromPoint(lLocation).Bounds
-        If laptopBounds.Width + laptopBounds.X < lLocation.X + Me.Size.Width OrElse Not laptopBounds.Contains(lLocation) Then
+        Dim screenBounds As Rectangle = Screen.FromPoint(lLocation).Bounds
+        If screenBounds.Width + screenBounds.X < lLocation.X + Me.Size.Width OrElse Not screenBounds.Contains(lLocation) Then
 
         Else
             Me.Location = lLocation
@@ -362,7 +362,7 @@ Partial Public Class MainForm
 
         lv.Tag = lMsg
         lv.Name = "MASTER"
-        lv.StateImageIndex = 0
+        lv.StateImageIndex = DBListView1.DBListView1.COLLAPSED_ICON
         If IsNumeric(lMsg.m_Network) Then
             lv.SubItems.Item(0).Text = CType(lMsg.m_Network, String)
         Else
@@ -379,12 +379,12 @@ Partial Public Class MainForm
         lv.SubItems.Add(Hex(CANDef.GetSourceAddress(lMsg)).PadLeft(2, "0") & "h")
 
         If lMsg.m_idType = LongCANMsg.IDTypeEnum.Extended Then
-            lv.SubItems.Add(CStr(lMsg.m_dwID.ToString("X8")))
+            lv.SubItems.Add(lMsg.m_dwID.ToString("X8"))
         Else
-            lv.SubItems.Add(CStr(lMsg.m_dwID.ToString("X3")))
+            lv.SubItems.Add(lMsg.m_dwID.ToString("X3"))
         End If
 
-        lv.SubItems.Add(CStr(lMsg.m_bDLC.ToString))
+        lv.SubItems.Add(lMsg.m_bDLC.ToString)
         Dim temp As String = ""
         ' A DLC of 0 leaves the data column empty.
         For i = 0 To lMsg.m_bDLC - 1
@@ -538,7 +538,7 @@ Partial Public Class MainForm
             Dim targetECU As ECUPartner = ISONodeListView.SelectedItems.Item(0).Tag
             ' Requests go only to units whose manufacturer code, read from the name, is 151; other
             ' units are skipped without a message.
-            If Network.jGetManfCode(targetECU.name) = 151 Then
+            If Network.jGetManfCode(targetECU.name) = J1939_003_DEFINED_MFG_CODES.MELVALIN_SERVICE Then
                 targetECU.SendPropRequests()
             End If
 

@@ -121,18 +121,18 @@ Partial Public Class MainForm
         Dim probeInfo As InterfaceInfoStruct
         Dim probeHandle As Object
         Dim keyDisplay As String
-        Dim chAvailable As Boolean
+        Dim probeInGrid As Boolean
 
         Do While probeEntry.MoveNext()
             probeInfo = CType(probeEntry.Value, InterfaceInfoStruct)
             probeHandle = probeEntry.Key
-            keyDisplay = CStr(probeInfo.serialNum & ":" & probeInfo.myChannel)
-            chAvailable = False
+            keyDisplay = probeInfo.serialNum & ":" & probeInfo.myChannel
+            probeInGrid = False
 
             For Each dgvr As DataGridViewRow In dgvHardwareConnection.Rows
                 If dgvr.Tag = probeHandle Then
                     'this probe is already displayed in the table
-                    chAvailable = True
+                    probeInGrid = True
                     ' From here on, probeHandle holds the row's clmChNo value rather than the
                     ' probe key. Networks and the TPSessionComplete handler are keyed by that
                     ' channel number; a disconnect takes the row's Tag, the probe key.
@@ -141,14 +141,14 @@ Partial Public Class MainForm
                     If probeInfo.connected = ChannelConnectionStatusEnum.CH_CONNECTED Then
                         ' A later status event for a row already connected changes nothing.
                         If dgvHardwareConnection.Rows(dgvr.Index).Cells(dgvHardwareConnection.Columns("clmStatus").Index).Value = "Connected" Then Exit For
-                        Dim pSTout As NetworkMgt.NetworkMgtResponseEnum
+                        Dim resp As NetworkMgt.NetworkMgtResponseEnum
 
-                        RavenVBJ1939Stack.NetworkMgt.CreateNetwork(probeHandle, Nothing, pSTout)
+                        RavenVBJ1939Stack.NetworkMgt.CreateNetwork(probeHandle, Nothing, resp)
 
                         ' If the network cannot be created, the probe is disconnected again so no
                         ' channel runs without a network. On a reconnect the channel's network
                         ' already exists and is used again.
-                        If pSTout = NetworkMgt.NetworkMgtResponseEnum.RxCallBackAlreadyAssigned Then
+                        If resp = NetworkMgt.NetworkMgtResponseEnum.RxCallBackAlreadyAssigned Then
                             'the network could not be created
                             CANHardware.DisconnectFromCANProbe(dgvr.Tag, probeHandle)
                         Else
@@ -180,7 +180,7 @@ Partial Public Class MainForm
             Next
 
             'probe not yet displayed in the table
-            If chAvailable = False Then
+            If probeInGrid = False Then
                 ' The channel number is Rows.Count before the add, so it equals the new row's
                 ' zero-based index. For example, the first probe gets 0 and the second gets 1.
                 Dim nuRowHandle As Integer = dgvHardwareConnection.Rows.Add(keyDisplay, "Available", dgvHardwareConnection.Rows.Count)
@@ -559,7 +559,7 @@ Partial Public Class MainForm
 
         newMsg.Tag = lMsg
         newMsg.Name = "MASTER"
-        newMsg.StateImageIndex = 0
+        newMsg.StateImageIndex = DBListView1.DBListView1.COLLAPSED_ICON
 
 
 

@@ -52,7 +52,7 @@ Partial Public Class MainForm
                 strNetwork = regexResult
             End If
 
-            Dim OutputLine As String = CStr(CurTime & " " & strNetwork.ToString & "  ")
+            Dim OutputLine As String = CurTime & " " & strNetwork.ToString & "  "
             ' The ID is zero-padded to eight hex digits and ends in "x" whatever the ID type.
             OutputLine &= Hex(lMsg.m_dwID).PadLeft(8, "0") & "x       "
 
@@ -264,32 +264,32 @@ Partial Public Class MainForm
                 ' new network
                 ' find all the ECUPartners for this network.
                 For Each kvp As DictionaryEntry In net.Value.MyAddressToECUPartnerTable
-                    Dim gpsDat As RavenVBJ1939Stack.ECUPartner = kvp.Value
+                    Dim ecu As RavenVBJ1939Stack.ECUPartner = kvp.Value
                     ' Only control units holding at least one active or inactive fault code are
                     ' listed.
-                    If gpsDat.dtc.ActiveDTCs.dtc.Count > 0 Or gpsDat.dtc.InactiveDTCs.dtc.Count > 0 Then
+                    If ecu.dtc.ActiveDTCs.dtc.Count > 0 Or ecu.dtc.InactiveDTCs.dtc.Count > 0 Then
                         Dim lItem As ListViewItem = New ListViewItem
-                        lItem.Tag = gpsDat
+                        lItem.Tag = ecu
                         lItem.SubItems(0).Text = CStr(kvp.Key)
                         ' kvp.Value is an ECUPartner
                         ' Get the function code to display in the 2nd column
-                        If gpsDat.addressClaimed = True Then
+                        If ecu.addressClaimed = True Then
                             Dim fCode As String
-                            fCode = CStr(RavenVBJ1939Stack.Network.jGetFuncCode(gpsDat.name))
-                            If RavenVBJ1939Stack.Network.jGetManfCode(gpsDat.name) = 151 Then
+                            fCode = CStr(RavenVBJ1939Stack.Network.jGetFuncCode(ecu.name))
+                            If RavenVBJ1939Stack.Network.jGetManfCode(ecu.name) = J1939_003_DEFINED_MFG_CODES.MELVALIN_SERVICE Then
                                 ' For this manufacturer code, bits 16 to 20 of the serial number
                                 ' are appended after a dot. For example, function 25 with serial
                                 ' 0x00030000 shows "25.3". The suffix is always between 0 and 31.
-                                fCode &= "." & ((RavenVBJ1939Stack.Network.jGetSerialNo(gpsDat.name) >> 16) And &H1F)
+                                fCode &= "." & ((RavenVBJ1939Stack.Network.jGetSerialNo(ecu.name) >> 16) And &H1F)
                             End If
                             lItem.SubItems.Add(fCode)
                         Else
                             lItem.SubItems.Add("??")
                         End If
-                        lItem.SubItems.Add(gpsDat.MyDescription)
+                        lItem.SubItems.Add(ecu.MyDescription)
 
                         If Not tmpSelectedDMHandle = Nothing Then
-                            If gpsDat.MyHandle = tmpSelectedDMHandle Then
+                            If ecu.MyHandle = tmpSelectedDMHandle Then
                                 lItem.Selected = True
                                 lvDMECU.Select()
                             End If
@@ -398,8 +398,8 @@ Partial Public Class MainForm
         ' clear the signals from the sort...only if we do all these different tests...
         For i = CanMsgListView.Items.Count - 1 To 0 Step -1
             If i < CanMsgListView.Items.Count Then
-                If CanMsgListView.Items.Item(i).StateImageIndex = 1 Then
-                    CanMsgListView.Items.Item(i).StateImageIndex = 0
+                If CanMsgListView.Items.Item(i).StateImageIndex = DBListView1.DBListView1.EXPANDED_ICON Then
+                    CanMsgListView.Items.Item(i).StateImageIndex = DBListView1.DBListView1.COLLAPSED_ICON
                 End If
                 If CanMsgListView.Items.Item(i).Name = "SIGNALS" Then
                     CanMsgListView.Items.Item(i).Remove()

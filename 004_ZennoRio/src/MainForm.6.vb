@@ -28,10 +28,10 @@ Partial Public Class MainForm
                             ' StateImageIndex 0 means collapsed and 1 expanded. Expanding only
                             ' sets the flag; the PGN rows are inserted on the next
                             ' UpdateCANBusUsage pass.
-                            If BusUsageListView.Items(clickedIndex).StateImageIndex = 0 Then
-                                BusUsageListView.Items(clickedIndex).StateImageIndex = 1
+                            If BusUsageListView.Items(clickedIndex).StateImageIndex = DBListView1.DBListView1.COLLAPSED_ICON Then
+                                BusUsageListView.Items(clickedIndex).StateImageIndex = DBListView1.DBListView1.EXPANDED_ICON
                             Else
-                                BusUsageListView.Items(clickedIndex).StateImageIndex = 0
+                                BusUsageListView.Items(clickedIndex).StateImageIndex = DBListView1.DBListView1.COLLAPSED_ICON
                                 ' Collapsing removes the "Child" rows directly under the ECU row
                                 ' and stops at the first row that is not a child.
                                 clickedIndex += 1
@@ -163,7 +163,7 @@ Partial Public Class MainForm
                         If Not itemFound Then
                             itemInBusUsageList = New ListViewItem(tempbstring)
                             itemInBusUsageList.Tag = currentECU
-                            itemInBusUsageList.StateImageIndex = 0
+                            itemInBusUsageList.StateImageIndex = DBListView1.DBListView1.COLLAPSED_ICON
                             BusUsageListView.Items.Add(itemInBusUsageList)
                         End If
 
@@ -171,7 +171,7 @@ Partial Public Class MainForm
                         ' Here this holds the matched or newly added ECU row: Exit For keeps the
                         ' match, and a miss replaces it with the new row.
                         If Not IsNothing(itemInBusUsageList) Then
-                            If itemInBusUsageList.StateImageIndex = 1 Then
+                            If itemInBusUsageList.StateImageIndex = DBListView1.DBListView1.EXPANDED_ICON Then
 
                                 For Each currentPGNActivityKV As ECUPartner.PGNCounterStruct In currentECU.pgnActivity
                                     tempbstring(0) = ""
@@ -367,12 +367,12 @@ Partial Public Class MainForm
         'Byte 9: (optional)0xnn Test Duration x 0.1 seconds. LSB: (e.g. 100 = 10 seconds), assume zero for infinite if this byte is missing.
         'Byte 10:0xnn Test Duration x 0.1 seconds. MSB: 
         Dim testType As Integer = 0
-        Dim tempsinefreq As Double = 0
+        Dim tempamplitude As Double = 0
         Dim tempstartingfreq As Double = 0
         Dim tempending As Double = 0
         Dim tempduration As Integer = 0
-        Dim pdu1Address As Integer = 1785
-        Dim TXCanMsg As LongCanMsg = New LongCanMsg(pdu1Address)
+        Dim numBytes As Integer = 1785
+        Dim TXCanMsg As LongCanMsg = New LongCanMsg(numBytes)
         Dim tempstring As String
         ' A cancelled or non-numeric answer at any prompt before the duration aborts without
         ' sending anything.
@@ -388,7 +388,7 @@ Partial Public Class MainForm
             tempstring = InputBox("Enter desired signal amplitude in degrees.", "Amplitude")
         End If
         If IsNumeric(tempstring) Then
-            tempsinefreq = CDbl(tempstring)
+            tempamplitude = CDbl(tempstring)
         Else
             Exit Sub
         End If
@@ -438,8 +438,8 @@ Partial Public Class MainForm
         ' Amplitude is rounded to a whole number (halves to even) and sent low byte first;
         ' negative values go out as 16-bit two's complement, and anything beyond 16 bits loses its
         ' upper bits.
-        TXCanMsg.m_bData(2) = CInt(tempsinefreq) And 255
-        TXCanMsg.m_bData(3) = (CInt(tempsinefreq) >> 8) And 255
+        TXCanMsg.m_bData(2) = CInt(tempamplitude) And 255
+        TXCanMsg.m_bData(3) = (CInt(tempamplitude) >> 8) And 255
         ' Frequencies are sent in units of 0.01 Hz: 2.5 Hz becomes 250, bytes 0xFA 0x00. Above
         ' 655.35 Hz the value no longer fits in 16 bits.
         TXCanMsg.m_bData(4) = CInt(tempstartingfreq * 100) And 255

@@ -85,7 +85,7 @@ Partial Public Class MainForm
             newCanMsg.m_bData(6) = (signalValue >> 16) And &HFF
             newCanMsg.m_bData(7) = (signalValue >> 24) And &HFF
             ' The ECU address goes in bits 8..15. For example, address 0x25 gives 0x18EF2500.
-            newCanMsg.m_dwID = &H18EF0000UI Or (CInt(parentEcu.address) << 8)
+            newCanMsg.m_dwID = &H18EF0000UI Or (parentEcu.address << 8)
             newCanMsg.m_bDLC = 8
             NetworkMgt.TxMsgHandler(newCanMsg, parentEcu, Nothing, Nothing)
         ElseIf signalID < &H100000 Then
@@ -111,7 +111,7 @@ Partial Public Class MainForm
             newCanMsg.m_bData(5) = (signalValue >> 8) And &HFF
             newCanMsg.m_bData(6) = (signalValue >> 16) And &HFF
             newCanMsg.m_bData(7) = (signalValue >> 24) And &HFF
-            newCanMsg.m_dwID = &H18EF0000UI Or (CInt(parentEcu.address) << 8)
+            newCanMsg.m_dwID = &H18EF0000UI Or (parentEcu.address << 8)
             newCanMsg.m_bDLC = 8
             NetworkMgt.TxMsgHandler(newCanMsg, parentEcu, Nothing, Nothing)
 

@@ -31,7 +31,7 @@ Partial Public Class MainForm
                 Dim i As Integer
                 Dim j As Integer
                 Dim k As Integer
-                Dim m As Integer
+                Dim fileVersion As Integer
                 Dim strToFind As String
                 Dim loopcount As Integer
 
@@ -45,13 +45,13 @@ Partial Public Class MainForm
 
                     ' A file without the tag has version 0. The tag may be its last line.
                     If Not s.Contains(strToFind) Then
-                        m = 0
+                        fileVersion = 0
                         Exit While
                     End If
 
                     ' Only the tag's length is removed, so "<Version>" must start the line. For
                     ' example, "<Version>6" yields 6.
-                    m = CInt(s.Remove(0, strToFind.Length))
+                    fileVersion = CInt(s.Remove(0, strToFind.Length))
                     Exit While
                 End While
                 ' The stream is closed and reopened so the version-specific parsing starts again
@@ -61,7 +61,7 @@ Partial Public Class MainForm
 
                 sr = IO.File.OpenText(fileName)
                 ' Then read the script file based upon the extracted version
-                Select Case m
+                Select Case fileVersion
                     ' Versions 1 and 2: each script is a "<StartTxScript>" header, a "<Script
                     ' Name>", a run of "<Line n>" or "<Comment>" lines, "<Sequential>" and then
                     ' "<EndTxScript>". Structural problems here end parsing without a message and
@@ -140,7 +140,7 @@ Partial Public Class MainForm
                                     ' number after a higher one shrinks the row and drops the
                                     ' messages past it.
                                     ReDim Preserve txScriptMsgArray(i)(j)
-                                    txScriptMsgArray(i)(j) = CType(New LongCANMsg(1785, Nothing, CType(1, LongCanMsgLib.LongCANMsg.IDTypeEnum)), LongCanMsgLib.LongCANMsg)
+                                    txScriptMsgArray(i)(j) = New LongCANMsg(1785, Nothing, LongCanMsgLib.LongCANMsg.IDTypeEnum.Extended)
                                     txScriptMsgArray(i)(j).m_idType = CType(1, LongCanMsgLib.LongCANMsg.IDTypeEnum)
                                     txScriptMsgArray(i)(j).m_dwID = CInt(strTmp(1))
                                     txScriptMsgArray(i)(j).m_bDLC = CByte(strTmp(2))
@@ -163,7 +163,7 @@ Partial Public Class MainForm
                                 s = sr.ReadLine
                             Loop While (s.Contains("<Line ") Or s.Contains("<Comment>")) And Not sr.EndOfStream
 
-                            If m > 0 Then
+                            If fileVersion > 0 Then
                                 ' Read until "<Sequential>".
                                 strToFind = "<Sequential>"
                                 While (Not (sr.EndOfStream) And Not (s.Contains(strToFind)))
@@ -317,7 +317,7 @@ Partial Public Class MainForm
                                         ' that index, so message indices should ascend within a
                                         ' script.
                                         ReDim Preserve txScriptMsgArray(i)(j)
-                                        txScriptMsgArray(i)(j) = CType(New LongCANMsg(1785, Nothing, CType(1, LongCanMsgLib.LongCANMsg.IDTypeEnum)), LongCanMsgLib.LongCANMsg)
+                                        txScriptMsgArray(i)(j) = New LongCANMsg(1785, Nothing, LongCanMsgLib.LongCANMsg.IDTypeEnum.Extended)
                                         state = TxMsgScriptFileProcessingState.MSG_PROCESSING
                                     Else
                                         MsgBox("Error processing " & fileName & ". '<StartMsgDef>' must be followed by an integer.")
@@ -542,7 +542,7 @@ Partial Public Class MainForm
                                     If IsNumeric(s) Then
                                         j = CInt(s) - 1
                                         ReDim Preserve txScriptMsgArray(i)(j)
-                                        txScriptMsgArray(i)(j) = CType(New LongCANMsg(1785, Nothing, CType(1, LongCanMsgLib.LongCANMsg.IDTypeEnum)), LongCanMsgLib.LongCANMsg)
+                                        txScriptMsgArray(i)(j) = New LongCANMsg(1785, Nothing, LongCanMsgLib.LongCANMsg.IDTypeEnum.Extended)
                                         state = TxMsgScriptFileProcessingState.MSG_PROCESSING
                                     Else
                                         MsgBox("Error processing " & fileName & ". '<StartMsgDef>' must be followed by an integer.")
@@ -602,7 +602,7 @@ Partial Public Class MainForm
                                         ' 0. Any non-zero value leaves the type set when the
                                         ' message was created.
                                         If CDbl("&H" & s) = 0 Then
-                                            txScriptMsgArray(i)(j).m_idType = CType(0, LongCanMsgLib.LongCANMsg.IDTypeEnum)
+                                            txScriptMsgArray(i)(j).m_idType = LongCanMsgLib.LongCANMsg.IDTypeEnum.E_ID
                                         End If
 
                                     Else
@@ -707,7 +707,7 @@ Partial Public Class MainForm
                 ' open while the scripts are saved.
                 sr.Close()
                 ' Re-write the script file to update it to the newest version.
-                If CStr(m) <> SCRIPT_FILE_VERSION Then
+                If CStr(fileVersion) <> SCRIPT_FILE_VERSION Then
                     ' Script slots 0 to 8 are checked, which covers script numbers 1 to 9. Only
                     ' scripts that passed validation are saved again.
                     For i = 0 To 8

@@ -12,11 +12,11 @@ Partial Public Class MainForm
     Inherits Form
 
     Private Sub UpdateTxMsgList()
-        Dim list1 As New List(Of TxMsgClass.txMessageArrayStruct)
+        Dim txMsgList As New List(Of TxMsgClass.txMessageArrayStruct)
         Dim txMsg As TxMsgClass.txMessageArrayStruct
         Dim txObj As LongCANMsg
 
-        txMsgObj.TxMsgs = list1
+        txMsgObj.TxMsgs = txMsgList
         Dim txType As TxMsgClass.MsgTxTypeEnum
         ' Pause/interval alone gives NON_CYCLIC_DEPENDANT, pause plus loop-back gives
         ' CYCLIC_DEPENDANT, and anything else is CYCLIC_INDEPENDANT, so loop-back alone has no
@@ -41,7 +41,7 @@ Partial Public Class MainForm
                     ' The list holds the interval in seconds and the transmitter takes
                     ' milliseconds, so 0.25 becomes 250.
                     txMsg.deltaTime = CInt(txObj.m_dblTime * 1000)
-                    list1.Add(txMsg)
+                    txMsgList.Add(txMsg)
                 End If
             Next
         Else
@@ -54,14 +54,14 @@ Partial Public Class MainForm
                         txMsg = New TxMsgClass.txMessageArrayStruct
                         txMsg.txMsg = txObj
                         txMsg.deltaTime = CInt(txObj.m_dblTime * 1000)
-                        list1.Add(txMsg)
+                        txMsgList.Add(txMsg)
                     Next
                 End If
             End If
         End If
         ' When the list view is empty the list passed here is empty, which is how the clear and
         ' view actions drop the old messages.
-        txMsgObj.UpdateMessageList(list1, txType)
+        txMsgObj.UpdateMessageList(txMsgList, txType)
     End Sub
 
 
@@ -79,8 +79,8 @@ Partial Public Class MainForm
             Dim myPoint As Point = txMsgListView.PointToClient(Cursor.Position)
             If Not IsNothing(myPoint) Then
                 ' The context menu is enabled only when the right click lands on a row.
-                Dim item1 As ListViewItem = txMsgListView.GetItemAt(myPoint.X, myPoint.Y)
-                If Not IsNothing(item1) Then
+                Dim clickedItem As ListViewItem = txMsgListView.GetItemAt(myPoint.X, myPoint.Y)
+                If Not IsNothing(clickedItem) Then
                     ' item was clicked
                     Me.cmStrip1.Enabled = True
                     Me.cmStrip1.Refresh()
@@ -105,43 +105,43 @@ Partial Public Class MainForm
 
 
     Public Sub AddXMitMessageToList(ByRef msg As LongCANMsg)
-        Dim listView1 As New ListViewItem
+        Dim listItem As New ListViewItem
         Dim myMsg As LongCANMsg
         myMsg = New LongCANMsg(1785)
-        Dim tmp1 As String
+        Dim dataText As String
 
-        listView1.Text = " "
+        listItem.Text = " "
         ' msg is passed ByRef, so the default channel is written back to the caller's message.
         If msg.m_Network = Nothing Then
             msg.m_Network = 0
         End If
-        listView1.SubItems.Add(msg.m_Network)
-        listView1.SubItems.Add(Hex(msg.m_dwID))
-        listView1.SubItems.Add(CStr(msg.m_bDLC))
-        tmp1 = ""
+        listItem.SubItems.Add(msg.m_Network)
+        listItem.SubItems.Add(Hex(msg.m_dwID))
+        listItem.SubItems.Add(CStr(msg.m_bDLC))
+        dataText = ""
         For j = 0 To msg.m_bDLC - 1
-            tmp1 = tmp1 & Hex(msg.m_bData(j)).PadLeft(2, "0"c) & " "
+            dataText = dataText & Hex(msg.m_bData(j)).PadLeft(2, "0"c) & " "
         Next
-        listView1.SubItems.Add(tmp1)
-        listView1.SubItems.Add(msg.m_dblTime.ToString)
+        listItem.SubItems.Add(dataText)
+        listItem.SubItems.Add(msg.m_dblTime.ToString)
         ' The tag column is added only when a tag exists, so rows can have different numbers of
         ' subitems.
         If (msg.MyTag <> Nothing) Then
-            listView1.SubItems.Add(msg.MyTag)
+            listItem.SubItems.Add(msg.MyTag)
         End If
 
         ' The row's Tag holds a copy, so later changes to msg do not reach the list.
         LongCANMsg.CopyMsg(myMsg, msg)
-        listView1.Tag = myMsg
+        listItem.Tag = myMsg
 
-        listView1.ToolTipText = myMsg.MyTag
+        listItem.ToolTipText = myMsg.MyTag
 
         ' Whether the row is appended or replaces row editMsgNumber depends only on editMode, for
         ' every caller including script viewing.
         If (XMitDeclaration.editMode = False) Then
-            txMsgListView.Items.Add(listView1)
+            txMsgListView.Items.Add(listItem)
         Else
-            Me.txMsgListView.Items(XMitDeclaration.editMsgNumber) = listView1       ' replace item that was being editted
+            Me.txMsgListView.Items(XMitDeclaration.editMsgNumber) = listItem       ' replace item that was being editted
             UpdateTxMsgList()
         End If
 
@@ -555,17 +555,17 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub but_BrowseHex_Click(ByVal sender As Object, ByVal e As EventArgs) Handles but_BrowseHex.Click
-        Dim tmp1 As String = ""
+        Dim hexFileName As String = ""
 
-        LoadHexFile.SelectAndLoadHexFileToList(tmp1, my_HexFile)
-        If (tmp1 <> "") Then
+        LoadHexFile.SelectAndLoadHexFileToList(hexFileName, my_HexFile)
+        If (hexFileName <> "") Then
 
             'find out if the file path already made it into the combo box list 
-            If (cmbx_HexFile.FindString(tmp1) = -1) Then
-                cmbx_HexFile.Items.Add(tmp1)
-                cmbx_HexFile.SelectedIndex = cmbx_HexFile.FindString(tmp1)
+            If (cmbx_HexFile.FindString(hexFileName) = -1) Then
+                cmbx_HexFile.Items.Add(hexFileName)
+                cmbx_HexFile.SelectedIndex = cmbx_HexFile.FindString(hexFileName)
             Else
-                cmbx_HexFile.SelectedIndex = cmbx_HexFile.FindString(tmp1)
+                cmbx_HexFile.SelectedIndex = cmbx_HexFile.FindString(hexFileName)
             End If
             ' The update button is only enabled here, never disabled.
             If (my_HexFile.Count <> 0) Then
@@ -598,35 +598,35 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub movingLinePlotFormClosing(sender As Object, e As FormClosingEventArgs)
-        Dim tmp1 As Form = CType(sender, Form)
+        Dim closingForm As Form = CType(sender, Form)
         For i = 0 To FormList.Count - 1
             ' Forms are matched by Name, which is the signal name. If two plots share a name, the
             ' first one in FormList is removed.
-            If tmp1.Name = FormList(i).Name Then
+            If closingForm.Name = FormList(i).Name Then
                 FormList.Remove(FormList(i))
                 Exit For
             End If
         Next
     End Sub
 
-    Private Sub CreateMovingLinePlot(ByVal objectListView As ListViewItem, ByVal color As Color, ByVal names As List(Of String))
+    Private Sub CreateMovingLinePlot(ByVal row As ListViewItem, ByVal color As Color, ByVal names As List(Of String))
         ' Create a form to which we can add a plot. It will be populated with plots after the form is initialized.
         Dim form As New Graphing.MovingLinePlotForm()
         AddHandler form.FormClosing, AddressOf movingLinePlotFormClosing
-        form.Name = objectListView.SubItems(2).Text
-        form.Text = objectListView.SubItems(2).Text
+        form.Name = row.SubItems(2).Text
+        form.Text = row.SubItems(2).Text
         For Each item In names
             form.AddPossiblePlotName(item)
         Next
         form.Plot.XAxisLabel = "Time"
         form.Plot.XAxisUnits = "Sec"
-        form.Plot.YAxisLabel = objectListView.SubItems(2).Text
-        form.Plot.YAxisUnits = objectListView.SubItems(4).Text
+        form.Plot.YAxisLabel = row.SubItems(2).Text
+        form.Plot.YAxisUnits = row.SubItems(4).Text
         ' The drawing area is kept 50 pixels smaller than the form's client area in each
         ' direction.
         form.Plot.DrawingHeight = form.ClientSize.Height - 50
         form.Plot.DrawingWidth = form.ClientSize.Width - 50
-        form.Plot.AddNewMovingLine(objectListView.SubItems(0).Text + ": " + objectListView.SubItems(2).Text, False, color)
+        form.Plot.AddNewMovingLine(row.SubItems(0).Text + ": " + row.SubItems(2).Text, False, color)
         FormList.Add(form)
         ' Runs this form's message loop on the worker thread until the plot is closed. (Under Mono a
         ' ShowDialog here would disable the main window too.)
@@ -636,8 +636,8 @@ Partial Public Class MainForm
 
     Public Sub cmNewPlot_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmNewPlot.Click
         If parseListView.SelectedItems.Count = 0 Then Exit Sub
-        Dim objectListView As ListViewItem = parseListView.SelectedItems(0)
-        If objectListView Is Nothing Then Exit Sub
+        Dim row As ListViewItem = parseListView.SelectedItems(0)
+        If row Is Nothing Then Exit Sub
 
         Dim color As Color = CheckedPlotColor()
 
@@ -652,7 +652,7 @@ Partial Public Class MainForm
         Next
 
         ' Each plot form gets its own thread, so its ShowDialog does not block the main form.
-        Dim thread1 = New Thread(Sub() CreateMovingLinePlot(objectListView, color, names))
+        Dim thread1 = New Thread(Sub() CreateMovingLinePlot(row, color, names))
         ' A background thread does not keep the process alive, so open plots end when the
         ' application exits.
         thread1.IsBackground = True

@@ -187,7 +187,7 @@ Partial Public Class MainForm
             If BusUsageListView.Items(i).Tag.ToString = "Child" Then
                 BusUsageListView.Items.RemoveAt(i)
             Else
-                BusUsageListView.Items(i).StateImageIndex = 0
+                BusUsageListView.Items(i).StateImageIndex = DBListView1.DBListView1.COLLAPSED_ICON
             End If
         Next
 
