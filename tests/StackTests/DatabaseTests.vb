@@ -7,7 +7,7 @@ Public Class DatabaseTests
         Return IO.Path.GetDirectoryName(path)
     End Function
 
-    Private Shared ReadOnly ExampleFile As String = IO.Path.Combine(SourceDir(), "..", "..", "004_ZennoRio", "src", "Database Example.csv")
+    Private Shared ReadOnly ExampleFile As String = IO.Path.Combine(SourceDir(), "..", "..", "ZennoRio", "Database Example.csv")
 
     ' Loads a database as the program's menu does, answering the message boxes it shows; returns their count.
     Private Shared Function LoadAnswering(ByVal fileName As String) As Integer

@@ -291,7 +291,7 @@ Public Class MemAccessTests
 
     ''' <summary>
     ''' The image LoadHexFile makes of a file with two region records, a configuration block and data
-    ''' in both regions (LoadHexFile itself is in 004_ZennoRio, which these tests cannot build).
+    ''' in both regions (LoadHexFile itself is in ZennoRio, which these tests cannot build).
     ''' </summary>
     Private Shared Function SmallImage() As HexFileInfoClass
         Dim image As New HexFileInfoClass
